@@ -1,0 +1,1 @@
+-- Local database (LOCALDB): tables and stored procedures of the sync client 001 and of parts 003, 005, 006, 007. T-SQL, batches separated by GO lines; each part appends its own section.
