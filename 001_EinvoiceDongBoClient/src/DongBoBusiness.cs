@@ -5,7 +5,8 @@ using System.Data.SqlClient;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
-using EinvoiceDongBoClient.Bravovia.DongBo;
+using BRAVOVIA_WS.Bravovia.DongBo;
+using BRAVOVIA_WS.DONG_BO_WEBSITE;
 
 namespace EinvoiceDongBoClient
 {
@@ -333,6 +334,7 @@ namespace EinvoiceDongBoClient
                             {
                                 var request = new DongBoHoaDonRequest();
                                 request.DataFile = dataHoaDonFile;
+                                request.DataCT = ds_attach;
                                 request.DataHoaDon = dataHoaDon;
                                 request.TransactionId = Guid.NewGuid().ToString();
                                  var res = service.DongBoThongTinHoaDon(request);
@@ -499,7 +501,7 @@ namespace EinvoiceDongBoClient
                             row1["DHOADONID"] = dataHoaDon.Tables[0].Rows[0]["DHOADONID"];
                             row1["FILE_TYPE"] = 0;
                             row1["FILE_NAME"] = "";
-                            row1["FILE_SIZE"] = dataHoaDon.Tables[0].Rows[0]["NOI_DUNG"].ToString().Length; ;
+                            row1["FILE_SIZE"] = ((byte[])dataHoaDon.Tables[0].Rows[0]["NOI_DUNG"]).Length; ;
                             row1["FILE_DATECREATE"] = dataHoaDon.Tables[0].Rows[0]["NGAY_XAC_THUC"]; ;
                             row1["FILE_FORMAT"] = 0;
                             row1["GUID_DHOADON"] = dataHoaDon.Tables[0].Rows[0]["GUID_DHOADON"]; ;
@@ -535,6 +537,7 @@ namespace EinvoiceDongBoClient
                             {
                                 var request = new DongBoHoaDonRequest();
                                 request.DataFile = dataHoaDonFile;
+                                request.DataCT = ds_attach;
                                 request.DataHoaDon = dataHoaDon;
                                 request.TransactionId = Guid.NewGuid().ToString();
                                 var res = service.DongBoThongTinHoaDon(request);

@@ -1,5 +1,4 @@
 using System;
-using DongBoBusiness;
 
 namespace EinvoiceDongBoClient
 {
@@ -12,7 +11,11 @@ namespace EinvoiceDongBoClient
             
             Console.WriteLine("dong bo hoa don");
 
-          
+
+            // The first argument names the public sync job of DongBoBusiness to run.
+            if (args.Length > 0)
+                typeof(DongBoBusiness).GetMethod(args[0]).Invoke(null, null);
+            else
                 DongBoBusiness.DongBoHoaDon_Website_V2();
         }
     }

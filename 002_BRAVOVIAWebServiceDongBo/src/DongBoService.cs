@@ -18,7 +18,7 @@ namespace BRAVOVIA.WebServiceDongBo
     [System.ComponentModel.ToolboxItem(false)]
     public class DongBoService : System.Web.Services.WebService
     {
-        public BRAVOVIA.WebService.Security.Authentication authentication;
+        public HoaDonBangKeToXML_V2.Authentication authentication;
         private static readonly log4net.ILog Log = log4net.LogManager.GetLogger(typeof(Global));
         private bool CheckHasError(MsgError msg)
         {

@@ -6,7 +6,6 @@ Imports System.Xml
 Imports System.Data.Common
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
-Imports System.Data.SqlDbType
 Imports System.Data.DataTable
 
 
@@ -133,6 +132,157 @@ Partial Public Class clsMyAppParent
         Return dtbResult
 
     End Function
+
+    ''' <summary>
+    ''' Opens the main connection from glbDatabaseServer, glbDatabaseName, glbDatabaseUser and
+    ''' glbDatabasePassword, and sets the command, adapter and builder that the main helpers use.
+    ''' Any failure gives False and leaves glbIsConnnected as it was.
+    ''' </summary>
+    Public Function SQLOpenConn() As Boolean
+        Dim isConnected As Boolean = False
+        glbSqlConnectionString = String.Empty
+
+        Try
+            glbConn = New SqlConnection
+            glbSqlConnectionString = String.Format("Server={0};Database={1};User ID={2};Password={3};Trusted_Connection=False;", glbDatabaseServer, glbDatabaseName, glbDatabaseUser, glbDatabasePassword)
+            glbConn.ConnectionString = glbSqlConnectionString
+            glbConn.Open()
+            glbCommand = glbConn.CreateCommand
+            glbDataAdapter = New SqlDataAdapter
+            glbBuilder = New SqlCommandBuilder
+            glbIsConnnected = True
+            SQLExecuteSQL("Set dateformat  ymd ", Nothing, 60)
+            isConnected = True
+
+        Catch ex As Exception
+
+        End Try
+
+        Return isConnected
+    End Function
+
+    Public Function SQLOpenDataSet(ByVal strSQL As String, ByVal strTableName As String, ByVal timeOut As Integer) As DataSet
+        Dim ds As New DataSet
+        Try
+            If glbIsUsingService.Trim() = "IsService" Then
+            Else
+                If Not glbIsConnnected Then Return Nothing
+                If glbConn.State = ConnectionState.Closed Then
+                    glbConn.Open()
+                End If
+
+                Dim dtmNow As DateTime = DateTime.Now()
+                glbCommand = glbConn.CreateCommand
+                glbCommand.CommandText = strSQL
+                glbCommand.CommandTimeout = timeOut
+                glbDataAdapter.SelectCommand = glbCommand
+                glbDataAdapter.Fill(ds, strTableName)
+
+                Dim timeExecute As Double = (DateTime.Now() - dtmNow).TotalSeconds
+                If glbGhiLogDB = 1 Then
+                    If timeExecute > glbThoiGianGhiLogDB Then
+                        LogDBSql(dtmNow, timeExecute, strSQL)
+                    End If
+                End If
+            End If
+        Catch ex As Exception
+            ds = Nothing
+            ErrHandle(ex, "SQLOpenDataSet", "SQL error: " & strSQL)
+        End Try
+
+        Return ds
+    End Function
+
+    Public Function SQLExecuteSQL(ByVal strSQL As String, ByVal trans As SqlTransaction, ByVal timeOut As Integer) As Integer
+        Dim RetVal As Integer = 0
+        Try
+            If glbIsUsingService.Trim() = "IsService" Then
+            Else
+                If Not glbIsConnnected Then Return RetVal
+                If glbConn.State = ConnectionState.Closed Then
+                    glbConn.Open()
+                End If
+
+                Dim dtmNow As DateTime = DateTime.Now()
+                glbCommand = glbConn.CreateCommand
+                If Not trans Is Nothing Then
+                    glbCommand.Transaction = trans
+                End If
+                glbCommand.CommandText = strSQL
+                glbCommand.CommandTimeout = timeOut
+                RetVal = glbCommand.ExecuteNonQuery
+
+                Dim timeExecute As Double = (DateTime.Now() - dtmNow).TotalSeconds
+                If glbGhiLogDB = 1 Then
+                    If timeExecute > glbThoiGianGhiLogDB Then
+                        LogDBSql(dtmNow, timeExecute, strSQL)
+                    End If
+                End If
+            End If
+        Catch ex As Exception
+            RetVal = -1
+            ErrHandle(ex, "SQLExecuteSQL", "SQL error: " & strSQL)
+        End Try
+        Return RetVal
+    End Function
+
+    Public Function SQLExecuteScalar(ByVal strSQL As String) As Object
+        Dim RetVal As New Object
+        Try
+            If glbIsUsingService.Trim() = "IsService" Then
+            Else
+                If Not glbIsConnnected Then Return Nothing
+                If glbConn.State = ConnectionState.Closed Then
+                    glbConn.Open()
+                End If
+                glbCommand = glbConn.CreateCommand
+                glbCommand.CommandText = strSQL
+                RetVal = glbCommand.ExecuteScalar
+            End If
+        Catch ex As Exception
+            ErrHandle(ex, "SQLExecuteScalar", "SQL error: " & strSQL)
+        End Try
+
+        Return RetVal
+    End Function
+
+    Public Function SQLUpdateDataset(ByVal strSQL As String, ByVal strTableName As String, ByVal dsData As DataSet) As Integer
+        Dim RetVal As Integer = -1
+        Try
+            If glbIsUsingService.Trim() = "IsService" Then
+            Else
+                glbBuilder.Dispose()
+                glbCommand = glbConn.CreateCommand
+                glbCommand.CommandText = strSQL
+
+                glbDataAdapter.SelectCommand = glbCommand
+                glbBuilder.DataAdapter = glbDataAdapter
+                glbBuilder.ConflictOption = ConflictOption.OverwriteChanges
+                glbBuilder.QuotePrefix = "["
+                glbBuilder.QuoteSuffix = "]"
+                Dim dtmNow As DateTime = DateTime.Now()
+                strSQL = glbBuilder.GetInsertCommand().CommandText
+
+                RetVal = glbDataAdapter.Update(dsData, strTableName)
+                Dim timeExecute As Double = (DateTime.Now() - dtmNow).TotalSeconds
+                If glbGhiLogDB = 1 Then
+                    If timeExecute > glbThoiGianGhiLogDB Then
+                        LogDBSql(dtmNow, timeExecute, "SQLUpdateDataset:" & strSQL)
+                    End If
+                End If
+            End If
+        Catch ex As Exception
+            ErrHandle(ex, "SQLUpdateDataset", "Table name: " & strTableName)
+        End Try
+        Return RetVal
+    End Function
+
+    ''' <summary>
+    ''' Writes a query that ran longer than glbThoiGianGhiLogDB seconds to the LOGDB.txt log.
+    ''' </summary>
+    Public Sub LogDBSql(ByVal dtmStart As DateTime, ByVal timeExecute As Double, ByVal strSQL As String)
+        WriteToLog(dtmStart.ToString("dd/MM/yyyy HH:mm:ss") & " - " & timeExecute & "s - " & strSQL, "LOGDB.txt")
+    End Sub
 
     Public Function SQLOpenFirstDataRow(ByVal strSQL As String, ByVal strTableName As String) As DataRow
 

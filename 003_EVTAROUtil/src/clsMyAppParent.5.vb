@@ -358,9 +358,9 @@ Partial Public Class clsMyAppParent
 
         'Node Chon_Mau_Hoa_Don_Import
         If readNodeFileConfig(CONFIG_NODE_ECUSVAR & "Chon_Mau_Hoa_Don_Import") = "" Then
-            glbShowNotify = 0
+            glbIsHienThiChonMauHoaDon = 0
         Else
-            glbShowNotify = CheckNumber(readNodeFileConfig(CONFIG_NODE_ECUSVAR & "Chon_Mau_Hoa_Don_Import"))
+            glbIsHienThiChonMauHoaDon = CheckNumber(readNodeFileConfig(CONFIG_NODE_ECUSVAR & "Chon_Mau_Hoa_Don_Import"))
         End If
 
         'Node Show Notify

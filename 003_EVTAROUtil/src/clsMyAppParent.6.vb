@@ -130,7 +130,7 @@ Partial Public Class clsMyAppParent
             CRM_glbSqlConnectionString = String.Format("Server={0};Database={1};User ID={2};Password={3};Trusted_Connection=False;", CRM_glbDatabaseServer, CRM_glbDatabaseName, CRM_glbDatabaseUser, CRM_glbDatabasePassword)
             CRM_glbConn.ConnectionString = CRM_glbSqlConnectionString
             CRM_glbConn.Open()
-            SQLExecuteSQL("Set dateformat  ymd ", Nothing, 60L)
+            CRM_SQLExecuteSQL("Set dateformat  ymd ", Nothing)
             isConnected = True
 
             CRM_glbIsConnnected = isConnected
@@ -232,7 +232,7 @@ Partial Public Class clsMyAppParent
         Dim iTimeStart As DateTime
         Dim iTimeEnd As DateTime
         Try
-            If glbIsConnnected = False Then Return RetVal
+            If CRM_glbIsConnnected = False Then Return RetVal
             'Nếu đóng thì mở
             If Not CRM_glbConn.State = ConnectionState.Closed Then
             Else

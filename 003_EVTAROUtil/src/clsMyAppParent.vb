@@ -223,6 +223,7 @@ Partial Public Class clsMyAppParent
     Public glbTichHopHeThongNghiepVuKH As Integer
     Public glbCapNhatLaiSoHoaDonChoKH As Integer
     Public glbPelsanorHaNoi As Integer
+    Public glbIsValvirixKing As Integer
     Public glbBackupHoaDonDiKem As Integer
     Public glbIsUserXSLT As Integer
     Public glbKySoUpdateHangLoat As Integer
@@ -883,4 +884,29 @@ Partial Public Class clsMyAppParent
 
     Public glbIsTuNhapSTTExcel As Integer
     Private request As System.Net.WebRequest
+
+    ''' <summary>
+    ''' Names of the config file, its nodes (as CreateEinvoiceConfigFile writes them) and the
+    ''' registry sections that the readers and writers take.
+    ''' </summary>
+    Public Sub New()
+        AppStartupPath = Application.StartupPath
+        APP_NAME = "EINVOICE"
+        CONFIG_FILE = "config.xml"
+        CONFIG_NODE_Backup = "Root/BackUp/"
+        CONFIG_NODE_Login = "Root/Login/"
+        CONFIG_NODE_Login_CRM = "Root/Login_CRM/"
+        CONFIG_NODE_UserInfo = "Root/UserInfo/"
+        CONFIG_NODE_Key = "Root/Key/"
+        CONFIG_NODE_DialUp = "Root/DialUp/"
+        CONFIG_NODE_ECUSVAR = "Root/ECUSVAR/"
+        CONFIG_NODE_EINVOICE = "Root/EINVOICE/"
+        CONFIG_NODE_Haiquan = "Root/HaiQuan/"
+        CONFIG_NODE_Orther = "Root/Orther/"
+        Reg_Key_Hive = RegistryHive.CurrentUser
+        Reg_Key_LocalMachine = RegistryHive.LocalMachine
+        Reg_Key_Login = "Login"
+        Reg_Key_UserInfo = "UserInfo"
+        Reg_Key_SendError = "SendError"
+    End Sub
 End Class

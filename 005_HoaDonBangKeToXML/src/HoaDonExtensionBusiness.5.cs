@@ -3,7 +3,7 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Text;
 using System.Web;
-using Common;
+using HoaDonBangKeToXML_V2;
 using System.Collections.Generic;
 using System.Threading;
 using System.Globalization;

@@ -6,12 +6,10 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
-using Common;
-using HoaDonBangKeToXML.Crypto;
-using InvoiceService.Lib;
+using Common = HoaDonBangKeToXML_V2;
+using HoaDonBangKeToXML_V2;
 using System.Data.Common;
 using System.Globalization;
-using Kysohoadien;
 
 namespace HoaDonBangKeToXML
 {

@@ -1,4 +1,4 @@
-using Common;
+using HoaDonBangKeToXML_V2;
 using System;
 using System.Collections.Generic;
 using System.Data;

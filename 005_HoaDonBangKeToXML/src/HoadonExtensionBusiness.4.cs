@@ -7,6 +7,7 @@ namespace HoaDonBangKeToXML
     using System.Linq;
     using System.Text;
     using System.Threading;
+    using HoaDonBangKeToXML_V2;
 
     public static partial class HoadonExtensionBusiness
     {

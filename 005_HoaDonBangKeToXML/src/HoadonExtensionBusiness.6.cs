@@ -1,13 +1,12 @@
 using System;
+using HoaDonBangKeToXML_V2;
 using System.Data;
 using System.Data.SqlClient;
-using FenriVo_Common;
 using System.Xml.Serialization;
 using System.Security.Cryptography.X509Certificates;
 
 using System.Security.Cryptography.Xml;
 using System.Security.Cryptography;
-using HDBKXML.Le_TALSATOR;
 namespace HoaDonBangKeToXML
 {
     public static partial class HoadonExtensionBusiness

@@ -1,4 +1,4 @@
-using Common;
+using HoaDonBangKeToXML_V2;
 using System;
 using System.Data;
 using System.Linq;
@@ -10,6 +10,7 @@ using System.Threading;
 using System.Drawing.Imaging;
 using System.Collections.Concurrent;
 using System.Text;
+using static HoaDonBangKeToXML_V2.HoaDonToHTML;
 
 namespace HoaDonBangKeToXML
 {

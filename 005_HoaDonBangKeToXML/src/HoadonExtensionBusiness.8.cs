@@ -2,7 +2,7 @@ using System;
 using System.Linq;
 using System.Text;
 using System.Data;
-using Common;
+using HoaDonBangKeToXML_V2;
 
 namespace HoaDonBangKeToXML
 {

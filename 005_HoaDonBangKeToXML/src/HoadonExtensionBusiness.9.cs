@@ -1,4 +1,5 @@
 using System;
+using HoaDonBangKeToXML_V2;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
@@ -16,7 +17,7 @@ namespace HoaDonBangKeToXML
         #region TAO HDDT
 
         //Create Ext
-        private static string CreateHDDTXMLBangKe(decimal dHoadonId, ref MsgError error, SqlConnection connection, string glbUrlWebTraCuu, int glbIsSuDungHoaDonExtension = 0)
+        internal static string CreateHDDTXMLBangKe(decimal dHoadonId, ref MsgError error, SqlConnection connection, string glbUrlWebTraCuu, int glbIsSuDungHoaDonExtension = 0)
         {
             // Builds the summary-line XML for one invoice: every goods line collapses into a
             // single item, and the per-rate tax breakdown comes from CreateXMLChiTietThue. The

@@ -1,6 +1,6 @@
 using Gma.QrCodeNet.Encoding;
-using Gma.QrCodeNet.Encoding.Windows.Render;
 using System;
+using HoaDonBangKeToXML_V2;
 using System.Linq;
 using System.Text;
 using System.Xml.Linq;
@@ -10,7 +10,7 @@ using System.Globalization;
 
 namespace HoaDonBangKeToXML
 {
-    public static class HoadonExtensionBusiness
+    public static partial class HoadonExtensionBusiness
     {
         public static clsHoaDonBusinessXMLOverridable objCustomize;
 

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Security.Cryptography;
 using System.Xml.Serialization;
 using System.Windows.Forms;
+using HoaDonBangKeToXML_V2;
 
 namespace HoaDonBangKeToXML
 {

@@ -1,5 +1,4 @@
 using CommonLog;
-using HoaDonBangKeToXML_V2.CUSTOMIZENEW;
 using System;
 using System.Collections;
 using System.Configuration;

@@ -10,7 +10,6 @@ using System.Xml.Serialization;
 using System.Security.AccessControl;
 //
 using Gma.QrCodeNet.Encoding;
-using Gma.QrCodeNet.Encoding.Windows.Render;
 using System.Drawing;
 using System.IO.Compression;
 using System.Windows.Forms;

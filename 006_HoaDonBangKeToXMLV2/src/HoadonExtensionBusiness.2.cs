@@ -6,7 +6,6 @@ using System.IO.Compression;
 using System.Data.SqlClient;
 using System.Text;
 using Gma.QrCodeNet.Encoding;
-using Gma.QrCodeNet.Encoding.Windows.Render;
 namespace HoaDonBangKeToXML_V2
 {
     public static partial class HoadonExtensionBusiness

@@ -7,11 +7,11 @@ using System.Windows.Forms;
 using System.Data.SqlClient;
 using System.Drawing.Imaging;
 using Gma.QrCodeNet.Encoding;
-using Gma.QrCodeNet.Encoding.Windows.Render;
 using System.Globalization;
 using System.Threading;
 using System.Xml.Schema;
-using Common;
+using static HoaDonBangKeToXML.HoadonExtensionBusiness;
+using static HoaDonBangKeToXML_V2.HoaDonToHTML;
 
 namespace HoaDonBangKeToXML_V2
 {
@@ -57,7 +57,7 @@ namespace HoaDonBangKeToXML_V2
                 // Rows[0] assumes the invoice exists; an unknown id throws here and ends in the
                 // catch, which returns an empty string. THONG_BAO_BANG_KE equal to 1 marks an
                 // invoice that uses an attached list.
-                double v_thongbaobangke = Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["THONG_BAO_BANG_KE"]);
+                double v_thongbaobangke = Common.CheckNullNumber(ds.Tables[0].Rows[0]["THONG_BAO_BANG_KE"]);
                 // Attached-list invoices are delegated to the other builder unless the caller
                 // passes isBangKe_ShowHangChung = false. In that case this builder runs and only
                 // printType becomes BK.
@@ -77,7 +77,7 @@ namespace HoaDonBangKeToXML_V2
                 if (string.IsNullOrEmpty(glbUrlWebTraCuu))
                 {
                     //URL tra cứu của cơ quan thuế được lưu trong bảng SYSPARA
-                    strSQL = string.Format("SELECT A.ECUSSTRING FROM SYSPARA  A  WHERE A.MA_DV = '{0}' AND A.CODE='URL_WEB_TRA_CUU'", Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_MA_DV"]).Replace("'", "''"));
+                    strSQL = string.Format("SELECT A.ECUSSTRING FROM SYSPARA  A  WHERE A.MA_DV = '{0}' AND A.CODE='URL_WEB_TRA_CUU'", Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_MA_DV"]).Replace("'", "''"));
                     ds_url_tra_cuu = SqlHelper.ExecuteDataset(connection, CommandType.Text, strSQL);
                     if (ds_url_tra_cuu.Tables[0].Rows.Count > 0)
                     {
@@ -147,12 +147,12 @@ namespace HoaDonBangKeToXML_V2
 
                 string v_ma_loai_hoa_don = ds.Tables[0].Rows[0]["MA_LOAI_HOA_DON"].ToString();
                 strSQL = string.Format(@"SELECT TEN_LOAI_HOA_DON FROM SLOAI_HOA_DON WHERE MA_LOAI_HOA_DON = '{0}'", v_ma_loai_hoa_don.Replace("'", "''"));
-                ds_loai_hoa_don = Common.Common.FillDataSetInHashTableCache(strSQL, connection, "SLOAI_HOA_DON");
+                ds_loai_hoa_don = Common.FillDataSetInHashTableCache(strSQL, connection, "SLOAI_HOA_DON");
                 // "Hóa đơn" is the fallback name when the type code is not found in SLOAI_HOA_DON.
                 string v_loai_hoa_don = "Hóa đơn";
                 if (ds_loai_hoa_don.Tables[0].Rows.Count > 0)
                 {
-                    v_loai_hoa_don = Common.Common.CheckNullString(ds_loai_hoa_don.Tables[0].Rows[0]["TEN_LOAI_HOA_DON"]);
+                    v_loai_hoa_don = Common.CheckNullString(ds_loai_hoa_don.Tables[0].Rows[0]["TEN_LOAI_HOA_DON"]);
                 }
 
                 // The XML is built by plain string concatenation. Text fields go through
@@ -181,17 +181,17 @@ namespace HoaDonBangKeToXML_V2
                 // For type code 07 the whole MAU_SO is written as invoiceType. Every other type
                 // takes the first six characters, so a MAU_SO shorter than six characters throws
                 // here.
-                if (Common.Common.CheckNullString(ds.Tables[0].Rows[0]["MA_LOAI_HOA_DON"]) == "07")
+                if (Common.CheckNullString(ds.Tables[0].Rows[0]["MA_LOAI_HOA_DON"]) == "07")
                 {
-                    str_xml.Append("<inv:invoiceType>" + Common.Common.CheckNullString(ds.Tables[0].Rows[0]["MAU_SO"]) + "</inv:invoiceType>");
+                    str_xml.Append("<inv:invoiceType>" + Common.CheckNullString(ds.Tables[0].Rows[0]["MAU_SO"]) + "</inv:invoiceType>");
                 }
                 else
                 {
-                    str_xml.Append("<inv:invoiceType>" + Common.Common.CheckNullString(ds.Tables[0].Rows[0]["MAU_SO"]).Substring(0, 6) + "</inv:invoiceType>");
+                    str_xml.Append("<inv:invoiceType>" + Common.CheckNullString(ds.Tables[0].Rows[0]["MAU_SO"]).Substring(0, 6) + "</inv:invoiceType>");
                 }
 
                 str_xml.Append("<inv:templateCode>" + ds.Tables[0].Rows[0]["MAU_SO"] + "</inv:templateCode>");
-                MAU_SO = Common.Common.CheckNullString(ds.Tables[0].Rows[0]["MAU_SO"]);
+                MAU_SO = Common.CheckNullString(ds.Tables[0].Rows[0]["MAU_SO"]);
 
                 str_xml.Append("<inv:invoiceSeries>" + ds.Tables[0].Rows[0]["KY_HIEU"] + "</inv:invoiceSeries>");
 
@@ -225,12 +225,12 @@ namespace HoaDonBangKeToXML_V2
                     str_xml.Append("<inv:submittedDate></inv:submittedDate>");
                 }
                 // The exchange rate is rounded to 2 decimals, so 23456.789 is written as 23456.79.
-                str_xml.Append("<inv:exchangeRate>" + Common.Common.CheckNullString(Math.Round(Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TY_GIA"]), 2)) + "</inv:exchangeRate>");
+                str_xml.Append("<inv:exchangeRate>" + Common.CheckNullString(Math.Round(Common.CheckNullNumber(ds.Tables[0].Rows[0]["TY_GIA"]), 2)) + "</inv:exchangeRate>");
                 str_xml.AppendLine("<inv:currencyCode>" + ds.Tables[0].Rows[0]["MA_NT"] + "</inv:currencyCode>");
 
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["GHI_CHU"].ToString()))
                 {
-                    str_xml.Append("<inv:invoiceNote>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["GHI_CHU"])) + "</inv:invoiceNote>");
+                    str_xml.Append("<inv:invoiceNote>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["GHI_CHU"])) + "</inv:invoiceNote>");
                 }
                 else
                 {
@@ -238,28 +238,28 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["GHI_CHU_NB"].ToString()))
                 {
-                    str_xml.AppendLine("<inv:INTERNALNOTE>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["GHI_CHU_NB"])) + "</inv:INTERNALNOTE>");
+                    str_xml.AppendLine("<inv:INTERNALNOTE>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["GHI_CHU_NB"])) + "</inv:INTERNALNOTE>");
                 }
                 else
                 {
                     str_xml.AppendLine("<inv:INTERNALNOTE />");
                 }
-                str_xml.Append("<inv:adjustmentType>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["TRANG_THAI_DIEU_CHINH"])) + "</inv:adjustmentType>");
+                str_xml.Append("<inv:adjustmentType>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["TRANG_THAI_DIEU_CHINH"])) + "</inv:adjustmentType>");
 
                 // Original-invoice reference elements are written only when the adjustment status
                 // is greater than 1. An unparsable original date falls back to DateTime.MinValue
                 // and prints as 01/01/0001.
-                if (Common.Common.CheckNullInt(ds.Tables[0].Rows[0]["TRANG_THAI_DIEU_CHINH"]) > 1)
+                if (Common.CheckNullInt(ds.Tables[0].Rows[0]["TRANG_THAI_DIEU_CHINH"]) > 1)
                 {
                     DateTime v_ngayhoadongoc;
-                    DateTime.TryParse(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_HOA_DON_GOC"]), out v_ngayhoadongoc);
+                    DateTime.TryParse(Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_HOA_DON_GOC"]), out v_ngayhoadongoc);
                     // The quoted slashes in the format string force a literal "/" whatever the
                     // culture's date separator is.
-                    String strOriginalInvoiceId = string.Format("Số: {0} Ký hiệu: {1} Ngày: {2}", Common.Common.CheckNullString(ds.Tables[0].Rows[0]["SO_HOA_DON_GOC"]), Common.Common.CheckNullString(ds.Tables[0].Rows[0]["KY_HIEU_GOC"]), v_ngayhoadongoc.ToString("dd'/'MM'/'yyyy"));
+                    String strOriginalInvoiceId = string.Format("Số: {0} Ký hiệu: {1} Ngày: {2}", Common.CheckNullString(ds.Tables[0].Rows[0]["SO_HOA_DON_GOC"]), Common.CheckNullString(ds.Tables[0].Rows[0]["KY_HIEU_GOC"]), v_ngayhoadongoc.ToString("dd'/'MM'/'yyyy"));
                     str_xml.Append("<inv:originalInvoiceId>" + strOriginalInvoiceId + "</inv:originalInvoiceId>");
-                    str_xml.Append("<inv:additionalReferenceDesc>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["NOI_DUNG_DIEU_CHINH"])) + "</inv:additionalReferenceDesc>");
+                    str_xml.Append("<inv:additionalReferenceDesc>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["NOI_DUNG_DIEU_CHINH"])) + "</inv:additionalReferenceDesc>");
                     DateTime v_ngaydieuchinh;
-                    if (DateTime.TryParse(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_DIEU_CHINH"]), out v_ngaydieuchinh))
+                    if (DateTime.TryParse(Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_DIEU_CHINH"]), out v_ngaydieuchinh))
                     {
                         str_xml.Append("<inv:additionalReferenceDate>" + v_ngaydieuchinh.ToString("yyyy'/'MM'/'dd") + "</inv:additionalReferenceDate>");
                     }
@@ -272,14 +272,14 @@ namespace HoaDonBangKeToXML_V2
                 str_xml.Append("<inv:payments>");
                 str_xml.Append("<inv:payment>");
                 str_xml.Append("<inv:paymentMethodName>" + hinhthuctt + "</inv:paymentMethodName>");
-                str_xml.Append("<inv:paymentNote>" + Common.Common.CheckNullString(ds.Tables[0].Rows[0]["THOI_HAN_THANH_TOAN"]) + "</inv:paymentNote>");
+                str_xml.Append("<inv:paymentNote>" + Common.CheckNullString(ds.Tables[0].Rows[0]["THOI_HAN_THANH_TOAN"]) + "</inv:paymentNote>");
                 str_xml.Append("</inv:payment>");
                 str_xml.Append("</inv:payments>");
 
                 str_xml.Append("<inv:delivery>");
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["RECEITP"].ToString()))
                 {
-                    str_xml.Append("<inv:deliveryOrderNumber>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["RECEITP"])) + "</inv:deliveryOrderNumber>");
+                    str_xml.Append("<inv:deliveryOrderNumber>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["RECEITP"])) + "</inv:deliveryOrderNumber>");
                 }
                 else
                 {
@@ -289,38 +289,38 @@ namespace HoaDonBangKeToXML_V2
                 // SYSPARA value.
                 if (!string.IsNullOrEmpty(glbUrlWebTraCuu))
                 {
-                    str_xml.Append("<inv:UrlWebTraCuu>" + Common.Common.ConvertXMLData(glbUrlWebTraCuu) + "</inv:UrlWebTraCuu>");
+                    str_xml.Append("<inv:UrlWebTraCuu>" + Common.ConvertXMLData(glbUrlWebTraCuu) + "</inv:UrlWebTraCuu>");
                 }
                 else
                 {
                     str_xml.Append("<inv:UrlWebTraCuu/>");
                 }
-                str_xml.AppendLine("<inv:fromWarehouseName>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["NOI_XUAT_HOA_DON"])) + "</inv:fromWarehouseName>");
-                str_xml.AppendLine("<inv:containerNumber>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["MA_NHAN_HOA_DON"])) + "</inv:containerNumber>");
+                str_xml.AppendLine("<inv:fromWarehouseName>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["NOI_XUAT_HOA_DON"])) + "</inv:fromWarehouseName>");
+                str_xml.AppendLine("<inv:containerNumber>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["MA_NHAN_HOA_DON"])) + "</inv:containerNumber>");
                 str_xml.Append("</inv:delivery>");
-                str_xml.Append("<inv:sellerLegalName>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_TEN_DV"])) + "</inv:sellerLegalName>");
-                String strBENBAN_MA_DV = Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_MA_DV"]);
+                str_xml.Append("<inv:sellerLegalName>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_TEN_DV"])) + "</inv:sellerLegalName>");
+                String strBENBAN_MA_DV = Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_MA_DV"]);
                 str_xml.Append("<inv:sellerTaxCode>" + strBENBAN_MA_DV + "</inv:sellerTaxCode>");
-                str_xml.Append("<inv:sellerAddressLine>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_DIA_CHI"])) + "</inv:sellerAddressLine>");
+                str_xml.Append("<inv:sellerAddressLine>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_DIA_CHI"])) + "</inv:sellerAddressLine>");
                 DataSet ds_donvi = null;
-                strSQL = String.Format(@"SELECT * FROM SDONVI WHERE MA_DV = '{0}'", Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_MA_DV"]).Replace("'", "''"));
-                ds_donvi = Common.Common.FillDataSetInHashTableCache(strSQL, connection, "SDONVI");
+                strSQL = String.Format(@"SELECT * FROM SDONVI WHERE MA_DV = '{0}'", Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_MA_DV"]).Replace("'", "''"));
+                ds_donvi = Common.FillDataSetInHashTableCache(strSQL, connection, "SDONVI");
 
                 // The seller's contact and bank-holder fields are written only when SDONVI has a
                 // row for the unit. Otherwise these elements are left out entirely, not written
                 // empty.
                 if (ds_donvi.Tables[0].Rows.Count > 0)
                 {
-                    str_xml.Append("<inv:sellerEmail>" + Common.Common.CheckNullString(ds_donvi.Tables[0].Rows[0]["EMAIL"]) + "</inv:sellerEmail>");
-                    str_xml.Append("<inv:sellerPhoneNumber>" + Common.Common.CheckNullString(ds_donvi.Tables[0].Rows[0]["DIEN_THOAI"]) + "</inv:sellerPhoneNumber>");
-                    str_xml.Append("<inv:sellerFaxNumber>" + Common.Common.CheckNullString(ds_donvi.Tables[0].Rows[0]["FAX"]) + "</inv:sellerFaxNumber>");
-                    str_xml.Append("<inv:sellerLegalNameFrn>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds_donvi.Tables[0].Rows[0]["TEN_DV_TIENG_ANH"])) + "</inv:sellerLegalNameFrn>");
-                    str_xml.Append("<inv:sellerBankAccName>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds_donvi.Tables[0].Rows[0]["NGAN_HANG_CHU_TAI_KHOAN1"])) + "</inv:sellerBankAccName>");
+                    str_xml.Append("<inv:sellerEmail>" + Common.CheckNullString(ds_donvi.Tables[0].Rows[0]["EMAIL"]) + "</inv:sellerEmail>");
+                    str_xml.Append("<inv:sellerPhoneNumber>" + Common.CheckNullString(ds_donvi.Tables[0].Rows[0]["DIEN_THOAI"]) + "</inv:sellerPhoneNumber>");
+                    str_xml.Append("<inv:sellerFaxNumber>" + Common.CheckNullString(ds_donvi.Tables[0].Rows[0]["FAX"]) + "</inv:sellerFaxNumber>");
+                    str_xml.Append("<inv:sellerLegalNameFrn>" + Common.ConvertXMLData(Common.CheckNullString(ds_donvi.Tables[0].Rows[0]["TEN_DV_TIENG_ANH"])) + "</inv:sellerLegalNameFrn>");
+                    str_xml.Append("<inv:sellerBankAccName>" + Common.ConvertXMLData(Common.CheckNullString(ds_donvi.Tables[0].Rows[0]["NGAN_HANG_CHU_TAI_KHOAN1"])) + "</inv:sellerBankAccName>");
                 }
 
                 if (!string.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_BAN_NGAN_HANG_TEN"].ToString()))
                 {
-                    str_xml.Append("<inv:sellerBankName>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_NGAN_HANG_TEN"])) + "</inv:sellerBankName>");
+                    str_xml.Append("<inv:sellerBankName>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_NGAN_HANG_TEN"])) + "</inv:sellerBankName>");
                 }
                 else
                 {
@@ -328,7 +328,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_BAN_NGAN_HANG_TAI_KHOAN"].ToString()))
                 {
-                    str_xml.Append("<inv:sellerBankAccount>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_NGAN_HANG_TAI_KHOAN"])) + "</inv:sellerBankAccount>");
+                    str_xml.Append("<inv:sellerBankAccount>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_BAN_NGAN_HANG_TAI_KHOAN"])) + "</inv:sellerBankAccount>");
                 }
                 else
                 {
@@ -339,7 +339,7 @@ namespace HoaDonBangKeToXML_V2
                 str_xml.Append("<inv:sellerSubmittedPersonName />");
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_MUA_HO_TEN"].ToString()))
                 {
-                    str_xml.Append("<inv:buyerDisplayName>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_HO_TEN"])) + "</inv:buyerDisplayName>");
+                    str_xml.Append("<inv:buyerDisplayName>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_HO_TEN"])) + "</inv:buyerDisplayName>");
                 }
                 else
                 {
@@ -347,7 +347,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_MUA_TEN_DV"].ToString()))
                 {
-                    str_xml.Append("<inv:buyerLegalName>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_TEN_DV"])) + "</inv:buyerLegalName>");
+                    str_xml.Append("<inv:buyerLegalName>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_TEN_DV"])) + "</inv:buyerLegalName>");
                 }
                 else
                 {
@@ -355,7 +355,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_MUA_MA_DV"].ToString()))
                 {
-                    str_xml.Append("<inv:buyerTaxCode>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_MA_DV"])) + "</inv:buyerTaxCode>");
+                    str_xml.Append("<inv:buyerTaxCode>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_MA_DV"])) + "</inv:buyerTaxCode>");
                 }
                 else
                 {
@@ -363,7 +363,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_MUA_MA"].ToString()))
                 {
-                    str_xml.Append("<inv:BuyerCode>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_MA"])) + "</inv:BuyerCode>");
+                    str_xml.Append("<inv:BuyerCode>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_MA"])) + "</inv:BuyerCode>");
                 }
                 else
                 {
@@ -371,7 +371,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_MUA_DIA_CHI"].ToString()))
                 {
-                    str_xml.Append("<inv:buyerAddressLine>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_DIA_CHI"])) + "</inv:buyerAddressLine>");
+                    str_xml.Append("<inv:buyerAddressLine>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_DIA_CHI"])) + "</inv:buyerAddressLine>");
                 }
                 else
                 {
@@ -379,7 +379,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_MUA_DIEN_THOAI"].ToString()))
                 {
-                    str_xml.Append("<inv:buyerPhoneNumber>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_DIEN_THOAI"])) + "</inv:buyerPhoneNumber>");
+                    str_xml.Append("<inv:buyerPhoneNumber>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_DIEN_THOAI"])) + "</inv:buyerPhoneNumber>");
                 }
                 else
                 {
@@ -387,7 +387,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_MUA_FAX"].ToString()))
                 {
-                    str_xml.Append("<inv:buyerFaxNumber>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_FAX"])) + "</inv:buyerFaxNumber>");
+                    str_xml.Append("<inv:buyerFaxNumber>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_FAX"])) + "</inv:buyerFaxNumber>");
                 }
                 else
                 {
@@ -395,7 +395,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_MUA_EMAIL"].ToString()))
                 {
-                    str_xml.Append("<inv:buyerEmail>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_EMAIL"])) + "</inv:buyerEmail>");
+                    str_xml.Append("<inv:buyerEmail>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_EMAIL"])) + "</inv:buyerEmail>");
                 }
                 else
                 {
@@ -403,7 +403,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_MUA_NGAN_HANG_TEN"].ToString()))
                 {
-                    str_xml.Append("<inv:buyerBankName>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_NGAN_HANG_TEN"])) + "</inv:buyerBankName>");
+                    str_xml.Append("<inv:buyerBankName>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_NGAN_HANG_TEN"])) + "</inv:buyerBankName>");
                 }
                 else
                 {
@@ -411,7 +411,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["BEN_MUA_NGAN_HANG_TAI_KHOAN"].ToString()))
                 {
-                    str_xml.Append("<inv:buyerBankAccount>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_NGAN_HANG_TAI_KHOAN"])) + "</inv:buyerBankAccount>");
+                    str_xml.Append("<inv:buyerBankAccount>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BEN_MUA_NGAN_HANG_TAI_KHOAN"])) + "</inv:buyerBankAccount>");
                 }
                 else
                 {
@@ -419,7 +419,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["SO_HOP_DONG"].ToString()))
                 {
-                    str_xml.Append("<inv:contractNumber>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["SO_HOP_DONG"])) + "</inv:contractNumber>");
+                    str_xml.Append("<inv:contractNumber>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["SO_HOP_DONG"])) + "</inv:contractNumber>");
                 }
                 else
                 {
@@ -428,7 +428,7 @@ namespace HoaDonBangKeToXML_V2
                 // Contract and receiving dates are parsed from their string form. Any null or
                 // unparsable value yields an empty element rather than an error.
                 DateTime v_ngayhopdong;
-                if (DateTime.TryParse(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_HOP_DONG"]), out v_ngayhopdong))
+                if (DateTime.TryParse(Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_HOP_DONG"]), out v_ngayhopdong))
                 {
                     str_xml.Append("<inv:contractDate>" + v_ngayhopdong.ToString("yyyy/MM/dd") + "</inv:contractDate>");
                 }
@@ -437,7 +437,7 @@ namespace HoaDonBangKeToXML_V2
                     str_xml.Append("<inv:contractDate></inv:contractDate>");
                 }
                 DateTime v_ngaynhandonhang;
-                if (DateTime.TryParse(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_NHAN_DON_HANG"]), out v_ngaynhandonhang))
+                if (DateTime.TryParse(Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_NHAN_DON_HANG"]), out v_ngaynhandonhang))
                 {
                     str_xml.Append("<inv:receivingDate>" + v_ngaynhandonhang.ToString("yyyy/MM/dd") + "</inv:receivingDate>");
                 }
@@ -447,7 +447,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["SO_DON_HANG"].ToString()))
                 {
-                    str_xml.Append("<inv:orderNumber>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["SO_DON_HANG"])) + "</inv:orderNumber>");
+                    str_xml.Append("<inv:orderNumber>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["SO_DON_HANG"])) + "</inv:orderNumber>");
                 }
                 else
                 {
@@ -455,7 +455,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["DON_VI_NHAN_HANG"].ToString()))
                 {
-                    str_xml.Append("<inv:receivingComany>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["DON_VI_NHAN_HANG"])) + "</inv:receivingComany>");
+                    str_xml.Append("<inv:receivingComany>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["DON_VI_NHAN_HANG"])) + "</inv:receivingComany>");
                 }
                 else
                 {
@@ -463,7 +463,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["DIA_DIEM_NHAN_HANG"].ToString()))
                 {
-                    str_xml.Append("<inv:deliveryLocation>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["DIA_DIEM_NHAN_HANG"])) + "</inv:deliveryLocation>");
+                    str_xml.Append("<inv:deliveryLocation>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["DIA_DIEM_NHAN_HANG"])) + "</inv:deliveryLocation>");
                 }
                 else
                 {
@@ -471,7 +471,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["DIEU_KIEN_GIAO_HANG"].ToString()))
                 {
-                    str_xml.Append("<inv:deliveryCondition>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["DIEU_KIEN_GIAO_HANG"])) + "</inv:deliveryCondition>");
+                    str_xml.Append("<inv:deliveryCondition>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["DIEU_KIEN_GIAO_HANG"])) + "</inv:deliveryCondition>");
                 }
                 else
                 {
@@ -479,7 +479,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["CHECK_NO"].ToString()))
                 {
-                    str_xml.Append("<inv:checkNo>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["CHECK_NO"])) + "</inv:checkNo>");
+                    str_xml.Append("<inv:checkNo>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["CHECK_NO"])) + "</inv:checkNo>");
                 }
                 else
                 {
@@ -487,7 +487,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["SO_BIEN_LAI"].ToString()))
                 {
-                    str_xml.Append("<inv:integrateKey>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["SO_BIEN_LAI"])) + "</inv:integrateKey>");
+                    str_xml.Append("<inv:integrateKey>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["SO_BIEN_LAI"])) + "</inv:integrateKey>");
                 }
                 else
                 {
@@ -495,7 +495,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["SO_THAM_CHIEU_1"].ToString()))
                 {
-                    str_xml.Append("<inv:referenceNumber1>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["SO_THAM_CHIEU_1"])) + "</inv:referenceNumber1>");
+                    str_xml.Append("<inv:referenceNumber1>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["SO_THAM_CHIEU_1"])) + "</inv:referenceNumber1>");
                 }
                 else
                 {
@@ -503,7 +503,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["SO_THAM_CHIEU_2"].ToString()))
                 {
-                    str_xml.Append("<inv:referenceNumber2>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["SO_THAM_CHIEU_2"])) + "</inv:referenceNumber2>");
+                    str_xml.Append("<inv:referenceNumber2>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["SO_THAM_CHIEU_2"])) + "</inv:referenceNumber2>");
                 }
                 else
                 {
@@ -511,7 +511,7 @@ namespace HoaDonBangKeToXML_V2
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["PHI_KHAC"].ToString()))
                 {
-                    str_xml.Append("<inv:otherFees>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["PHI_KHAC"])) + "</inv:otherFees>");
+                    str_xml.Append("<inv:otherFees>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["PHI_KHAC"])) + "</inv:otherFees>");
                 }
                 else
                 {
@@ -524,16 +524,16 @@ namespace HoaDonBangKeToXML_V2
                 // which get an empty tag.
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["LOAI_HINH_SU_DUNG"].ToString()))
                 {
-                    str_xml.Append("<inv:useOfType>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["LOAI_HINH_SU_DUNG"])) + "</inv:useOfType>");
+                    str_xml.Append("<inv:useOfType>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["LOAI_HINH_SU_DUNG"])) + "</inv:useOfType>");
 
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["REF_DOC_NO"].ToString()))
                 {
-                    str_xml.Append("<inv:refDocNO>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["REF_DOC_NO"])) + "</inv:refDocNO>");
+                    str_xml.Append("<inv:refDocNO>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["REF_DOC_NO"])) + "</inv:refDocNO>");
                 }
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["REF_DOC_TYPE"].ToString()))
                 {
-                    str_xml.Append("<inv:refDocType>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["REF_DOC_TYPE"])) + "</inv:refDocType>");
+                    str_xml.Append("<inv:refDocType>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["REF_DOC_TYPE"])) + "</inv:refDocType>");
 
                 }
 
@@ -541,7 +541,7 @@ namespace HoaDonBangKeToXML_V2
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["MA_QR_CODE"].ToString()))
                 {
                     string v_qr_base64 = "";
-                    String str_code = Common.Common.CheckNullString(ds.Tables[0].Rows[0]["MA_QR_CODE"]);
+                    String str_code = Common.CheckNullString(ds.Tables[0].Rows[0]["MA_QR_CODE"]);
                     try
                     {
                         // The encoded image is embedded as a PNG data URI. Any encoding failure is
@@ -551,7 +551,7 @@ namespace HoaDonBangKeToXML_V2
                         {
                             v_qr_base64 = GetStringBase64QRCode(str_code);
                             v_qr_base64 = string.Format("data:image/png;base64,{0}", v_qr_base64);
-                            str_xml.Append("<inv:qrCode>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(v_qr_base64)) + "</inv:qrCode>");
+                            str_xml.Append("<inv:qrCode>" + Common.ConvertXMLData(Common.CheckNullString(v_qr_base64)) + "</inv:qrCode>");
                         }
                     }
                     catch (Exception ex)
@@ -582,22 +582,22 @@ namespace HoaDonBangKeToXML_V2
                 // even as an empty tag. For other templates an element appears only when its
                 // column is not null. These elements carry no inv: prefix.
                 bool baoCao = MAU_SO.StartsWith("03XKNB");
-                if (baoCao || ds.Tables[0].Rows[0]["TEN_DON_VI_VAN_CHUYEN"] != DBNull.Value) str_xml.Append("<shipPartyName>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["TEN_DON_VI_VAN_CHUYEN"].ToString())) + "</shipPartyName>");
-                if (baoCao || ds.Tables[0].Rows[0]["LENH_DIEU_DONG_SO"] != DBNull.Value) str_xml.Append("<commandMoveNumber>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["LENH_DIEU_DONG_SO"].ToString())) + "</commandMoveNumber>");
-                if (baoCao || ds.Tables[0].Rows[0]["HO_TEN_NGUOI_VAN_CHUYEN"] != DBNull.Value) str_xml.Append("<shipPersonName>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["HO_TEN_NGUOI_VAN_CHUYEN"].ToString())) + "</shipPersonName>");
-                if (baoCao || ds.Tables[0].Rows[0]["MA_PHUONG_TIEN_VAN_CHUYEN"] != DBNull.Value) str_xml.Append("<shipDriverCode>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["MA_PHUONG_TIEN_VAN_CHUYEN"].ToString())) + "</shipDriverCode>");
-                if (baoCao || ds.Tables[0].Rows[0]["MA_KHO_XUAT"] != DBNull.Value) str_xml.Append("<storedExportCode>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["MA_KHO_XUAT"].ToString())) + "</storedExportCode>");
-                if (baoCao || ds.Tables[0].Rows[0]["MA_KHO_NHAP"] != DBNull.Value) str_xml.Append("<storedImportCode>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["MA_KHO_NHAP"].ToString())) + "</storedImportCode>");
-                if (baoCao || ds.Tables[0].Rows[0]["BIEN_SO_XE"] != DBNull.Value) str_xml.Append("<driverPlateNumber>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BIEN_SO_XE"].ToString())) + "</driverPlateNumber>");
-                if (baoCao || ds.Tables[0].Rows[0]["LENH_DIEU_DONG_VE_VIEC"] != DBNull.Value) str_xml.Append("<commandMoveOfWork>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["LENH_DIEU_DONG_VE_VIEC"].ToString())) + "</commandMoveOfWork>");
-                if (baoCao || ds.Tables[0].Rows[0]["SO_HOP_DONG_VAN_CHUYEN"] != DBNull.Value) str_xml.Append("<shipContractNumber>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["SO_HOP_DONG_VAN_CHUYEN"].ToString())) + "</shipContractNumber>");
-                if (baoCao || ds.Tables[0].Rows[0]["LENH_DIEU_DONG_CUA"] != DBNull.Value) str_xml.Append("<commandMoveOfOther>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["LENH_DIEU_DONG_CUA"].ToString())) + "</commandMoveOfOther>");
+                if (baoCao || ds.Tables[0].Rows[0]["TEN_DON_VI_VAN_CHUYEN"] != DBNull.Value) str_xml.Append("<shipPartyName>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["TEN_DON_VI_VAN_CHUYEN"].ToString())) + "</shipPartyName>");
+                if (baoCao || ds.Tables[0].Rows[0]["LENH_DIEU_DONG_SO"] != DBNull.Value) str_xml.Append("<commandMoveNumber>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["LENH_DIEU_DONG_SO"].ToString())) + "</commandMoveNumber>");
+                if (baoCao || ds.Tables[0].Rows[0]["HO_TEN_NGUOI_VAN_CHUYEN"] != DBNull.Value) str_xml.Append("<shipPersonName>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["HO_TEN_NGUOI_VAN_CHUYEN"].ToString())) + "</shipPersonName>");
+                if (baoCao || ds.Tables[0].Rows[0]["MA_PHUONG_TIEN_VAN_CHUYEN"] != DBNull.Value) str_xml.Append("<shipDriverCode>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["MA_PHUONG_TIEN_VAN_CHUYEN"].ToString())) + "</shipDriverCode>");
+                if (baoCao || ds.Tables[0].Rows[0]["MA_KHO_XUAT"] != DBNull.Value) str_xml.Append("<storedExportCode>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["MA_KHO_XUAT"].ToString())) + "</storedExportCode>");
+                if (baoCao || ds.Tables[0].Rows[0]["MA_KHO_NHAP"] != DBNull.Value) str_xml.Append("<storedImportCode>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["MA_KHO_NHAP"].ToString())) + "</storedImportCode>");
+                if (baoCao || ds.Tables[0].Rows[0]["BIEN_SO_XE"] != DBNull.Value) str_xml.Append("<driverPlateNumber>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BIEN_SO_XE"].ToString())) + "</driverPlateNumber>");
+                if (baoCao || ds.Tables[0].Rows[0]["LENH_DIEU_DONG_VE_VIEC"] != DBNull.Value) str_xml.Append("<commandMoveOfWork>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["LENH_DIEU_DONG_VE_VIEC"].ToString())) + "</commandMoveOfWork>");
+                if (baoCao || ds.Tables[0].Rows[0]["SO_HOP_DONG_VAN_CHUYEN"] != DBNull.Value) str_xml.Append("<shipContractNumber>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["SO_HOP_DONG_VAN_CHUYEN"].ToString())) + "</shipContractNumber>");
+                if (baoCao || ds.Tables[0].Rows[0]["LENH_DIEU_DONG_CUA"] != DBNull.Value) str_xml.Append("<commandMoveOfOther>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["LENH_DIEU_DONG_CUA"].ToString())) + "</commandMoveOfOther>");
                 // Dates here use DateTime.MinValue as the seed; an unparsable value produces an
                 // empty element.
                 if (baoCao || ds.Tables[0].Rows[0]["NGAY_XUAT_KHO"] != DBNull.Value)
                 {
                     DateTime result = DateTime.MinValue;
-                    if (DateTime.TryParse(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_XUAT_KHO"]), out result))
+                    if (DateTime.TryParse(Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_XUAT_KHO"]), out result))
                     {
                         str_xml.Append("<storedExportDate>" + result.ToString("yyyy'/'MM'/'dd") + "</storedExportDate>");
                     }
@@ -609,7 +609,7 @@ namespace HoaDonBangKeToXML_V2
                 if (baoCao || ds.Tables[0].Rows[0]["NGAY_NHAP_KHO"] != DBNull.Value)
                 {
                     DateTime result = DateTime.MinValue;
-                    if (DateTime.TryParse(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_NHAP_KHO"]), out result))
+                    if (DateTime.TryParse(Common.CheckNullString(ds.Tables[0].Rows[0]["NGAY_NHAP_KHO"]), out result))
                     {
                         str_xml.Append("<storedImportDate>" + result.ToString("yyyy'/'MM'/'dd") + "</storedImportDate>");
                     }
@@ -621,7 +621,7 @@ namespace HoaDonBangKeToXML_V2
                 if (baoCao || ds.Tables[0].Rows[0]["LENH_DIEU_DONG_NGAY"] != DBNull.Value)
                 {
                     DateTime result = DateTime.MinValue;
-                    if (DateTime.TryParse(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["LENH_DIEU_DONG_NGAY"]), out result))
+                    if (DateTime.TryParse(Common.CheckNullString(ds.Tables[0].Rows[0]["LENH_DIEU_DONG_NGAY"]), out result))
                     {
                         str_xml.Append("<commandMoveDate>" + result.ToString("yyyy'/'MM'/'dd") + "</commandMoveDate>");
                     }
@@ -648,73 +648,73 @@ namespace HoaDonBangKeToXML_V2
                 foreach (DataRow dr_lh in ds_hang.Tables[0].Rows)
                 {
                     str_xml.Append("<inv:item>");
-                    str_xml.Append("<inv:lineNumber>" + Common.Common.CheckNullString(dr_lh["STT"]) + "</inv:lineNumber>");
+                    str_xml.Append("<inv:lineNumber>" + Common.CheckNullString(dr_lh["STT"]) + "</inv:lineNumber>");
                     if (!String.IsNullOrEmpty(dr_lh["MA_HANG"].ToString()))
                     {
-                        str_xml.Append("<inv:itemCode>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(dr_lh["MA_HANG"])) + "</inv:itemCode>");
+                        str_xml.Append("<inv:itemCode>" + Common.ConvertXMLData(Common.CheckNullString(dr_lh["MA_HANG"])) + "</inv:itemCode>");
                     }
                     else
                     {
                         str_xml.Append("<inv:itemCode />");
                     }
-                    str_xml.Append("<inv:itemName>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(dr_lh["TEN_HANG"])) + "</inv:itemName>");
-                    str_xml.Append("<inv:unitCode>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(dr_lh["MA_DVT"])) + "</inv:unitCode>");
-                    string v_unit_name = Common.Common.CheckNullString(dr_lh["TEN_DVT"]);
-                    string v_unit_name2 = Common.Common.CheckNullString(dr_lh["TEN_DVT2"]);
+                    str_xml.Append("<inv:itemName>" + Common.ConvertXMLData(Common.CheckNullString(dr_lh["TEN_HANG"])) + "</inv:itemName>");
+                    str_xml.Append("<inv:unitCode>" + Common.ConvertXMLData(Common.CheckNullString(dr_lh["MA_DVT"])) + "</inv:unitCode>");
+                    string v_unit_name = Common.CheckNullString(dr_lh["TEN_DVT"]);
+                    string v_unit_name2 = Common.CheckNullString(dr_lh["TEN_DVT2"]);
                     // The line's own unit name takes precedence; the unit-table name is used only
                     // when it is empty.
                     if (v_unit_name.Equals(string.Empty)) v_unit_name = v_unit_name2;
-                    str_xml.Append("<inv:unitName>" + Common.Common.ConvertXMLData(v_unit_name) + "</inv:unitName>");
+                    str_xml.Append("<inv:unitName>" + Common.ConvertXMLData(v_unit_name) + "</inv:unitName>");
                     if (!(dr_lh["SO_LUONG"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:quantity>" + Common.Common.CheckNullString(dr_lh["SO_LUONG"]) + "</inv:quantity>");
+                        str_xml.Append("<inv:quantity>" + Common.CheckNullString(dr_lh["SO_LUONG"]) + "</inv:quantity>");
                     }
                     // quantityIn is written only for templates starting with 03. Substring(0, 2)
                     // throws on a MAU_SO shorter than two characters.
                     if (MAU_SO.Substring(0, 2) == "03")
                     {
-                        str_xml.Append("<inv:quantityIn>" + Common.Common.CheckNullString(dr_lh["SO_LUONG_NHAP"]) + "</inv:quantityIn>");
+                        str_xml.Append("<inv:quantityIn>" + Common.CheckNullString(dr_lh["SO_LUONG_NHAP"]) + "</inv:quantityIn>");
                     }
                     if (!(dr_lh["DON_GIA"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:unitPrice>" + Common.Common.CheckNullString(dr_lh["DON_GIA"]) + "</inv:unitPrice>");
+                        str_xml.Append("<inv:unitPrice>" + Common.CheckNullString(dr_lh["DON_GIA"]) + "</inv:unitPrice>");
                     }
                     if (!(dr_lh["THANH_TIEN"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:itemTotalAmountWithoutVat>" + Common.Common.CheckNullString(dr_lh["THANH_TIEN"]) + "</inv:itemTotalAmountWithoutVat>");
+                        str_xml.Append("<inv:itemTotalAmountWithoutVat>" + Common.CheckNullString(dr_lh["THANH_TIEN"]) + "</inv:itemTotalAmountWithoutVat>");
                     }
 
                     if (!(dr_lh["DON_GIA_NT"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:unitPriceFrn>" + Common.Common.CheckNullString(dr_lh["DON_GIA_NT"]) + "</inv:unitPriceFrn>");
+                        str_xml.Append("<inv:unitPriceFrn>" + Common.CheckNullString(dr_lh["DON_GIA_NT"]) + "</inv:unitPriceFrn>");
                     }
 
                     if (!(dr_lh["THANH_TIEN_NT"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:itemTotalAmountWithoutVatFrn>" + Common.Common.CheckNullString(dr_lh["THANH_TIEN_NT"]) + "</inv:itemTotalAmountWithoutVatFrn>");
+                        str_xml.Append("<inv:itemTotalAmountWithoutVatFrn>" + Common.CheckNullString(dr_lh["THANH_TIEN_NT"]) + "</inv:itemTotalAmountWithoutVatFrn>");
                     }
 
                     if (!(dr_lh["VAT_TIEN_NT"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:VatAmountFrn>" + Common.Common.CheckNullString(dr_lh["VAT_TIEN_NT"]) + "</inv:VatAmountFrn>");
+                        str_xml.Append("<inv:VatAmountFrn>" + Common.CheckNullString(dr_lh["VAT_TIEN_NT"]) + "</inv:VatAmountFrn>");
                     }
 
                     if (!(dr_lh["THANH_TIEN_SAU_THUE_NT"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:ItemTotalAmountWithVatFrn>" + Common.Common.CheckNullString(dr_lh["THANH_TIEN_SAU_THUE_NT"]) + "</inv:ItemTotalAmountWithVatFrn>");
+                        str_xml.Append("<inv:ItemTotalAmountWithVatFrn>" + Common.CheckNullString(dr_lh["THANH_TIEN_SAU_THUE_NT"]) + "</inv:ItemTotalAmountWithVatFrn>");
                     }
 
                     if (!(dr_lh["THANH_TIEN_SAU_THUE"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:ItemTotalAmountWithVat>" + Common.Common.CheckNullString(dr_lh["THANH_TIEN_SAU_THUE"]) + "</inv:ItemTotalAmountWithVat>");
+                        str_xml.Append("<inv:ItemTotalAmountWithVat>" + Common.CheckNullString(dr_lh["THANH_TIEN_SAU_THUE"]) + "</inv:ItemTotalAmountWithVat>");
                     }
 
                     if (!(dr_lh["VAT"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:vatPercentage>" + Common.Common.CheckNullDecimal(dr_lh["VAT"]).ToString() + "</inv:vatPercentage>");
+                        str_xml.Append("<inv:vatPercentage>" + Common.CheckNullDecimal(dr_lh["VAT"]).ToString() + "</inv:vatPercentage>");
                         // The VAT value is truncated to an int for flag matching, so a fractional
                         // rate such as 5.5 is compared as 5.
-                        int v_Vat = Common.Common.CheckNullInt(dr_lh["VAT"]);
+                        int v_Vat = Common.CheckNullInt(dr_lh["VAT"]);
                         if (v_Vat == -2) v_isthuesuatKKP = true;
                         if (v_Vat == -1) v_isthuesuat10p = true;
                         if (v_Vat == 0) v_isthuesuat8p = true;
@@ -724,9 +724,9 @@ namespace HoaDonBangKeToXML_V2
                     // isIncreaseItem appears only for adjustment status 5, where it is taken from
                     // IS_DIEU_CHINH, or status 9, where it is always false. Other statuses omit
                     // it.
-                    if (Common.Common.CheckNullInt(ds.Tables[0].Rows[0]["TRANG_THAI_DIEU_CHINH"]) == 5)
+                    if (Common.CheckNullInt(ds.Tables[0].Rows[0]["TRANG_THAI_DIEU_CHINH"]) == 5)
                     {
-                        if (Common.Common.CheckNullInt(dr_lh["IS_DIEU_CHINH"]) == 1)
+                        if (Common.CheckNullInt(dr_lh["IS_DIEU_CHINH"]) == 1)
                         {
                             str_xml.Append("<inv:isIncreaseItem>true</inv:isIncreaseItem>");
                         }
@@ -735,21 +735,21 @@ namespace HoaDonBangKeToXML_V2
                             str_xml.Append("<inv:isIncreaseItem>false</inv:isIncreaseItem>");
                         }
                     }
-                    else if (Common.Common.CheckNullInt(ds.Tables[0].Rows[0]["TRANG_THAI_DIEU_CHINH"]) == 9)
+                    else if (Common.CheckNullInt(ds.Tables[0].Rows[0]["TRANG_THAI_DIEU_CHINH"]) == 9)
                     {
                         str_xml.Append("<inv:isIncreaseItem>false</inv:isIncreaseItem>");
                     }
 
-                    str_xml.Append("<inv:vatAmount>" + Common.Common.CheckNullString(dr_lh["VAT_TIEN"]) + "</inv:vatAmount>");
+                    str_xml.Append("<inv:vatAmount>" + Common.CheckNullString(dr_lh["VAT_TIEN"]) + "</inv:vatAmount>");
 
                     if (!(dr_lh["CHIET_KHAU_PHAN_TRAM"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:CHIET_KHAU_PHAN_TRAM>" + Common.Common.CheckNullString(dr_lh["CHIET_KHAU_PHAN_TRAM"]) + "</inv:CHIET_KHAU_PHAN_TRAM>");
+                        str_xml.Append("<inv:CHIET_KHAU_PHAN_TRAM>" + Common.CheckNullString(dr_lh["CHIET_KHAU_PHAN_TRAM"]) + "</inv:CHIET_KHAU_PHAN_TRAM>");
                     }
 
                     if (!(dr_lh["CHIET_KHAU_TIEN"] == DBNull.Value))
                     {
-                        str_xml.Append("<inv:CHIET_KHAU_TIEN>" + Common.Common.CheckNullString(dr_lh["CHIET_KHAU_TIEN"]) + "</inv:CHIET_KHAU_TIEN>");
+                        str_xml.Append("<inv:CHIET_KHAU_TIEN>" + Common.CheckNullString(dr_lh["CHIET_KHAU_TIEN"]) + "</inv:CHIET_KHAU_TIEN>");
                     }
 
                     // THANH_TIEN_SAU_CK is optional in DHOADON_HANG, so the column is checked
@@ -758,7 +758,7 @@ namespace HoaDonBangKeToXML_V2
                     {
                         if (!(dr_lh["THANH_TIEN_SAU_CK"] == DBNull.Value))
                         {
-                            str_xml.Append("<inv:ItemTotalAmountWithDiscount>" + Common.Common.CheckNullString(dr_lh["THANH_TIEN_SAU_CK"]) + "</inv:ItemTotalAmountWithDiscount>");
+                            str_xml.Append("<inv:ItemTotalAmountWithDiscount>" + Common.CheckNullString(dr_lh["THANH_TIEN_SAU_CK"]) + "</inv:ItemTotalAmountWithDiscount>");
                         }
                     }
 
@@ -804,16 +804,16 @@ namespace HoaDonBangKeToXML_V2
                 string doc_chi_tiet_thue = CreateXMLChiTietThue(ds, v_isthuesuatKKP, v_isthuesuat10p, v_isthuesuat8p, v_isthuesuat5p, v_isthuesuat0p);
                 str_xml.AppendLine(doc_chi_tiet_thue);
 
-                var v_tong_tien_thue = Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_THUE"]);
-                var v_tong_vat_nt = Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_VAT_NT"]);
+                var v_tong_tien_thue = Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_THUE"]);
+                var v_tong_vat_nt = Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_VAT_NT"]);
 
                 // Totals are written as absolute values with en-US "G" formatting. The sign of
                 // adjustment invoices is expressed only through the is*Pos flags below, so a total
                 // of -150000 is written as 150000.
                 str_xml.Append("<inv:totalVATAmount>" + Math.Abs(v_tong_tien_thue).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:totalVATAmount>");
                 str_xml.Append("<inv:totalVATAmountFrn>" + Math.Abs(v_tong_vat_nt).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:totalVATAmountFrn>");
-                str_xml.Append("<inv:totalAmountWithVAT>" + Math.Abs(Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_THANH_TOAN"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:totalAmountWithVAT>");
-                str_xml.Append("<inv:totalAmountWithVATFrn>" + Math.Abs(Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_THANH_TOAN_NT"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:totalAmountWithVATFrn>");
+                str_xml.Append("<inv:totalAmountWithVAT>" + Math.Abs(Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_THANH_TOAN"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:totalAmountWithVAT>");
+                str_xml.Append("<inv:totalAmountWithVATFrn>" + Math.Abs(Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_THANH_TOAN_NT"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:totalAmountWithVATFrn>");
 
                 if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["TONG_THANH_TOAN_BANG_CHU"].ToString()))
                 {
@@ -832,8 +832,8 @@ namespace HoaDonBangKeToXML_V2
                     str_xml.Append("<inv:totalAmountWithVATInWordsFrn />");
                 }
 
-                str_xml.Append("<inv:CHIET_KHAU>" + Math.Abs(Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["CHIET_KHAU"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:CHIET_KHAU>");
-                str_xml.Append("<inv:discountAmount>" + Math.Abs(Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:discountAmount>");
+                str_xml.Append("<inv:CHIET_KHAU>" + Math.Abs(Common.CheckNullNumber(ds.Tables[0].Rows[0]["CHIET_KHAU"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:CHIET_KHAU>");
+                str_xml.Append("<inv:discountAmount>" + Math.Abs(Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:discountAmount>");
 
                 // Existence of TONG_CHIET_KHAU_HANG is checked on the line table but the value is
                 // read from the invoice row. If the line table has the column and the invoice row
@@ -842,12 +842,12 @@ namespace HoaDonBangKeToXML_V2
                 {
                     if (!String.IsNullOrEmpty(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU_HANG"].ToString()))
                     {
-                        str_xml.Append("<inv:ToltalGoodDiscountAmount>" + Math.Abs(Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU_HANG"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:ToltalGoodDiscountAmount>");
+                        str_xml.Append("<inv:ToltalGoodDiscountAmount>" + Math.Abs(Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU_HANG"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:ToltalGoodDiscountAmount>");
                     }
                 }
 
                 // A zero discount counts as not positive and writes false.
-                if (Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU"]) > 0)
+                if (Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU"]) > 0)
                 {
                     str_xml.Append("<inv:isDiscountAmtPos>true</inv:isDiscountAmtPos>");
                 }
@@ -855,8 +855,8 @@ namespace HoaDonBangKeToXML_V2
                 {
                     str_xml.Append("<inv:isDiscountAmtPos>false</inv:isDiscountAmtPos>");
                 }
-                str_xml.Append("<inv:discountAmountFrn>" + Math.Abs(Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU_NT"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:discountAmountFrn>");
-                if (Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU_NT"]) > 0)
+                str_xml.Append("<inv:discountAmountFrn>" + Math.Abs(Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU_NT"])).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:discountAmountFrn>");
+                if (Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU_NT"]) > 0)
                 {
                     str_xml.Append("<inv:isDiscountAmtPosFrn>true</inv:isDiscountAmtPosFrn>");
                 }
@@ -866,61 +866,61 @@ namespace HoaDonBangKeToXML_V2
                 }
                 // The sign flags are written only for status 5. A total of exactly zero writes no
                 // flag at all.
-                if (Common.Common.CheckNullInt(ds.Tables[0].Rows[0]["TRANG_THAI_DIEU_CHINH"]) == 5)
+                if (Common.CheckNullInt(ds.Tables[0].Rows[0]["TRANG_THAI_DIEU_CHINH"]) == 5)
                 {
-                    if (Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_THANH_TOAN"]) > 0)
+                    if (Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_THANH_TOAN"]) > 0)
                     {
                         str_xml.Append("<inv:isTotalAmountPos>true</inv:isTotalAmountPos>");
                     }
 
-                    if (Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_THANH_TOAN"]) < 0)
+                    if (Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_THANH_TOAN"]) < 0)
                     {
                         str_xml.Append("<inv:isTotalAmountPos>false</inv:isTotalAmountPos>");
                     }
 
-                    if ((Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_VAT"]) + Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_VAT5"])) > 0)
+                    if ((Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_VAT"]) + Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_VAT5"])) > 0)
                     {
                         str_xml.Append("<inv:isTotalVATAmountPos>true</inv:isTotalVATAmountPos>");
                     }
 
-                    if ((Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_VAT"]) + Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_VAT5"])) < 0)
+                    if ((Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_VAT"]) + Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_VAT5"])) < 0)
                     {
                         str_xml.Append("<inv:isTotalVATAmountPos>false</inv:isTotalVATAmountPos>");
                     }
 
-                    if (Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_HANG"]) > 0)
+                    if (Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_HANG"]) > 0)
                     {
                         str_xml.Append("<inv:isTotalAmtWithoutVatPos>true</inv:isTotalAmtWithoutVatPos>");
                     }
 
-                    if (Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_HANG"]) < 0)
+                    if (Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_HANG"]) < 0)
                     {
                         str_xml.Append("<inv:isTotalAmtWithoutVatPos>false</inv:isTotalAmtWithoutVatPos>");
                     }
                 }
 
-                var v_tong_tien_hang = Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_HANG"]);
+                var v_tong_tien_hang = Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_HANG"]);
                 str_xml.Append("<inv:totalAmountWithoutVATNoneDiscount>" + Math.Abs(v_tong_tien_hang).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:totalAmountWithoutVATNoneDiscount>");
 
                 // Example: TONG_TIEN_HANG 1000 and TONG_CHIET_KHAU 100 give totalAmountWithoutVAT
                 // 900. totalAmountWithoutVATNoneDiscount keeps 1000.
-                var v_tong_tien_hang_sau_ck = Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_HANG"]) - Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU"]);
+                var v_tong_tien_hang_sau_ck = Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_HANG"]) - Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU"]);
                 str_xml.Append("<inv:totalAmountWithoutVAT>" + Math.Abs(v_tong_tien_hang_sau_ck).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:totalAmountWithoutVAT>");
 
-                var v_tong_tien_hang_sau_ck_nt = Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_HANG_NT"]) - Common.Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU_NT"]);
+                var v_tong_tien_hang_sau_ck_nt = Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_TIEN_HANG_NT"]) - Common.CheckNullNumber(ds.Tables[0].Rows[0]["TONG_CHIET_KHAU_NT"]);
                 str_xml.Append("<inv:totalAmountWithoutVATFrn>" + Math.Abs(v_tong_tien_hang_sau_ck_nt).ToString("G", new System.Globalization.CultureInfo("en-US")) + "</inv:totalAmountWithoutVATFrn>");
                 // The branch lookup uses ISNULL, so an invoice with no MA_CN matches a branch row
                 // whose code is null or empty.
-                strSQL = String.Format(@"SELECT * FROM SCHI_NHANH WHERE MA_DV = '{0}' AND ISNULL(MA_CN, '') = '{1}'", ds.Tables[0].Rows[0]["BEN_BAN_MA_DV"].ToString().Replace("'", "''"), Common.Common.CheckNullString(ds.Tables[0].Rows[0]["MA_CN"]).Replace("'", "''"));
+                strSQL = String.Format(@"SELECT * FROM SCHI_NHANH WHERE MA_DV = '{0}' AND ISNULL(MA_CN, '') = '{1}'", ds.Tables[0].Rows[0]["BEN_BAN_MA_DV"].ToString().Replace("'", "''"), Common.CheckNullString(ds.Tables[0].Rows[0]["MA_CN"]).Replace("'", "''"));
                 DataSet ds_chi_nhanh = SqlHelper.ExecuteDataset(connection, CommandType.Text, strSQL);
                 String strChiNhanh = "";
                 if (ds_chi_nhanh.Tables[0].Rows.Count > 0)
                 {
-                    strChiNhanh += string.Format("<inv:MA_CN>{0}</inv:MA_CN>", Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["MA_CN"])));
-                    strChiNhanh += string.Format("<inv:TEN_CN>{0}</inv:TEN_CN>", Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["TEN_CN"])));
-                    strChiNhanh += string.Format("<inv:DIA_CHI_CN>{0}</inv:DIA_CHI_CN>", Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["DIA_CHI"])));
-                    strChiNhanh += string.Format("<inv:DIEN_THOAI_CN>{0}</inv:DIEN_THOAI_CN>", Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["DIEN_THOAI"])));
-                    strChiNhanh += string.Format("<inv:fromWarehouseName_TEN_CN>{0}</inv:fromWarehouseName_TEN_CN>", Common.Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["TEN_CN"]));
+                    strChiNhanh += string.Format("<inv:MA_CN>{0}</inv:MA_CN>", Common.ConvertXMLData(Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["MA_CN"])));
+                    strChiNhanh += string.Format("<inv:TEN_CN>{0}</inv:TEN_CN>", Common.ConvertXMLData(Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["TEN_CN"])));
+                    strChiNhanh += string.Format("<inv:DIA_CHI_CN>{0}</inv:DIA_CHI_CN>", Common.ConvertXMLData(Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["DIA_CHI"])));
+                    strChiNhanh += string.Format("<inv:DIEN_THOAI_CN>{0}</inv:DIEN_THOAI_CN>", Common.ConvertXMLData(Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["DIEN_THOAI"])));
+                    strChiNhanh += string.Format("<inv:fromWarehouseName_TEN_CN>{0}</inv:fromWarehouseName_TEN_CN>", Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["TEN_CN"]));
 
                 }
                 else
@@ -941,8 +941,8 @@ namespace HoaDonBangKeToXML_V2
                 // and appends the TNCN XML. That call may set error on its own.
                 if (v_ma_loai_hoa_don == "07")
                 {
-                    if (ds.Tables[0].Rows[0]["BIEN_SO_XE"] != DBNull.Value) str_xml.Append("<driverPlateNumber>" + Common.Common.ConvertXMLData(Common.Common.CheckNullString(ds.Tables[0].Rows[0]["BIEN_SO_XE"].ToString())) + "</driverPlateNumber>");
-                    var v_doc_xml_tn_cn = Common.Common.CreateTNCNXML(Common.Common.CheckNullDecimal(dHoadonId), ref error, connection);
+                    if (ds.Tables[0].Rows[0]["BIEN_SO_XE"] != DBNull.Value) str_xml.Append("<driverPlateNumber>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["BIEN_SO_XE"].ToString())) + "</driverPlateNumber>");
+                    var v_doc_xml_tn_cn = Common.CreateTNCNXML(Common.CheckNullDecimal(dHoadonId), ref error, connection);
                     str_xml.AppendLine(v_doc_xml_tn_cn);
                 }
 

@@ -5,7 +5,7 @@ using System.Text;
 
 namespace HoaDonBangKeToXML_V2
 {
-    public static class HoadonExtensionBusiness
+    public static partial class HoadonExtensionBusiness
     {
         /// <summary>
         /// Ghi đè lại business can thiệp từ bên ngoài

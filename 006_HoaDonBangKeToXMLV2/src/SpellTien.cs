@@ -50,8 +50,8 @@ namespace HoaDonBangKeToXML_V2 {
                     isDocSoKhong = false;
                 }
             }
-            // The top group also uses "nghìn", standing for thousands of billions.
-            string text3 = this.SubSpellVN(arg, "nghìn ", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
+            // The top group is thousands of billions: "nghìn" before the billions group, "nghìn tỷ" when that group is empty.
+            string text3 = this.SubSpellVN(arg, text2.Substring(4, 3) == "000" ? "nghìn tỷ " : "nghìn ", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
             text2 = text2.Substring(4);
             arg = text2.Substring(0, 3);
             isDocSoKhong = true;

@@ -67,11 +67,11 @@ namespace TruyenNhanTVAN
                     // SelectSingleNode returns null when an element is missing, so InnerText then
                     // throws. All six paths are required on every node.
                     phanHoiThongDiepEntity.MCCQT = Common.CheckNullString(node.SelectSingleNode("MCCQT").InnerText);
-                    phanHoiThongDiepEntity.THDon = Common.CheckNullString(node.SelectSingleNode("DLHHDon/TTChung/THDon").InnerText);
-                    phanHoiThongDiepEntity.KHMSHDon = Common.CheckNullString(node.SelectSingleNode("DLHHDon/TTChung/KHMSHDon").InnerText);
-                    phanHoiThongDiepEntity.KHHDon = Common.CheckNullString(node.SelectSingleNode("DLHHDon/TTChung/KHHDon").InnerText);
-                    phanHoiThongDiepEntity.SHDon = Common.CheckNullString(node.SelectSingleNode("DLHHDon/TTChung/SHDon").InnerText);
-                    phanHoiThongDiepEntity.NLap = Common.CheckNullString(node.SelectSingleNode("DLHHDon/TTChung/NLap").InnerText);
+                    phanHoiThongDiepEntity.THDon = Common.CheckNullString(node.SelectSingleNode("DLHDon/TTChung/THDon").InnerText);
+                    phanHoiThongDiepEntity.KHMSHDon = Common.CheckNullString(node.SelectSingleNode("DLHDon/TTChung/KHMSHDon").InnerText);
+                    phanHoiThongDiepEntity.KHHDon = Common.CheckNullString(node.SelectSingleNode("DLHDon/TTChung/KHHDon").InnerText);
+                    phanHoiThongDiepEntity.SHDon = Common.CheckNullString(node.SelectSingleNode("DLHDon/TTChung/SHDon").InnerText);
+                    phanHoiThongDiepEntity.NLap = Common.CheckNullString(node.SelectSingleNode("DLHDon/TTChung/NLap").InnerText);
 
                     result = result + "=== Mã cơ quan thuế cấp: " + phanHoiThongDiepEntity.MCCQT + " ===" + Environment.NewLine;
                     result = result + "Thông tin hóa đơn " + phanHoiThongDiepEntity.THDon + Environment.NewLine;

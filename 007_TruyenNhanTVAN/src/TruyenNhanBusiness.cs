@@ -914,8 +914,8 @@ namespace TruyenNhanTVAN
                             drSai = dtTH.Select("GIAI_TRINH=1");
                             if (drSai.Length > 0)
                             {
-                                var soThongBao = from x in drSai.AsEnumerable()
-                                                 select x.Field<string>("SO_THONG_BAO").Distinct();
+                                var soThongBao = (from x in drSai.AsEnumerable()
+                                                  select x.Field<string>("SO_THONG_BAO")).Distinct();
                                 foreach (var so in soThongBao)
                                 {
                                     DataRow[] drSaiGiaiTrinh = dtTH.Select("GIAI_TRINH=1 and SO_THONG_BAO='" + so + "'");
@@ -1738,6 +1738,7 @@ namespace TruyenNhanTVAN
                                         objLoi.Chitiet.Add(objCTLoi);
                                         sThongBao += objCTLoi.MoTa + "-";
                                     }
+                                    TDNhanOut.DanhSachLoi.Add(objLoi);
                                     dsHoaDon.Tables[0].Rows[0]["THONG_BAO_TRUYEN_NHAN"] = sThongBao;
                                 }
                                 SqlHelper.UpdateDataSet(sUpdate, "DDKSD_VOI_CQTHUE", dsHoaDon, tran);
@@ -1772,6 +1773,7 @@ namespace TruyenNhanTVAN
                                             objLoi.Chitiet.Add(objCTLoi);
                                             sThongBao += objCTLoi.MoTa + "-" + objCTLoi.HDXLy;
                                         }
+                                        TDNhanOut.DanhSachLoi.Add(objLoi);
                                         sLenhSql = string.Format(" insert into DHOADON_CAPMA_LOI(DHOADONID,MAU_SO,KY_HIEU,BEN_BAN_MA_DV,SO_HOA_DON, NGAY_HOA_DON,NGAY_LOI,TRANG_THAI_TRUYEN_NHAN)\r\n                                             select DHOADONID,MAU_SO,KY_HIEU,BEN_BAN_MA_DV,SO_HOA_DON, NGAY_HOA_DON, getdate(),-7 from DHOADON where  DHOADONID in ({2}); UPDATE DHOADON set TRANG_THAI_TRUYEN_NHAN =-7,THONG_BAO_TRUYEN_NHAN=N'{0}',THOI_GIAN_TRUYEN_NHAN ='{1}' where DHOADONID in ({2}) ", ChuanHoaSql(sThongBao), dtTB.ToString("yyyy-MM-dd HH:mm:ss"), IDPhanHoi);
                                         SqlHelper.ExecuteNonQuery(tran, CommandType.Text, sLenhSql);
                                     }
@@ -1928,6 +1930,7 @@ namespace TruyenNhanTVAN
                                         objLoi.Chitiet.Add(objCTLoi);
                                         sThongBao += objCTLoi.MoTa + "-";
                                     }
+                                    TDNhanOut.DanhSachLoi.Add(objLoi);
                                     dsHoaDon.Tables[0].Rows[0]["TRANG_THAI_TRUYEN_NHAN"] = TrangThaiLoi;
                                     dsHoaDon.Tables[0].Rows[0]["THONG_BAO_TRUYEN_NHAN"] = sThongBao;
                                 }

@@ -551,10 +551,11 @@ namespace TruyenNhanTVAN
                 // Với cấp mã thì tách nó ra để xử lý
                 string sSql = string.Format("SELECT * FROM TRUYEN_NHAN_THONG_BAO_GUI where MA_DV='{0}' and MA_THONG_DIEP='{1}'", ChuanHoaChuoiSql(MaSoThue), ChuanHoaChuoiSql(sMaThongDiep));
                 DataSet _dataset = SqlHelper.ExecuteDataset(connection, sSql, "TRUYEN_NHAN_THONG_BAO_GUI");
-                if (_dataset.Tables.Count == 0)
+                if (_dataset.Tables[0].Rows.Count == 0)
                 {
                     sError = "Không có mã thông điệp: " + sMaThongDiep + " của MST: " + MaSoThue;
                     iKetQua = -1;
+                    return iKetQua;
                 }
                 int iTrangThaiPhanHoi = Common.CheckNullInt(_dataset.Tables[0].Rows[0]["TRANG_THAI_PHAN_HOI"]);
                 // A status of 9 or more marks the batch as fully answered, so the intermediary is
@@ -786,6 +787,7 @@ namespace TruyenNhanTVAN
                                         objThongTinLoi.Chitiet.Add(rs);
                                         sThongDiepPhanHoi = sThongDiepPhanHoi + rs.MoTa + "-" + rs.HDXLy;
                                     }
+                                    TDNhanOut.DanhSachLoi.Add(objThongTinLoi);
                                     sSqlCapNhat = string.Format(" insert into DHOADON_CAPMA_LOI(DHOADONID,MAU_SO,KY_HIEU,BEN_BAN_MA_DV,SO_HOA_DON, NGAY_HOA_DON,NGAY_LOI,TRANG_THAI_TRUYEN_NHAN)\r\n                                 select DHOADONID,MAU_SO,KY_HIEU,BEN_BAN_MA_DV,SO_HOA_DON, NGAY_HOA_DON, getdate(),-7 from DHOADON where  DHOADONID in ({2}); UPDATE DHOADON set TRANG_THAI_TRUYEN_NHAN =-7,THONG_BAO_TRUYEN_NHAN=N'{0}',THOI_GIAN_TRUYEN_NHAN ='{1}' where DHOADONID in ({2}) ", ChuanHoaChuoiSql(sThongDiepPhanHoi), dNgayNhan.ToString("yyyy-MM-dd HH:mm:ss"), sIDList);
                                     SqlHelper.ExecuteNonQuery(tran, CommandType.Text, sSqlCapNhat);
                                     iKetQua = -7;

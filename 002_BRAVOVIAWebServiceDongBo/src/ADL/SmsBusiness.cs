@@ -61,6 +61,7 @@ namespace BRAVOVIA.WebServiceDongBo.ADL
                     // WebException is caught below.
                     Code = int.Parse(resultResponse.Headers["Code"].ToString());
                     Des = resultResponse.Headers["Desc"].ToString();
+                    resultResponse.Close();
                     return Code == 0 ? true : false;
                 }
             }

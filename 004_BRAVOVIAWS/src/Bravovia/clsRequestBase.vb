@@ -654,4 +654,16 @@ Namespace BRAVOVIA
             End Set
         End Property
     End Class
+
+    ''' <summary>
+    ''' Shift-closing request of ChotCa. It carries only the identity fields of clsRequestBase.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.7.3062.0"), _
+     System.SerializableAttribute(), _
+     System.Diagnostics.DebuggerStepThroughAttribute(), _
+     System.ComponentModel.DesignerCategoryAttribute("code"), _
+     Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")> _
+    Public Class ChotCaRequest
+        Inherits clsRequestBase
+    End Class
 End Namespace

@@ -53,6 +53,12 @@ Namespace DONG_BO_WEBSITE
         
         Private DongBoThanhToanOperationCompleted As System.Threading.SendOrPostCallback
         
+        Private DongBoBienBanOperationCompleted As System.Threading.SendOrPostCallback
+        
+        Private DongBoBienBanTemplateOperationCompleted As System.Threading.SendOrPostCallback
+        
+        Private DongBoThongTinFileDinhKemOperationCompleted As System.Threading.SendOrPostCallback
+        
         ''' <summary>
         ''' This flag is True once UseDefaultCredentials has been chosen outside the constructor's
         ''' local-endpoint case. The Url setter reads it.
@@ -141,6 +147,12 @@ Namespace DONG_BO_WEBSITE
         Public Event DongBoTemplateXSLTCompleted As DongBoTemplateXSLTCompletedEventHandler
         
         Public Event DongBoThanhToanCompleted As DongBoThanhToanCompletedEventHandler
+        
+        Public Event DongBoBienBanCompleted As DongBoBienBanCompletedEventHandler
+        
+        Public Event DongBoBienBanTemplateCompleted As DongBoBienBanTemplateCompletedEventHandler
+        
+        Public Event DongBoThongTinFileDinhKemCompleted As DongBoThongTinFileDinhKemCompletedEventHandler
         
         <System.Web.Services.Protocols.SoapHeaderAttribute("AuthenticationValue"),  _
          System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://vendor.example/inv/DongBoBill", RequestNamespace:="http://vendor.example/inv/", ResponseNamespace:="http://vendor.example/inv/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
@@ -453,6 +465,81 @@ Namespace DONG_BO_WEBSITE
             If (Not (Me.DongBoThanhToanCompletedEvent) Is Nothing) Then
                 Dim invokeArgs As System.Web.Services.Protocols.InvokeCompletedEventArgs = CType(arg,System.Web.Services.Protocols.InvokeCompletedEventArgs)
                 RaiseEvent DongBoThanhToanCompleted(Me, New DongBoThanhToanCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
+            End If
+        End Sub
+        
+        <System.Web.Services.Protocols.SoapHeaderAttribute("AuthenticationValue"),  _
+         System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://vendor.example/inv/DongBoBienBan", RequestNamespace:="http://vendor.example/inv/", ResponseNamespace:="http://vendor.example/inv/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        Public Function DongBoBienBan(ByVal dongBo As DongBoBienBanRequest) As DongBoHoaDonResponse
+            Dim results() As Object = Me.Invoke("DongBoBienBan", New Object() {dongBo})
+            Return CType(results(0),DongBoHoaDonResponse)
+        End Function
+        
+        Public Overloads Sub DongBoBienBanAsync(ByVal dongBo As DongBoBienBanRequest)
+            Me.DongBoBienBanAsync(dongBo, Nothing)
+        End Sub
+        
+        Public Overloads Sub DongBoBienBanAsync(ByVal dongBo As DongBoBienBanRequest, ByVal userState As Object)
+            If (Me.DongBoBienBanOperationCompleted Is Nothing) Then
+                Me.DongBoBienBanOperationCompleted = AddressOf Me.OnDongBoBienBanOperationCompleted
+            End If
+            Me.InvokeAsync("DongBoBienBan", New Object() {dongBo}, Me.DongBoBienBanOperationCompleted, userState)
+        End Sub
+        
+        Private Sub OnDongBoBienBanOperationCompleted(ByVal arg As Object)
+            If (Not (Me.DongBoBienBanCompletedEvent) Is Nothing) Then
+                Dim invokeArgs As System.Web.Services.Protocols.InvokeCompletedEventArgs = CType(arg,System.Web.Services.Protocols.InvokeCompletedEventArgs)
+                RaiseEvent DongBoBienBanCompleted(Me, New DongBoBienBanCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
+            End If
+        End Sub
+        
+        <System.Web.Services.Protocols.SoapHeaderAttribute("AuthenticationValue"),  _
+         System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://vendor.example/inv/DongBoBienBanTemplate", RequestNamespace:="http://vendor.example/inv/", ResponseNamespace:="http://vendor.example/inv/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        Public Function DongBoBienBanTemplate(ByVal dongBo As DongBoBienBanRequest) As DongBoHoaDonResponse
+            Dim results() As Object = Me.Invoke("DongBoBienBanTemplate", New Object() {dongBo})
+            Return CType(results(0),DongBoHoaDonResponse)
+        End Function
+        
+        Public Overloads Sub DongBoBienBanTemplateAsync(ByVal dongBo As DongBoBienBanRequest)
+            Me.DongBoBienBanTemplateAsync(dongBo, Nothing)
+        End Sub
+        
+        Public Overloads Sub DongBoBienBanTemplateAsync(ByVal dongBo As DongBoBienBanRequest, ByVal userState As Object)
+            If (Me.DongBoBienBanTemplateOperationCompleted Is Nothing) Then
+                Me.DongBoBienBanTemplateOperationCompleted = AddressOf Me.OnDongBoBienBanTemplateOperationCompleted
+            End If
+            Me.InvokeAsync("DongBoBienBanTemplate", New Object() {dongBo}, Me.DongBoBienBanTemplateOperationCompleted, userState)
+        End Sub
+        
+        Private Sub OnDongBoBienBanTemplateOperationCompleted(ByVal arg As Object)
+            If (Not (Me.DongBoBienBanTemplateCompletedEvent) Is Nothing) Then
+                Dim invokeArgs As System.Web.Services.Protocols.InvokeCompletedEventArgs = CType(arg,System.Web.Services.Protocols.InvokeCompletedEventArgs)
+                RaiseEvent DongBoBienBanTemplateCompleted(Me, New DongBoBienBanTemplateCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
+            End If
+        End Sub
+        
+        <System.Web.Services.Protocols.SoapHeaderAttribute("AuthenticationValue"),  _
+         System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://vendor.example/inv/DongBoThongTinFileDinhKem", RequestNamespace:="http://vendor.example/inv/", ResponseNamespace:="http://vendor.example/inv/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        Public Function DongBoThongTinFileDinhKem(ByVal guid_dhoadon As String, <System.Xml.Serialization.XmlElementAttribute(DataType:="base64Binary")> ByVal filebyte() As Byte, ByVal filename As String, ByVal loai As String, ByVal duongdan As String, ByVal nguoitao As String) As Boolean
+            Dim results() As Object = Me.Invoke("DongBoThongTinFileDinhKem", New Object() {guid_dhoadon, filebyte, filename, loai, duongdan, nguoitao})
+            Return CType(results(0),Boolean)
+        End Function
+        
+        Public Overloads Sub DongBoThongTinFileDinhKemAsync(ByVal guid_dhoadon As String, ByVal filebyte() As Byte, ByVal filename As String, ByVal loai As String, ByVal duongdan As String, ByVal nguoitao As String)
+            Me.DongBoThongTinFileDinhKemAsync(guid_dhoadon, filebyte, filename, loai, duongdan, nguoitao, Nothing)
+        End Sub
+        
+        Public Overloads Sub DongBoThongTinFileDinhKemAsync(ByVal guid_dhoadon As String, ByVal filebyte() As Byte, ByVal filename As String, ByVal loai As String, ByVal duongdan As String, ByVal nguoitao As String, ByVal userState As Object)
+            If (Me.DongBoThongTinFileDinhKemOperationCompleted Is Nothing) Then
+                Me.DongBoThongTinFileDinhKemOperationCompleted = AddressOf Me.OnDongBoThongTinFileDinhKemOperationCompleted
+            End If
+            Me.InvokeAsync("DongBoThongTinFileDinhKem", New Object() {guid_dhoadon, filebyte, filename, loai, duongdan, nguoitao}, Me.DongBoThongTinFileDinhKemOperationCompleted, userState)
+        End Sub
+        
+        Private Sub OnDongBoThongTinFileDinhKemOperationCompleted(ByVal arg As Object)
+            If (Not (Me.DongBoThongTinFileDinhKemCompletedEvent) Is Nothing) Then
+                Dim invokeArgs As System.Web.Services.Protocols.InvokeCompletedEventArgs = CType(arg,System.Web.Services.Protocols.InvokeCompletedEventArgs)
+                RaiseEvent DongBoThongTinFileDinhKemCompleted(Me, New DongBoThongTinFileDinhKemCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
             End If
         End Sub
         

@@ -15,8 +15,8 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/"),  _
-     System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://invoice.example/inv/", IsNullable:=false)>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/"),  _
+     System.Xml.Serialization.XmlRootAttribute([Namespace]:="http://vendor.example/inv/", IsNullable:=false)>  _
     Partial Public Class Authentication
         Inherits System.Web.Services.Protocols.SoapHeader
         
@@ -73,7 +73,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class MsgError
         
         ''' <summary>
@@ -122,7 +122,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/"),  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/"),  _
      System.Xml.Serialization.XmlIncludeAttribute(GetType(DongBoHoaDon_KhachHangDaXemResponse)),  _
      System.Xml.Serialization.XmlIncludeAttribute(GetType(DongBoHoaDon_KhachHangKyResponse)),  _
      System.Xml.Serialization.XmlIncludeAttribute(GetType(DongBoHoaDonResponse)),  _
@@ -227,7 +227,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class DongBoHoaDon_KhachHangDaXemResponse
         Inherits clsResponseBase
         
@@ -333,7 +333,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class DongBoHoaDon_KhachHangKyResponse
         Inherits clsResponseBase
         
@@ -424,7 +424,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class DongBoHoaDonResponse
         Inherits clsResponseBase
         
@@ -462,7 +462,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class EmailResponse
         Inherits clsResponseBase
         
@@ -487,7 +487,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class SmsResponse
         Inherits clsResponseBase
         
@@ -513,7 +513,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class KhachHangResponse
         Inherits clsResponseBase
         
@@ -615,7 +615,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class DongBoChiNhanhResponse
         Inherits clsResponseBase
         
@@ -653,7 +653,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class DongBoBillResponse
         Inherits clsResponseBase
         
@@ -691,7 +691,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/"),  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/"),  _
      System.Xml.Serialization.XmlIncludeAttribute(GetType(DongBoBienBanRequest)),  _
      System.Xml.Serialization.XmlIncludeAttribute(GetType(DongBoHoaDonRequest)),  _
      System.Xml.Serialization.XmlIncludeAttribute(GetType(SendEmailRequest)),  _
@@ -759,7 +759,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class DongBoBienBanRequest
         Inherits clsRequestBase
         
@@ -786,7 +786,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class DongBoHoaDonRequest
         Inherits clsRequestBase
         
@@ -837,7 +837,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class SendEmailRequest
         Inherits clsRequestBase
         
@@ -878,7 +878,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class SmsRequest
         Inherits clsRequestBase
         
@@ -915,7 +915,7 @@ Namespace Bravovia.DongBo
      System.SerializableAttribute(),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://invoice.example/inv/")>  _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://vendor.example/inv/")>  _
     Partial Public Class DongBoBillRequest
         Inherits clsRequestBase
         
