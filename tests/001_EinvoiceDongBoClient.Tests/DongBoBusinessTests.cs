@@ -4,6 +4,7 @@ using System.IO.Compression;
 using System.Linq;
 using System.Text;
 using System.Xml.Linq;
+using TestSupport;
 using Xunit;
 
 namespace EinvoiceDongBoClient.Tests
@@ -33,7 +34,7 @@ namespace EinvoiceDongBoClient.Tests
 
         private static string Unreachable()
         {
-            return "http://127.0.0.1:" + SoapListener.FreePort() + "/DongBoService.asmx";
+            return "http://127.0.0.1:" + Loopback.FreePort() + "/DongBoService.asmx";
         }
 
         private static string Value(XElement call, string name)

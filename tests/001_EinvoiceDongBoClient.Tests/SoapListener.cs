@@ -3,10 +3,10 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
-using System.Net.Sockets;
 using System.Text;
 using System.Threading.Tasks;
 using System.Xml.Linq;
+using TestSupport;
 
 namespace EinvoiceDongBoClient.Tests
 {
@@ -25,7 +25,7 @@ namespace EinvoiceDongBoClient.Tests
 
         public SoapListener(Func<XElement, string> responder)
         {
-            Url = "http://127.0.0.1:" + FreePort() + "/DongBoService.asmx";
+            Url = "http://127.0.0.1:" + Loopback.FreePort() + "/DongBoService.asmx";
             listener.Prefixes.Add(Url.Replace("DongBoService.asmx", ""));
             listener.Start();
             Task.Run(() =>
@@ -57,15 +57,6 @@ namespace EinvoiceDongBoClient.Tests
         public static string Response(string operation, string members)
         {
             return "<" + operation + "Response xmlns=\"http://vendor.example/inv/\"><" + operation + "Result>" + members + "</" + operation + "Result></" + operation + "Response>";
-        }
-
-        public static int FreePort()
-        {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            var port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            return port;
         }
 
         public void Dispose()

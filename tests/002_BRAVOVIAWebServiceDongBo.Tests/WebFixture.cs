@@ -1,8 +1,5 @@
 using System;
-using System.Diagnostics;
-using System.IO;
 using System.Net;
-using System.Net.Sockets;
 using TestSupport;
 using Xunit;
 
@@ -16,19 +13,16 @@ namespace BRAVOVIAWebServiceDongBo.Tests
     {
         public readonly SqlStandIn Sql;
         public readonly string ConnectionString;
-        public readonly int Port;
-        readonly string host = Path.Combine(Repo.Root, "002_BRAVOVIAWebServiceDongBo", "host");
+        readonly WebHost host;
+
+        public int Port => host.Port;
 
         public WebFixture()
         {
             Sql = SqlStandIn.Start();
             ConnectionString = Sql.CreateDatabase("WEBDB", "web");
             BRAVOVIA.ServiceDongBo.Common.sqlConnectionString = ConnectionString;
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            Port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            Run("start", "--port " + Port + " --conn \"" + ConnectionString + "\"");
+            host = WebHost.Start(ConnectionString);
             Url("DongBoService.asmx?WSDL").Wait(); // the first request starts the application
         }
 
@@ -38,22 +32,15 @@ namespace BRAVOVIAWebServiceDongBo.Tests
             {
                 for (int i = 0; ; i++)
                 {
-                    try { using (var web = new WebClient()) return web.DownloadString("http://127.0.0.1:" + Port + "/" + path); }
+                    try { using (var web = new WebClient()) return web.DownloadString(host.Url(path)); }
                     catch (WebException) when (i < 60) { System.Threading.Thread.Sleep(500); }
                 }
             });
         }
 
-        void Run(string script, string args)
-        {
-            var p = Process.Start(new ProcessStartInfo("bash", "\"" + Path.Combine(host, script) + "\" " + args) { UseShellExecute = false });
-            p.WaitForExit();
-            Assert.Equal(0, p.ExitCode);
-        }
-
         public void Dispose()
         {
-            Run("stop", "--port " + Port);
+            host.Dispose();
             Sql.Dispose();
         }
     }

@@ -1,7 +1,4 @@
-Imports System.Diagnostics
-Imports System.IO
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Threading
 Imports BRAVOVIA_WS
 Imports TestSupport
@@ -14,32 +11,19 @@ Public NotInheritable Class HostFixture
     Implements IDisposable
 
     Public ReadOnly Sql As SqlStandIn
-    Public ReadOnly Port As Integer
-    Private ReadOnly host As String = Path.Combine(Repo.Root, "002_BRAVOVIAWebServiceDongBo", "host")
+    Private ReadOnly host As WebHost
 
     Public Sub New()
         Sql = SqlStandIn.Start()
-        Dim connectionString = Sql.CreateDatabase("LOCALDB", "local")
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Run("start", "--port " & Port & " --conn """ & connectionString & """")
+        host = WebHost.Start(Sql.CreateDatabase("LOCALDB", "local"))
     End Sub
 
     Public Function Url(ByVal asmx As String) As String
-        Return "http://127.0.0.1:" & Port & "/" & asmx
+        Return host.Url(asmx)
     End Function
 
-    Private Sub Run(ByVal script As String, ByVal args As String)
-        Using p = Process.Start(New ProcessStartInfo("bash", """" & Path.Combine(host, script) & """ " & args) With {.UseShellExecute = False})
-            p.WaitForExit()
-            Assert.Equal(0, p.ExitCode)
-        End Using
-    End Sub
-
     Public Sub Dispose() Implements IDisposable.Dispose
-        Run("stop", "--port " & Port)
+        host.Dispose()
         Sql.Dispose()
     End Sub
 End Class

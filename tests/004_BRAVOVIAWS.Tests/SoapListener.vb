@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading.Tasks
 
@@ -21,10 +20,7 @@ Friend Class SoapListener
     Public SoapAction As String
 
     Public Sub New(ByVal responseBody As String, Optional ByVal status As Integer = 200)
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = TestSupport.Loopback.FreePort()
         Url = "http://127.0.0.1:" & port & "/Service.asmx"
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
         listener.Start()

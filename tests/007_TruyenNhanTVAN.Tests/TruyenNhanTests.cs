@@ -4,7 +4,6 @@ using System.Data.SqlClient;
 using System.IO;
 using System.IO.Compression;
 using System.Net;
-using System.Net.Sockets;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Threading;
@@ -25,11 +24,7 @@ namespace TruyenNhanTVAN.Tests
 
         public StandIns()
         {
-            TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            Tvan = new TvanServer(port, TimeSpan.FromMilliseconds(DelayMs));
+            Tvan = new TvanServer(Loopback.FreePort(), TimeSpan.FromMilliseconds(DelayMs));
         }
 
         public void Dispose()

@@ -27,10 +27,7 @@ namespace TestSupport
         {
             string dll = Path.Combine(Repo.Root, "stubs", "SqlServerStandIn", "bin", "Debug", "net10.0", "SqlServerStandIn.dll");
             if (!File.Exists(dll)) throw new FileNotFoundException("Build the SQL Server stand-in first: dotnet build stubs/SqlServerStandIn", dll);
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
+            int port = Loopback.FreePort();
             string data = Path.Combine(Path.GetTempPath(), "sqlstandin-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(data);
             var info = new ProcessStartInfo("dotnet", "\"" + dll + "\" --port " + port + " --data \"" + data + "\"")
