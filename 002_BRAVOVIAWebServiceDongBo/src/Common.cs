@@ -39,8 +39,7 @@ namespace BRAVOVIA.ServiceDongBo
                 DataRow target = null;
                 foreach (DataRow old in des.Rows)
                 {
-                    if (old.RowState != DataRowState.Added && !matched.Contains(old)
-                        && CheckNullString(old[keyColumn]) == CheckNullString(row[keyColumn]))
+                    if (!matched.Contains(old) && CheckNullString(old[keyColumn]) == CheckNullString(row[keyColumn]))
                     {
                         target = old;
                         break;
