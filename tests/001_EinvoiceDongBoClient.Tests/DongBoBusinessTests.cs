@@ -48,7 +48,7 @@ namespace EinvoiceDongBoClient.Tests
             Db.Exec(cs, "INSERT INTO DHOADON (GUID_DHOADON, BEN_BAN_MA_DV, IS_BEN_BAN_KY_SO, SELLER_IS_SIGN, NGAY_TAO, NGAY_XAC_THUC, NOI_DUNG_BANG_KE) VALUES (@p0, @p1, 1, 1, GETDATE(), GETDATE(), @p2)", "G-1", Mst, "bang ke");
             Db.Exec(cs, "INSERT INTO DHOADON_DIENTU_FILE (DHOADONID, NOI_DUNG) VALUES (1, @p0)", xml);
             Db.Exec(cs, "INSERT INTO DHOADON_FILE (DHOADONID, MA_DV, GUID_DHOADON, FILE_NAME, FILE_ISSIGN) VALUES (1, @p0, @p1, @p2, 1)", Mst, "G-1", "hd.pdf");
-            Db.Exec(cs, "INSERT INTO DHOADON_CT_KEM (DHOADONID, TEN_FILE, NOI_DUNG) VALUES (1, @p0, @p1)", "kem.pdf", "QUJD");
+            Db.Exec(cs, "INSERT INTO DHOADON_CT_KEM (DHOADONID, TEN_FILE, NOI_DUNG, DA_KY) VALUES (1, @p0, @p1, 1)", "kem.pdf", "QUJD");
             Db.Exec(cs, "INSERT INTO EINVOICE_SEND_WEBSITE (DHOADONID, TRANG_THAI, NGAY_TAO) VALUES (1, 'N', GETDATE())");
         }
 
@@ -105,7 +105,9 @@ namespace EinvoiceDongBoClient.Tests
                 var dataFile = call.Descendants(SoapListener.Inv + "DataFile").Single();
                 Assert.Equal("<HDon><SHDon>7</SHDon></HDon>", Value(dataFile, "XML_DATA"));
                 Assert.Equal(gzip.Length.ToString(), Value(dataFile, "FILE_SIZE"));
-                Assert.Equal("kem.pdf", Value(call.Descendants(SoapListener.Inv + "DataCT").Single(), "TEN_FILE"));
+                var dataCT = call.Descendants(SoapListener.Inv + "DataCT").Single();
+                Assert.Equal("kem.pdf", Value(dataCT, "TEN_FILE"));
+                Assert.Equal("1", Value(dataCT, "DA_KY"));
             }
             Assert.Equal("S", Db.Exec(cs, "SELECT TRANG_THAI FROM EINVOICE_SEND_WEBSITE"));
             Assert.Equal("REF-1", Db.Exec(cs, "SELECT REFERENCE FROM EINVOICE_SEND_WEBSITE"));

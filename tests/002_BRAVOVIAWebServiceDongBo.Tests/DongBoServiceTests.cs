@@ -78,14 +78,14 @@ namespace BRAVOVIAWebServiceDongBo.Tests
                 new object[] { "7", "900", guid, "signed.pdf", "1" }, new object[] { "8", "900", guid, "draft.pdf", "0" });
             string id = SaveInvoice(guid, "1C22TAA", attachments);
             Assert.NotEqual("900", id);
-            Assert.Equal(id, SaveInvoice(guid, "2C22TBB", null));
+            Assert.Equal(id, SaveInvoice(guid, "2C22TBB", attachments));
 
             var g = P("@g", guid);
             Assert.Equal(1L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM DHOADON WHERE GUID_DHOADON=@g", g)));
             Assert.Equal("2C22TBB", Scalar("SELECT MAU_SO FROM DHOADON WHERE GUID_DHOADON=@g", P("@g", guid)));
             Assert.Equal(id, Convert.ToString(Scalar("SELECT DHOADONID FROM DHOADON_FILE WHERE GUID_DHOADON=@g", P("@g", guid))));
             Assert.Equal(1L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM DHOADON_FILE WHERE GUID_DHOADON=@g", P("@g", guid))));
-            // Only the signed attachment stays, under the web invoice's id.
+            // Only the signed attachment stays, once, under the web invoice's id, after the second save too.
             Assert.Equal("signed.pdf", Scalar("SELECT TEN_FILE FROM DHOADON_CT_KEM WHERE DHOADONID=@id", P("@id", int.Parse(id))));
             Assert.Equal(1L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM DHOADON_CT_KEM WHERE GUID_DHOADON=@g", P("@g", guid))));
         }

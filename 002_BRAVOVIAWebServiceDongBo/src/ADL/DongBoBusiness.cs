@@ -58,6 +58,7 @@ namespace BRAVOVIA.WebServiceDongBo.ADL
 
                             if (obj.DataCT != null)
                             {
+                                SqlHelper.ExecuteNonQuery(tran, CommandType.Text, @"delete DHOADON_CT_KEM where dhoadonid = " + dHoaDonId );
                                 sql = "Select * from DHOADON_CT_KEM " + whereClause;
                                 var d3 = SqlHelper.ExecuteDataset(tran, sql, "DHOADON_CT_KEM");
                                 ServiceDongBo.Common.FillDataSetOnly_ExistData(obj.DataCT, ref d3, "GUID_DHOADON");
@@ -66,7 +67,6 @@ namespace BRAVOVIA.WebServiceDongBo.ADL
                                     r["DHOADONID"] = dHoaDonId;
                                     r["DHOADON_CT_KEMID"] = DBNull.Value;
                                 }
-                                SqlHelper.ExecuteNonQuery(tran, CommandType.Text, @"delete DHOADON_CT_KEM where dhoadonid = " + dHoaDonId );
                                 SqlHelper.UpdateDataset(sql, "DHOADON_CT_KEM", d3, tran);
                                 SqlHelper.ExecuteNonQuery(tran, CommandType.Text, @"delete DHOADON_CT_KEM where dhoadonid = " + dHoaDonId + " and ISNULL(da_ky,0) = 0");
                             }
