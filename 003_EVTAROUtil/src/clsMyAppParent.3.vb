@@ -390,13 +390,13 @@ Partial Public Class clsMyAppParent
 #Region "Chuyen doi value null"
 
     ''' <summary>
-    ''' Or does not short-circuit, so all three tests run. If any test throws, the function
-    ''' returns an empty string rather than strDefaultValue.
+    ''' OrElse stops at the first test that holds, so a DBNull value never reaches the text
+    ''' tests. If a test throws, the function returns an empty string rather than strDefaultValue.
     ''' </summary>
     Public Function CheckNullValueSetDefault(objValue As Object, strDefaultValue As String) As String
         Dim strValueReturn As String = String.Empty
         Try
-            If (String.IsNullOrEmpty(objValue) Or IsDBNull(objValue)) Or (objValue = "") Then
+            If IsDBNull(objValue) OrElse String.IsNullOrEmpty(objValue) OrElse (objValue = "") Then
                 Return strDefaultValue
             Else
                 Return objValue.ToString
@@ -482,7 +482,7 @@ Partial Public Class clsMyAppParent
         Else
             strDateTo = strDateTo & ":" & "00"
         End If
-        StringToDateTimeYYYYMMDDHHMMSS = DateValue(strDateTo)
+        StringToDateTimeYYYYMMDDHHMMSS = CDate(strDateTo)
     End Function
     Public Function StringDateYYYYMMDDHHMMSSToStringDate(strDate As String) As String
         Dim strDateTo As String

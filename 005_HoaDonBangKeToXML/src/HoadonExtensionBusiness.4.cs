@@ -491,6 +491,7 @@ namespace HoaDonBangKeToXML
                     }
                 }
                 str.Append("</DSHHDVu>");
+                strCreateTruongMoRongHoaDon = "";
                 #endregion
 
                 if (maLoaiHoaDon != "05" && maLoaiHoaDon != "06")

@@ -458,6 +458,7 @@ namespace HoaDonBangKeToXML_V2
                     }
                 }
                 objXmlHDon.Append("</DSHHDVu>");
+                noteExtension = "";
                 if (MA_LOAI_HOA_DON != "05" && MA_LOAI_HOA_DON != "06")
                 {
                     objXmlHDon.Append("<TToan>");

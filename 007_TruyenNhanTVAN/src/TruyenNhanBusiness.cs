@@ -416,9 +416,10 @@ namespace TruyenNhanTVAN
                         DongTransactionTruyenNhan((int)LoaiThongDiep, MaSoThue, connection, ref error);
                         return 0;
                     }
-                    // Codes 200 and 100 each go out as a single message. Types 300, 203 and 400
-                    // continue the loop.
-                    if (LoaiThongDiep == EnumLoaiThongDiep.GuiHoaDonCapMa || LoaiThongDiep == EnumLoaiThongDiep.GuiToKhaiDangKy) break;
+                    // Codes 200 and 100, and the combined error notice (300), each go out as a
+                    // single message. Types 203, 400 and per-invoice 300 notices continue the loop.
+                    if (LoaiThongDiep == EnumLoaiThongDiep.GuiHoaDonCapMa || LoaiThongDiep == EnumLoaiThongDiep.GuiToKhaiDangKy
+                        || (LoaiThongDiep == EnumLoaiThongDiep.ThongBaoSaiSot && GuiTDInput.IsTongHopSaiSot > 0)) break;
                 }
                 // After every batch of the summary table is sent, the table itself is marked
                 // transmitted.

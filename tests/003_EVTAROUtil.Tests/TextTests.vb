@@ -11,6 +11,7 @@ Public Class TextTests
         Assert.Equal("Hãa ®¬n GTGT §µ N½ng", tcvn)
         Assert.Equal("Hóa đơn GTGT Đà Nẵng", app.ConvertFontTCVN2Unicode(tcvn))
         Assert.Equal("Hoa don GTGT Da Nang", app.ConvertFontUnicode2Unsigned("Hóa đơn GTGT Đà Nẵng"))
+        Assert.Equal("THUC DUC D", app.ConvertFontUnicode2Unsigned("THỰC ĐỰC Ð"))
         Assert.Equal("", app.ConvertFontUnicode2TCVN(Nothing))
     End Sub
 
@@ -27,7 +28,12 @@ Public Class TextTests
         Assert.Equal(23500D, app.CheckNullTyGia("23500"))
         Assert.True(app.CheckNullBoolean(1))
         Assert.False(app.CheckNullBoolean("True"))
-        Assert.Equal("x", app.CheckNullValueSetDefault("", "x"))
+        Using driver As New DialogDriver()
+            Assert.Equal("x", app.CheckNullValueSetDefault(DBNull.Value, "x"))
+            Assert.Equal("x", app.CheckNullValueSetDefault(Nothing, "x"))
+            Assert.Equal("x", app.CheckNullValueSetDefault("", "x"))
+            Assert.Empty(driver.Unexpected)
+        End Using
         Assert.Equal("v", app.CheckNullValueSetDefault("v", "x"))
         Assert.Equal("", app.CheckNullSetEmpty(DBNull.Value))
         Assert.Equal(0.0, app.CheckNumber(Nothing))
@@ -37,7 +43,7 @@ Public Class TextTests
     Public Sub DateHelpers_ReorderTheDateParts()
         Dim app As New clsMyApp
         Assert.Equal(New Date(2023, 12, 25), app.StringToDate("25/12/2023", "DD/MM/YYYY"))
-        Assert.Equal(New Date(2024, 1, 5), app.StringToDateTimeYYYYMMDDHHMMSS("20240105103000"))
+        Assert.Equal(New Date(2024, 12, 25, 14, 30, 5), app.StringToDateTimeYYYYMMDDHHMMSS("20241225143005"))
         Assert.Equal("2024-01-05 10:30:00", app.StringDateYYYYMMDDHHMMSSToStringDate("20240105103000"))
         Assert.Equal("2024-1-5", app.StrDateDDMMYYYYToStrDateYYYYMMDD("5/1/2024"))
         Assert.Equal("2024-05-01", app.StrDateDDMMYYYYToStrDateYYYYMMDD("01-05-2024"))

@@ -176,6 +176,30 @@ namespace HoaDonBangKeToXML_V2.Tests
         }
 
         [Fact]
+        public void TotalsOfAnAdjustmentInvoice_HoldNoFieldOfTheLastGoodsLine()
+        {
+            var adjustment = new (string, object)[] { ("TRANG_THAI_DIEU_CHINH", 5), ("DHOADONID_GOC", db.Invoice("1", 3)), ("MAU_SO_GOC", "1"),
+                ("KY_HIEU_GOC", "C23TAA"), ("SO_HOA_DON_GOC", "0000001"), ("NGAY_HOA_DON_GOC", new DateTime(2023, 5, 1)), ("MA_LOAI_HOA_DON", "01") };
+            decimal tt123 = db.Invoice("1", 3, adjustment), tt32 = db.Invoice("1", 2, adjustment);
+            using (var connection = new SqlConnection(db.ConnectionString))
+            using (var command = new SqlCommand("UPDATE DHOADON_HANG SET IS_DIEU_CHINH = 1 WHERE DHOADONID IN (@a, @b)", connection))
+            {
+                command.Parameters.AddWithValue("@a", tt123);
+                command.Parameters.AddWithValue("@b", tt32);
+                connection.Open();
+                command.ExecuteNonQuery();
+            }
+
+            // The line's fields (TCDChinh, the tax) go in the line's TTKhac and not again in the totals.
+            foreach (string xml in new[] { Build(Part005.CreateHDDTXML, tt123), Build(Part006.CreateHDDTXML_TT32_KhuyenNghi, tt32) })
+            {
+                int totals = xml.IndexOf("<TToan>");
+                Assert.Contains("<TTruong>Tiền thuế</TTruong>", xml.Substring(0, totals));
+                Assert.DoesNotContain("<TTKhac>", xml.Substring(totals, xml.IndexOf("</TToan>") - totals));
+            }
+        }
+
+        [Fact]
         public void CreateBIENLAI_XML_WritesTheReceipt_OfEachPart()
         {
             decimal id = db.Insert("DHOADON_BIEN_LAI", ("MAU_SO", "01BLP0-001"), ("KY_HIEU", "AA-23P"), ("SO_HOA_DON", "0000001"),

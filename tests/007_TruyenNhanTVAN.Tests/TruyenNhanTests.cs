@@ -136,6 +136,28 @@ namespace TruyenNhanTVAN.Tests
         }
 
         [Fact]
+        public void Combined_error_notice_300_goes_out_once_and_ends_received()
+        {
+            ToKhaiDaChapNhan();
+            decimal id = HoaDon("11", 3);
+            Exec("UPDATE DHOADON SET SO_XAC_THUC = '00ABC', TRANG_THAI_TRUYEN_NHAN = 9, IS_TT68 = 1 WHERE DHOADONID = @p0", id);
+            Exec("INSERT INTO DTHONG_BAO_SAI_SOT (MA_DV, TRANG_THAI_TRUYEN_NHAN) VALUES (@p0, 0)", Mst);
+            decimal tb = Dec("SELECT MAX(DTHONG_BAO_SAI_SOTID) FROM DTHONG_BAO_SAI_SOT");
+            Exec("INSERT INTO DTHONG_BAO_SAI_SOT_CHI_TIET (DTHONG_BAO_SAI_SOTID, DHOADONID) VALUES (@p0, @p1)", tb, id);
+            string xml = "<TBao><DLTBao Id=\"data\"><PBan>2.0.0</PBan><MSo>04/SS-HĐĐT</MSo><Ten>Thông báo hóa đơn điện tử có sai sót</Ten><Loai>1</Loai><MST>" + Mst
+                + "</MST><DSHDon><HDon><STT>1</STT><MCQTCap>00ABC</MCQTCap><KHMSHDon>1</KHMSHDon><KHHDon>C24TAA</KHHDon><SHDon>11</SHDon><Ngay>2024-05-10</Ngay>"
+                + "<LADHDDT>1</LADHDDT><TCTBao>1</TCTBao><LDo>Sai tên người mua</LDo></HDon></DSHDon></DLTBao><DSCKS><NNT /></DSCKS></TBao>";
+            var input = new clsGuiThongDiepInput { certDefault = cert, IsTongHopSaiSot = 1, XmlDuLieu = xml };
+
+            var sending = System.Threading.Tasks.Task.Run(() => Gui(EnumLoaiThongDiep.ThongBaoSaiSot, new List<decimal> { tb }, input));
+            Assert.True(sending.Wait(TimeSpan.FromSeconds(30)), "The combined notice is still being sent");
+            Assert.Equal(1, Int("SELECT COUNT(*) FROM TRUYEN_NHAN_THONG_BAO_GUI"));
+            Assert.Equal(1, Int("SELECT TRANG_THAI_TRUYEN_NHAN FROM DTHONG_BAO_SAI_SOT"));
+
+            Nhan(EnumLoaiThongDiep.ThongBaoSaiSot, null, () => Int("SELECT TRANG_THAI_TRUYEN_NHAN FROM DTHONG_BAO_SAI_SOT") == 9);
+        }
+
+        [Fact]
         public void Summary_table_400_ends_received()
         {
             Exec("INSERT INTO TRUYEN_NHAN_BANG_TONG_HOP (MA_DV, LOAI_KY_DU_LIEU, KY_DU_LIEU, TU_NGAY, DEN_NGAY, LAN_DAU, BO_SUNG_LAN_THU, SO_THU_TU, TRANG_THAI_XAC_NHAN_GUI) VALUES (@p0, 'T', '05/2024', '2024-05-01', '2024-05-31', 1, 0, 0, 1)", Mst);
