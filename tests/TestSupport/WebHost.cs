@@ -1,6 +1,8 @@
 // Test support: the web host of 002 (host/start: nginx with fastcgi-mono-server4, serving every site
-// listed in host/sites) on a free port of this machine, against the database the test gives.
+// listed in host/sites) on a free port of this machine, against the SQL Server stand-in of the
+// connection string the test gives; each site keeps its own database there.
 using System;
+using System.Data.SqlClient;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
@@ -19,7 +21,7 @@ namespace TestSupport
         public static WebHost Start(string connectionString)
         {
             int port = Loopback.FreePort();
-            Run("start", "--port " + port + " --conn \"" + connectionString + "\"");
+            Run("start", "--port " + port + " --server \"" + new SqlConnectionStringBuilder(connectionString).DataSource + "\"");
             return new WebHost(port);
         }
 
