@@ -1,6 +1,7 @@
 ''' <summary>
-''' ErrHandle logs the error and shows its dialog, whose send button opens the error-report form;
-''' LogData and LogDataGrab append to their log files beside the program.
+''' ErrHandle logs the error and shows its dialog, whose send button opens the error-report form,
+''' which posts the report to the error-report service; LogData and LogDataGrab append to their log
+''' files beside the program.
 ''' </summary>
 Public Class ErrorLogTests
 
@@ -10,28 +11,49 @@ Public Class ErrorLogTests
     End Function
 
     <Fact>
-    Public Sub ErrHandle_LogsShowsTheErrorAndItsSendButtonOpensTheReportForm()
+    Public Sub ErrHandle_LogsShowsTheErrorAndItsSendButtonSendsTheReport()
         Dim app As New clsMyApp
         Dim marker As String = "Lỗi " & Guid.NewGuid().ToString("N")
-        Dim description As String = "", technical As String = ""
+        Dim description As String = "", technical As String = "", answer As String = ""
+        Dim sendForm As Form = Nothing
         Dim configPath As String = Path.Combine(Application.StartupPath, "config.xml")
         Dim hadConfig As Boolean = File.Exists(configPath)
-        Using driver As New DialogDriver(Function(f)
-                                             Select Case f.Name
-                                                 Case "frmErrHandle"
-                                                     description = DialogDriver.Text(f, "txtErrorDescription")
-                                                     DialogDriver.Click(f, "cmdGuiLoi")
-                                                 Case "frmSendError"
-                                                     technical = DialogDriver.Text(f, "txtErrTechnical")
-                                                     DialogDriver.Click(f, "cmdDong")
-                                                 Case Else
-                                                     Return False
-                                             End Select
-                                             Return True
-                                         End Function)
-            app.ErrHandle(New InvalidOperationException(marker), "LuuHoaDon", "Không lưu được")
-            Assert.Empty(driver.Unexpected)
-            Assert.Equal({"frmErrHandle", "frmSendError"}, driver.Seen)
+        Dim port As Integer = TestSupport.Loopback.FreePort()
+        Dim proxy As System.Net.IWebProxy = System.Net.WebRequest.DefaultWebProxy
+        ' The form posts to the vendor's address; the proxy setting (http_proxy when run by hand) takes it to the stand-in.
+        System.Net.WebRequest.DefaultWebProxy = New System.Net.WebProxy("http://127.0.0.1:" & port)
+        Using service As New ErrorReportService.ErrorReportServer(port)
+            Using driver As New DialogDriver(Function(f)
+                                                 Select Case f.Name
+                                                     Case "frmErrHandle"
+                                                         description = DialogDriver.Text(f, "txtErrorDescription")
+                                                         DialogDriver.Click(f, "cmdGuiLoi")
+                                                     Case "frmSendError"
+                                                         sendForm = f
+                                                         technical = DialogDriver.Text(f, "txtErrTechnical")
+                                                         f.Controls.Find("txtNguoiLienHe", True)(0).Text = "Nguyễn Văn A"
+                                                         f.Controls.Find("txtDienThoai", True)(0).Text = "0900000001"
+                                                         f.Controls.Find("txtErrComment", True)(0).Text = "Bấm Lưu thì báo lỗi"
+                                                         DialogDriver.Click(f, "cmdGuiLoi")
+                                                     Case "frmMsgBox"
+                                                         answer = DialogDriver.Text(f, "lblMsg")
+                                                         DialogDriver.Click(f, "cmdOK")
+                                                         sendForm.BeginInvoke(New Action(AddressOf sendForm.Close))
+                                                     Case Else
+                                                         Return False
+                                                 End Select
+                                                 Return True
+                                             End Function)
+                app.ErrHandle(New InvalidOperationException(marker), "LuuHoaDon", "Không lưu được")
+                System.Net.WebRequest.DefaultWebProxy = proxy
+                Assert.Empty(driver.Unexpected)
+                Assert.Equal({"frmErrHandle", "frmSendError", "frmMsgBox"}, driver.Seen)
+            End Using
+            Assert.Equal("Đã gửi xong, cám ơn bạn đã gửi thông tin lỗi đến nhà cung cấp", answer.Trim())
+            Dim report As Xml.XmlDocument = service.Reports.Single()
+            Assert.Contains("Nguoi lien he: <B>Nguyễn Văn A</B><BR>Dien thoai: <B>0900000001</B>", report.SelectSingleNode("/root/moTaLoi").InnerText)
+            Assert.EndsWith("Bấm Lưu thì báo lỗi", report.SelectSingleNode("/root/moTaLoi").InnerText)
+            Assert.Equal(technical, report.SelectSingleNode("/root/errorDescription").InnerText)
         End Using
         If Not hadConfig Then File.Delete(configPath)
 
