@@ -78,10 +78,10 @@ Public NotInheritable Class ErrorReportServer
             SyncLock _reports
                 _reports.Add(report)
             End SyncLock
-            Dim maDoanhNghiep As String = Text(report, "maDoanhNghiep")
-            Console.WriteLine("report from " & maDoanhNghiep & ": " & Text(report, "moTaLoi"))
+            Dim maDoanhNghiep As String = Text(report, "maDoanhNghiep"), moTaLoi As String = Text(report, "moTaLoi")
+            Console.WriteLine("report from " & maDoanhNghiep & ": " & moTaLoi)
             reply = "<?xml version=""1.0"" encoding=""utf-8""?><ketQua><trangThai>1</trangThai><maDoanhNghiep>" & SecurityElement.Escape(maDoanhNghiep) &
-                    "</maDoanhNghiep><doDaiMoTaLoi>" & Text(report, "moTaLoi").Length & "</doDaiMoTaLoi></ketQua>"
+                    "</maDoanhNghiep><doDaiMoTaLoi>" & moTaLoi.Length & "</doDaiMoTaLoi></ketQua>"
         Catch ex As XmlException
             status = "400 Bad Request"
         End Try
