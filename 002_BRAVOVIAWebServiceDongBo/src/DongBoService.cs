@@ -352,7 +352,7 @@ namespace BRAVOVIA.WebServiceDongBo
             try
             {
                 bool dongboid = DongBoBusiness.dongBoFile(guid_dhoadon, filename, loai, duongdan, filebyte, nguoitao);
-                return true;
+                return dongboid;
             }
             catch (Exception)
             {
@@ -401,6 +401,7 @@ namespace BRAVOVIA.WebServiceDongBo
                     }
                     catch (Exception ex)
                     {
+                        p_r.TransactionStatus = 0;
                         MsgError msg = MsgLib.LoiHeThongServer;
                         msg.Description = ex.Message;
                         p_r.MsgError = msg;
@@ -463,6 +464,7 @@ namespace BRAVOVIA.WebServiceDongBo
                     }
                     catch (Exception ex)
                     {
+                        p_r.TransactionStatus = 0;
                         MsgError msg = MsgLib.LoiHeThongServer;
                         msg.Description = ex.Message;
                         p_r.MsgError = msg;
@@ -575,6 +577,7 @@ namespace BRAVOVIA.WebServiceDongBo
                     }
                     catch (Exception ex)
                     {
+                        p_r.TransactionStatus = 0;
                         MsgError msg = MsgLib.LoiHeThongServer;
                         msg.Description = ex.Message;
                         p_r.MsgError = msg;
@@ -710,6 +713,7 @@ namespace BRAVOVIA.WebServiceDongBo
                 }
                 catch (Exception ex)
                 {
+                    p_r.TransactionStatus = 0;
                     MsgError msg = MsgLib.LoiHeThongServer;
                     msg.Description = ex.Message;
                     p_r.MsgError = msg;
