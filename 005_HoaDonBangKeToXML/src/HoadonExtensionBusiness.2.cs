@@ -142,7 +142,7 @@ namespace HoaDonBangKeToXML
                                 invoiceXML.Append("<inv:itemContensTrue>" + Common.Common.ConvertXMLData(dr["NOI_DUNG_DUNG"]) + "</inv:itemContensTrue>");
                                 invoiceXML.Append("<inv:itemContensFalse>" + Common.Common.ConvertXMLData(dr["NOI_DUNG_SAI"]) + "</inv:itemContensFalse>");
                                 invoiceXML.Append("<inv:itemTypeChange>" + Common.Common.ConvertXMLData(dr["KIEU_DIEU_CHINH"]) + "</inv:itemTypeChange>");
-                                invoiceXML.Append("<inv:itemTypeChange>" + Common.Common.ConvertXMLData(dr["MA_DVT"]) + "</inv:itemTypeChange>");
+                                invoiceXML.Append("<inv:unitName>" + Common.Common.ConvertXMLData(dr["MA_DVT"]) + "</inv:unitName>");
                                 invoiceXML.Append("<inv:Quantity>" + dr["SO_LUONG"] + "</inv:Quantity>");
                                 invoiceXML.Append("<inv:QuantityChange>" + dr["SO_LUONG_DC"] + "</inv:QuantityChange>");
                                 invoiceXML.Append("<inv:UnitPrice>" + dr["DON_GIA"] + "</inv:UnitPrice>");
