@@ -262,10 +262,10 @@ namespace HoaDonBangKeToXML
                 }
                 strb.Append(@"<inv:payments>");
                 strb.Append(@"<inv:payment>");
-                // The payment name and note are appended without ConvertXMLData.
-                strb.Append(@"<inv:paymentMethodName>" + tenHinhThucTT + "</inv:paymentMethodName>");
+                // The payment name and note are appended through ConvertXMLData.
+                strb.Append(@"<inv:paymentMethodName>" + Common.ConvertXMLData(Common.CheckNullString(tenHinhThucTT)) + "</inv:paymentMethodName>");
 
-                strb.Append(@"<inv:paymentNote>" + Common.CheckNullString(ds.Tables[0].Rows[0]["THOI_HAN_THANH_TOAN"]) + "</inv:paymentNote>");
+                strb.Append(@"<inv:paymentNote>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["THOI_HAN_THANH_TOAN"])) + "</inv:paymentNote>");
                 strb.Append(@"</inv:payment>");
                 strb.Append(@"</inv:payments>");
 
@@ -982,8 +982,8 @@ namespace HoaDonBangKeToXML
                     str_chi_nhanh += string.Format("<inv:TEN_CN>{0}</inv:TEN_CN>", Common.ConvertXMLData(Common.CheckNullString(dsChiNhanh.Tables[0].Rows[0]["TEN_CN"])));
                     str_chi_nhanh += string.Format("<inv:DIA_CHI_CN>{0}</inv:DIA_CHI_CN>", Common.ConvertXMLData(Common.CheckNullString(dsChiNhanh.Tables[0].Rows[0]["DIA_CHI"])));
                     str_chi_nhanh += string.Format("<inv:DIEN_THOAI_CN>{0}</inv:DIEN_THOAI_CN>", Common.ConvertXMLData(Common.CheckNullString(dsChiNhanh.Tables[0].Rows[0]["DIEN_THOAI"])));
-                    // This branch name is inserted without escaping, unlike TEN_CN above.
-                    str_chi_nhanh += string.Format("<inv:fromWarehouseName_TEN_CN>{0}</inv:fromWarehouseName_TEN_CN>", Common.CheckNullString(dsChiNhanh.Tables[0].Rows[0]["TEN_CN"]));
+                    // This branch name is escaped the same way as TEN_CN above.
+                    str_chi_nhanh += string.Format("<inv:fromWarehouseName_TEN_CN>{0}</inv:fromWarehouseName_TEN_CN>", Common.ConvertXMLData(Common.CheckNullString(dsChiNhanh.Tables[0].Rows[0]["TEN_CN"])));
                 }
                 else // bổ sung else
                 {
