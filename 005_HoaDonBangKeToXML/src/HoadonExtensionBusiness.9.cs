@@ -234,7 +234,7 @@ namespace HoaDonBangKeToXML
 
                 sb.AppendLine("<inv:payments>");
                 sb.AppendLine("<inv:payment>");
-                sb.AppendLine("<inv:paymentMethodName>" + tenHinhThucThanhToan + "</inv:paymentMethodName>");
+                sb.AppendLine("<inv:paymentMethodName>" + Common.ConvertXMLData(tenHinhThucThanhToan) + "</inv:paymentMethodName>");
                 sb.AppendLine("</inv:payment>");
                 sb.AppendLine("</inv:payments>");
                 sb.AppendLine("<inv:delivery>");
