@@ -93,6 +93,7 @@ namespace HoaDonBangKeToXML_V2
                 // from 105 by 105.
                 Bitmap bm = new Bitmap(qrEncoder.Size.Width, qrEncoder.Size.Height);
                 qrEncoder.DrawToBitmap(bm, new System.Drawing.Rectangle(new System.Drawing.Point(0, 0), bm.Size));
+                qrEncoder.Dispose();
                 MemoryStream ms = new MemoryStream();
                 // GIF keeps the base64 text short for embedding as an image source in HTML.
                 bm.Save(ms, System.Drawing.Imaging.ImageFormat.Gif);

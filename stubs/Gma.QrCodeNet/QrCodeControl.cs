@@ -1,5 +1,5 @@
 // Stand-in for the outside library Gma.QrCodeNet, which no registry serves here: only the members that
-// HoaDonToHTML.GetStringBase64QRCode calls (AutoSize, Size, Text, DrawToBitmap). ZXing.Net encodes the QR code.
+// HoaDonToHTML.GetStringBase64QRCode calls (AutoSize, Size, Text, DrawToBitmap, Dispose). ZXing.Net encodes the QR code.
 using System.Collections.Generic;
 using System.Drawing;
 using ZXing;
@@ -8,7 +8,7 @@ using ZXing.QrCode;
 
 namespace Gma.QrCodeNet.Encoding
 {
-    public class QrCodeControl
+    public class QrCodeControl : System.ComponentModel.Component
     {
         private Size size;
         public bool AutoSize { get; set; }
