@@ -135,7 +135,7 @@ namespace HoaDonBangKeToXML_V2
                             sb.Append("<inv:itemContensTrue>" + Common.ConvertXMLData(dRow["NOI_DUNG_DUNG"]) + "</inv:itemContensTrue>");
                             sb.Append("<inv:itemContensFalse>" + Common.ConvertXMLData(dRow["NOI_DUNG_SAI"]) + "</inv:itemContensFalse>");
                             sb.Append("<inv:itemTypeChange>" + Common.ConvertXMLData(dRow["KIEU_DIEU_CHINH"]) + "</inv:itemTypeChange>");
-                            sb.Append("<inv:itemTypeChange>" + Common.ConvertXMLData(dRow["MA_DVT"]) + "</inv:itemTypeChange>");
+                            sb.Append("<inv:unitName>" + Common.ConvertXMLData(dRow["MA_DVT"]) + "</inv:unitName>");
 
                             sb.Append("<inv:Quantity>" + dRow["SO_LUONG"]?.ToString() + "</inv:Quantity>");
                             sb.Append("<inv:QuantityChange>" + dRow["SO_LUONG_DC"]?.ToString() + "</inv:QuantityChange>");
