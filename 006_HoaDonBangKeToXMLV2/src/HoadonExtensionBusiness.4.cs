@@ -125,7 +125,7 @@ namespace HoaDonBangKeToXML_V2
                 // The payment-method name from SHINHTHUCTT takes precedence; the free-text
                 // HINH_THUC_TT is used only when the join found nothing.
                 if (string.IsNullOrEmpty(hdPaymentMethod))
-                    hdPaymentMethod = myds.Tables[0].Rows[0]["HINH_THUC_TT"].ToString();
+                    hdPaymentMethod = Common.ConvertXMLData(myds.Tables[0].Rows[0]["HINH_THUC_TT"].ToString());
 
                 //kiem tra cau hinh su dung xml extension
                 if (glbIsSuDungHoaDonExtension == 0)
@@ -222,7 +222,8 @@ namespace HoaDonBangKeToXML_V2
                 // Element names and their order follow the national e-invoice schema, so tags must
                 // not be renamed or reordered. Only some text values go through
                 // Common.ConvertXMLData; the others, such as the invoice type name, the template
-                // and symbol, the tax codes and the payment method, are written as they are.
+                // and symbol, the tax codes and the payment-method name from SHINHTHUCTT, are
+                // written as they are.
                 invXML.Append("<HDon>");
 
                 //Du lieu hoa don
