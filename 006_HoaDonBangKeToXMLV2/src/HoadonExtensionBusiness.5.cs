@@ -481,10 +481,10 @@ namespace HoaDonBangKeToXML_V2
                     if (Common.CheckNullNumber(xml_Master["TONG_PHI_KHAC"]) > 0)
                     {
                         strHtmlSB.Append("<DSLPhi>");
-                        strHtmlSB.Append("<TLPhi>");
+                        strHtmlSB.Append("<LPhi>");
                         strHtmlSB.Append("<TLPhi>Phí khác</TLPhi>");
                         strHtmlSB.Append("<TPhi>" + Math.Round(Common.CheckNullNumber(xml_Master["TONG_PHI_KHAC"]), 4) + "</TPhi>");
-                        strHtmlSB.Append("</TLPhi>");
+                        strHtmlSB.Append("</LPhi>");
                         strHtmlSB.Append("</DSLPhi>");
                     }
                     // The trade discount total is written only when positive.
