@@ -149,8 +149,12 @@ namespace HoaDonBangKeToXML_V2 {
                    
                 }
             }
-            // Text3 is never empty here, since a non-zero amount yields at least one group or a
-            // fraction; capitalising only the first letter keeps the rest as spelled.
+            // Text3 is empty when rounding leaves no spelled group or fraction, which reads as zero;
+            // capitalising only the first letter keeps the rest as spelled.
+            if (text3.Trim() == "")
+            {
+                return "Không " + donvi;
+            }
             text3 = text3.Trim().Substring(0, 1).ToUpper() + text3.Trim().Substring(1);
             // Replace removes the double spaces left where group words already end in a space.
             return (text + text3).Replace("  ", " ");
