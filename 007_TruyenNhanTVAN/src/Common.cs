@@ -82,15 +82,15 @@ namespace TruyenNhanTVAN
             // queries differing only in spacing are cached separately.
             if (HashTableCache == null) HashTableCache = new System.Collections.Hashtable();
             // A hit returns a copy so callers can edit their DataSet without changing the cached
-            // one. A miss returns the cached instance itself, so the first caller's edits do show
-            // up in later copies.
+            // one. A miss caches a separate copy, so the first caller's edits do not show up in
+            // later copies.
             if (HashTableCache.Contains(sqlText)) return ((DataSet)HashTableCache[sqlText]).Copy();
             else
             {
                 DataSet dataSet = SqlHelper.ExecuteDataset(sqlTransaction, sqlText, tableName);
                 // The ContainsKey recheck skips Add when the key was added after the first check,
                 // because Hashtable.Add throws on a duplicate key.
-                if (!HashTableCache.ContainsKey(sqlText)) HashTableCache.Add(sqlText, dataSet);
+                if (!HashTableCache.ContainsKey(sqlText)) HashTableCache.Add(sqlText, dataSet.Copy());
                 return dataSet;
             }
         }
@@ -109,7 +109,7 @@ namespace TruyenNhanTVAN
             {
                 DataSet dataSet = SqlHelper.ExecuteDataset(connection, sqlText, tableName);
                 if (!HashTableCache.ContainsKey(sqlText))
-                    HashTableCache.Add(sqlText, dataSet);
+                    HashTableCache.Add(sqlText, dataSet.Copy());
                 return dataSet;
             }
         }
@@ -124,7 +124,7 @@ namespace TruyenNhanTVAN
                 // This overload ignores tableName and runs the query on its own connection.
                 DataSet dataSet = SqlHelper.ExecuteDataset(connectionString, CommandType.Text, sqlText);
                 if (!HashTableCache.ContainsKey(sqlText))
-                    HashTableCache.Add(sqlText, dataSet);
+                    HashTableCache.Add(sqlText, dataSet.Copy());
                 return dataSet;
             }
         }
