@@ -164,10 +164,11 @@ namespace TruyenNhanTVAN
             catch (Exception ex)
             {
                 // When the UPDATE fails, it is run once more. Only an error from the second
-                // attempt is reported, and either way the method returns 0.
+                // attempt is reported, and the method returns 0 only when that attempt fails.
                 try
                 {
                     SqlHelper.ExecuteNonQuery(connection, CommandType.Text, sSql);
+                    return 1;
                 }
                 catch (Exception ex1)
                 {
@@ -341,7 +342,7 @@ namespace TruyenNhanTVAN
                 // digits from a new Guid. It is unique per send, and replies are matched on it
                 // through MTDTChieu.
                 objThongDiep.MTDiep = "P" + MaSoThue.Replace("-", "") + Guid.NewGuid().ToString().Replace("-", "").ToUpper();
-                objThongDiep.SLuong = GuiTDInput.DanhSachXML.Count;
+                objThongDiep.SLuong = d.Tables[0].Rows.Count;
                 objThongDiep.MTDTChieu = "";
                 objThongDiep.MNGui = "P" + MaSoThue.Replace("-", "");
                 objThongDiep.MNNhan = "V" + TruyenNhanBusiness.TVANT_MST.Replace("-", "");
@@ -361,8 +362,8 @@ namespace TruyenNhanTVAN
                 for (int i = 0; i < GuiTDInput.DanhSachXML.Count; i++)
                 {
                     DataRow[] arrHD = d.Tables[0].Select("DHOADONID=" + GuiTDInput.DanhSachXML[i].DHOADONID.ToString());
-                    // Ids that the query filtered out get no child message. SLuong still holds the
-                    // full input count.
+                    // Ids that the query filtered out get no child message. SLuong holds the
+                    // count of invoices kept by the query.
                     if (arrHD.Length == 0) continue;
                     clsThongTinThongDiep objThongDiepCon = new clsThongTinThongDiep();
                     /// Bỏ đi khai báo thừa
@@ -459,14 +460,14 @@ namespace TruyenNhanTVAN
                     }
                 }
                 NhanTDOutput.error = sError;
+                iKetQua = 1;
             }
             catch (Exception ex)
             {
                 NhanTDOutput.error = ex.Message + "_TheoLo_NhanThongDiep";
                 return 0;
             }
-            // iKetQua is never changed on success, so 0 is returned even when processing went
-            // through.
+            // iKetQua is set to 1 once processing goes through.
             return iKetQua;
         }
 
@@ -961,8 +962,9 @@ namespace TruyenNhanTVAN
                     {
                         sError = ex.Message + "_TheoLo_CapNhatThongDiep";
                         // On a failure inside the transaction, the error is set and everything is
-                        // rolled back. The last assigned iKetQua is still returned.
+                        // rolled back. -1 is returned.
                         tran.Rollback("TRAN_LAY_KQ_TD_LO");
+                        iKetQua = -1;
                     }
                 }
             }
