@@ -84,7 +84,7 @@ namespace HoaDonBangKeToXML
                 // Falls back to the raw payment code when no name joins.
                 string ShortName = dsHoadon.Tables[0].Rows[0]["TEN_HINHTHUCTT"].ToString();
                 if (string.IsNullOrEmpty(ShortName))
-                    ShortName = dsHoadon.Tables[0].Rows[0]["HINH_THUC_TT"].ToString();
+                    ShortName = Common.ConvertXMLData(dsHoadon.Tables[0].Rows[0]["HINH_THUC_TT"].ToString());
 
                 //Xuat extension
                 if (glbIsSuDungHoaDonExtension == 1)

@@ -91,7 +91,7 @@ namespace HoaDonBangKeToXML_V2
                 // SHINHTHUCTT.
                 var tenHinhThucTT = hoadonDataSet.Tables[0].Rows[0]["TEN_HINHTHUCTT"].ToString();
                 if (string.IsNullOrEmpty(tenHinhThucTT))
-                    tenHinhThucTT = hoadonDataSet.Tables[0].Rows[0]["HINH_THUC_TT"].ToString();
+                    tenHinhThucTT = Common.ConvertXMLData(hoadonDataSet.Tables[0].Rows[0]["HINH_THUC_TT"].ToString());
                 //Lấy cấu hình mở rộng
                 if (glbIsSuDungHoaDonExtension == 1)
                 {

@@ -271,8 +271,8 @@ namespace HoaDonBangKeToXML_V2
 
                 str_xml.Append("<inv:payments>");
                 str_xml.Append("<inv:payment>");
-                str_xml.Append("<inv:paymentMethodName>" + hinhthuctt + "</inv:paymentMethodName>");
-                str_xml.Append("<inv:paymentNote>" + Common.CheckNullString(ds.Tables[0].Rows[0]["THOI_HAN_THANH_TOAN"]) + "</inv:paymentNote>");
+                str_xml.Append("<inv:paymentMethodName>" + Common.ConvertXMLData(hinhthuctt) + "</inv:paymentMethodName>");
+                str_xml.Append("<inv:paymentNote>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["THOI_HAN_THANH_TOAN"])) + "</inv:paymentNote>");
                 str_xml.Append("</inv:payment>");
                 str_xml.Append("</inv:payments>");
 
@@ -920,7 +920,7 @@ namespace HoaDonBangKeToXML_V2
                     strChiNhanh += string.Format("<inv:TEN_CN>{0}</inv:TEN_CN>", Common.ConvertXMLData(Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["TEN_CN"])));
                     strChiNhanh += string.Format("<inv:DIA_CHI_CN>{0}</inv:DIA_CHI_CN>", Common.ConvertXMLData(Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["DIA_CHI"])));
                     strChiNhanh += string.Format("<inv:DIEN_THOAI_CN>{0}</inv:DIEN_THOAI_CN>", Common.ConvertXMLData(Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["DIEN_THOAI"])));
-                    strChiNhanh += string.Format("<inv:fromWarehouseName_TEN_CN>{0}</inv:fromWarehouseName_TEN_CN>", Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["TEN_CN"]));
+                    strChiNhanh += string.Format("<inv:fromWarehouseName_TEN_CN>{0}</inv:fromWarehouseName_TEN_CN>", Common.ConvertXMLData(Common.CheckNullString(ds_chi_nhanh.Tables[0].Rows[0]["TEN_CN"])));
 
                 }
                 else
