@@ -723,10 +723,10 @@ namespace HoaDonBangKeToXML
                     if (Common.CheckNullNumber(drHoaDon["TONG_PHI_KHAC"]) > 0)
                     {
                         dt.Append("<DSLPhi>");
-                        dt.Append("<TLPhi>");
+                        dt.Append("<LPhi>");
                         dt.Append("<TLPhi>Phí khác</TLPhi>");
                         dt.Append("<TPhi>" + Math.Round(Common.CheckNullNumber(drHoaDon["TONG_PHI_KHAC"]), 4).ToString() + "</TPhi>");
-                        dt.Append("</TLPhi>");
+                        dt.Append("</LPhi>");
                         dt.Append("</DSLPhi>");
                     }
 
