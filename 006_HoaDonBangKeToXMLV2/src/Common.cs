@@ -402,7 +402,7 @@ namespace HoaDonBangKeToXML_V2
             //Bỏ vào bộ nhớ
             if (!Common.HashTableCache.ContainsKey(sqlText))
             {
-                Common.HashTableCache.Add(sqlText, ds);
+                Common.HashTableCache.Add(sqlText, ds.Copy());
             }
             return ds;
         }
@@ -432,7 +432,7 @@ namespace HoaDonBangKeToXML_V2
             //Bỏ vào bộ nhớ
             if (!Common.HashTableCache.ContainsKey(sqlText))
             {
-                Common.HashTableCache.Add(sqlText, ds);
+                Common.HashTableCache.Add(sqlText, ds.Copy());
             }
             return ds;
         }
@@ -462,7 +462,7 @@ namespace HoaDonBangKeToXML_V2
             //Bỏ vào bộ nhớ
             if (!Common.HashTableCache.ContainsKey(sqlText))
             {
-                Common.HashTableCache.Add(sqlText, ds);
+                Common.HashTableCache.Add(sqlText, ds.Copy());
             }
             return ds;
         }
