@@ -98,6 +98,7 @@ namespace BRAVOVIAWebServiceDongBo.Tests
             Assert.True(Service().DongBoThongTinFileDinhKem(guid, new byte[] { 1, 2, 3 }, "a.pdf", "PDF", "files/a.pdf", "admin"));
             Assert.Equal("AQID", Scalar("SELECT NOI_DUNG FROM DHOADON_CT_KEM WHERE DHOADONID=@id AND TEN_FILE='a.pdf'", P("@id", int.Parse(id))));
             Assert.False(DongBoBusiness.dongBoFile("no-such-invoice", "b.pdf", "PDF", "", new byte[] { 1 }, "admin"));
+            Assert.False(Service().DongBoThongTinFileDinhKem("no-such-invoice", new byte[] { 1 }, "b.pdf", "PDF", "", "admin"));
         }
 
         [Fact]
@@ -219,6 +220,10 @@ namespace BRAVOVIAWebServiceDongBo.Tests
             Assert.Null(Service().DongBoThanhToan(guid).MsgError);
             Assert.Equal(1L, Convert.ToInt64(Scalar("SELECT TRANG_THAI_THANH_TOAN FROM DHOADON WHERE GUID_DHOADON=@g", P("@g", guid))));
             Assert.Equal("013", Service().DongBoThanhToan("no-such-invoice").MsgError.Code);
+            // A server error is no success either.
+            var failed = Service().DongBoThanhToan(null);
+            Assert.Equal("011", failed.MsgError.Code);
+            Assert.Equal(0, failed.TransactionStatus);
         }
 
         [Fact]

@@ -123,6 +123,18 @@ namespace HoaDonBangKeToXML_V2.Tests
         }
 
         [Fact]
+        public void TT68_OfAFreeTextPaymentAndAnOtherFee_IsWellFormed_OfEachPart()
+        {
+            var more = new (string, object)[] { ("MA_HINHTHUCTT", ""), ("HINH_THUC_TT", "TM & CK"), ("TONG_PHI_KHAC", 5000) };
+            foreach (string xml in new[] { Build(Part005.CreateHDDTXML, db.Invoice("1", 1, more)), Build(Part006.CreateHDDTXML_TT68, db.Invoice("1", 1, more)) })
+            {
+                var fee = System.Xml.Linq.XElement.Parse(xml).Descendants("DSLPhi").Single();
+                Assert.Equal("<DSLPhi><LPhi><TLPhi>Phí khác</TLPhi><TPhi>5000</TPhi></LPhi></DSLPhi>", fee.ToString(System.Xml.Linq.SaveOptions.DisableFormatting));
+                Assert.Contains("<DLieu>TM &amp; CK</DLieu>", xml);
+            }
+        }
+
+        [Fact]
         public void Part006_CreateHDDTXML_TT32_KhuyenNghi_WritesTheInvoice()
         {
             string xml = Build(Part006.CreateHDDTXML_TT32_KhuyenNghi, db.Invoice("1", 2));

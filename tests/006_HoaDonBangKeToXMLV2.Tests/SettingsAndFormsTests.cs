@@ -70,6 +70,7 @@ namespace HoaDonBangKeToXML_V2.Tests
         {
             Assert.Equal("Một triệu hai trăm ba mươi tư nghìn năm trăm sáu mươi lăm đồng", Common.SpellTien(1234565, "VND", ""));
             Assert.Equal("(Âm) Năm trăm nghìn đồng", Common.SpellTien(-500000, "VND", ""));
+            Assert.Equal("Không đồng", Common.SpellTien(0.3, "VND", ""));
         }
 
         [Fact]

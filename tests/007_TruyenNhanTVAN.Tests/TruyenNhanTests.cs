@@ -84,25 +84,31 @@ namespace TruyenNhanTVAN.Tests
         [Fact]
         public void Batch_1000_gets_a_code_for_each_invoice()
         {
-            decimal id1 = HoaDon("2", 0), id2 = HoaDon("3", 0);
+            decimal id1 = HoaDon("2", 0), id2 = HoaDon("3", 0), daGui = HoaDon("7", 0);
+            Exec("UPDATE DHOADON SET TRANG_THAI_TRUYEN_NHAN = 1 WHERE DHOADONID = @p0", daGui);
             clsGuiThongDiepInput input = new clsGuiThongDiepInput
             {
                 DanhSachXML = new List<clsNoiDungCapMa>
                 {
                     new clsNoiDungCapMa { DHOADONID = id1, NoiDungXML = "<?xml version=\"1.0\" encoding=\"utf-8\"?>" + HoaDonXml("2", Mst) },
-                    new clsNoiDungCapMa { DHOADONID = id2, NoiDungXML = HoaDonXml("3", Mst) }
+                    new clsNoiDungCapMa { DHOADONID = id2, NoiDungXML = HoaDonXml("3", Mst) },
+                    new clsNoiDungCapMa { DHOADONID = daGui, NoiDungXML = HoaDonXml("7", Mst) }
                 }
             };
             clsGuiThongDiepOutput gui = new clsGuiThongDiepOutput();
             Assert.Equal(1, TruyenNhan_CapMaBusiness.TheoLo_GuiThongDiep_CapMa(Mst, conn, ref gui, input));
             Assert.Equal(3, Int("SELECT COUNT(*) FROM TRUYEN_NHAN_THONG_BAO_GUI"));
+            // The invoice sent before is left out of the envelope and of its count.
+            Assert.Equal(2, Int("SELECT SO_LUONG FROM TRUYEN_NHAN_THONG_BAO_GUI WHERE MA_LOAI = 1000"));
 
             clsNhanThongDiepInput nhanInput = new clsNhanThongDiepInput { ListMaThongDiep = gui.MaThongDiep };
+            int ketQua = 0;
             Until(() =>
             {
                 clsNhanThongDiepOutput nhan = new clsNhanThongDiepOutput();
-                TruyenNhan_CapMaBusiness.TheoLo_NhanThongDiep(Mst, conn, nhanInput, ref nhan);
+                ketQua = TruyenNhan_CapMaBusiness.TheoLo_NhanThongDiep(Mst, conn, nhanInput, ref nhan);
             }, () => Int("SELECT COUNT(*) FROM DHOADON WHERE TRANG_THAI_TRUYEN_NHAN = 9") == 2);
+            Assert.Equal(1, ketQua);
             string code1 = Str("SELECT SO_XAC_THUC FROM DHOADON WHERE DHOADONID = @p0", id1), code2 = Str("SELECT SO_XAC_THUC FROM DHOADON WHERE DHOADONID = @p0", id2);
             Assert.Equal(34, code1.Length);
             Assert.NotEqual(code1, code2);
