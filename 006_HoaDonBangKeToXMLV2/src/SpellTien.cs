@@ -15,7 +15,7 @@ namespace HoaDonBangKeToXML_V2 {
             {
                 return "Không " + (sMa == "VND" ? "đồng" : sTen);
             }
-            bool flag = false;
+            bool seenNonZeroGroup = false;
             string maTienTe = sMa.ToUpper();
             if (maTienTe == "VND")
             {
@@ -32,74 +32,72 @@ namespace HoaDonBangKeToXML_V2 {
             {
                 return "(Âm) " + this.SpellTienCore(Math.Abs(Number), sMa, sTen, glbIsSoLeVAT, glbDocNgoaiTePhanLe, glbDocZeroVND, glbDocSo4VND);
             }
-            string text = "";
             // The custom format pads to fifteen integer digits with literal carets between groups,
             // e.g. 1234567.891 gives "000^000^001^234^567.891"; each Substring(4) skips a group
             // and its separator.
-            string text2 = string.Format("{0:000^000^000^000^000.000}", Number);
-            string arg = text2.Substring(0, 3);
+            string digits = string.Format("{0:000^000^000^000^000.000}", Number);
+            string group = digits.Substring(0, 3);
             bool isDocSoKhong = true;
             // Only the first non-zero group gets isDocSoKhong false, so its leading zero hundred
             // is silent while later groups read "không trăm", as in "một nghìn không trăm linh
             // năm".
-            if (arg != "000")
+            if (group != "000")
             {
-                if (!flag)
+                if (!seenNonZeroGroup)
                 {
-                    flag = true;
+                    seenNonZeroGroup = true;
                     isDocSoKhong = false;
                 }
             }
             // The top group is thousands of billions: "nghìn" before the billions group, "nghìn tỷ" when that group is empty.
-            string text3 = this.SubSpellVN(arg, text2.Substring(4, 3) == "000" ? "nghìn tỷ " : "nghìn ", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
-            text2 = text2.Substring(4);
-            arg = text2.Substring(0, 3);
+            string spelled = this.SubSpellVN(group, digits.Substring(4, 3) == "000" ? "nghìn tỷ " : "nghìn ", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
+            digits = digits.Substring(4);
+            group = digits.Substring(0, 3);
             isDocSoKhong = true;
-            if (arg != "000")
+            if (group != "000")
             {
-                if (!flag)
+                if (!seenNonZeroGroup)
                 {
-                    flag = true;
+                    seenNonZeroGroup = true;
                     isDocSoKhong = false;
                 }
             }
-            text3 += this.SubSpellVN(text2.Substring(0, 3), "tỷ ", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
-            text2 = text2.Substring(4);
-            arg = text2.Substring(0, 3);
+            spelled += this.SubSpellVN(digits.Substring(0, 3), "tỷ ", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
+            digits = digits.Substring(4);
+            group = digits.Substring(0, 3);
             isDocSoKhong = true;
-            if (arg != "000")
+            if (group != "000")
             {
-                if (!flag)
+                if (!seenNonZeroGroup)
                 {
-                    flag = true;
+                    seenNonZeroGroup = true;
                     isDocSoKhong = false;
                 }
             }
-            text3 += this.SubSpellVN(text2.Substring(0, 3), "triệu ", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
-            text2 = text2.Substring(4);
-            arg = text2.Substring(0, 3);
+            spelled += this.SubSpellVN(digits.Substring(0, 3), "triệu ", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
+            digits = digits.Substring(4);
+            group = digits.Substring(0, 3);
             isDocSoKhong = true;
-            if (arg != "000")
+            if (group != "000")
             {
-                if (!flag)
+                if (!seenNonZeroGroup)
                 {
-                    flag = true;
+                    seenNonZeroGroup = true;
                     isDocSoKhong = false;
                 }
             }
-            text3 += this.SubSpellVN(text2.Substring(0, 3), "nghìn ", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
-            text2 = text2.Substring(4);
-            arg = text2.Substring(0, 3);
+            spelled += this.SubSpellVN(digits.Substring(0, 3), "nghìn ", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
+            digits = digits.Substring(4);
+            group = digits.Substring(0, 3);
             isDocSoKhong = true;
-            if (arg != "000")
+            if (group != "000")
             {
-                if (!flag)
+                if (!seenNonZeroGroup)
                 {
                     isDocSoKhong = false;
                 }
             }
-            string text4 = this.SubSpellVN(text2.Substring(0, 3), "", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
-            text3 += text4;
+            spelled += this.SubSpellVN(digits.Substring(0, 3), "", glbDocZeroVND, glbDocSo4VND, isDocSoKhong);
             string donvi;
             if (maTienTe == "VND")
             {
@@ -128,36 +126,36 @@ namespace HoaDonBangKeToXML_V2 {
                 }
             }
 
-            if (text3 != "")
+            if (spelled != "")
             {
-                text3 = text3 + " " + donvi;
+                spelled = spelled + " " + donvi;
             }
             // Only non-VND currencies read the fraction; VND decimals left by a non-zero
             // glbIsSoLeVAT are dropped here.
             if (maTienTe != "VND")
             {
-                text2 = text2.Substring(4);
+                digits = digits.Substring(4);
                 // A leading "0" is prepended because SubSpellVN reads three digits from the front,
                 // and the fraction string after Substring(4) is "891" with no separator, giving
                 // "0891".
-                if (SubSpellVN("0" + text2.Substring(0, 3), donvi2, glbDocZeroVND, glbDocSo4VND, false) != "")
+                if (SubSpellVN("0" + digits.Substring(0, 3), donvi2, glbDocZeroVND, glbDocSo4VND, false) != "")
                 {
                   
                         // When the integer part is empty, the fraction stands alone without "và",
                         // e.g. 0.5 USD reads "năm trăm cents".
-                        text3 = ((text3.Trim() != "") ? (text3 + " và " + this.SubSpellVN("0" + text2.Substring(0, 3), donvi2, glbDocZeroVND, glbDocSo4VND, false)) : this.SubSpellVN("0" + text2.Substring(0, 3), donvi2, glbDocZeroVND, glbDocSo4VND, false));
+                        spelled = ((spelled.Trim() != "") ? (spelled + " và " + this.SubSpellVN("0" + digits.Substring(0, 3), donvi2, glbDocZeroVND, glbDocSo4VND, false)) : this.SubSpellVN("0" + digits.Substring(0, 3), donvi2, glbDocZeroVND, glbDocSo4VND, false));
                    
                 }
             }
-            // Text3 is empty when rounding leaves no spelled group or fraction, which reads as zero;
-            // capitalising only the first letter keeps the rest as spelled.
-            if (text3.Trim() == "")
+            // The spelled text is empty when rounding leaves no group or fraction, which reads as
+            // zero; capitalising only the first letter keeps the rest as spelled.
+            if (spelled.Trim() == "")
             {
                 return "Không " + donvi;
             }
-            text3 = text3.Trim().Substring(0, 1).ToUpper() + text3.Trim().Substring(1);
+            spelled = spelled.Trim().Substring(0, 1).ToUpper() + spelled.Trim().Substring(1);
             // Replace removes the double spaces left where group words already end in a space.
-            return (text + text3).Replace("  ", " ");
+            return spelled.Replace("  ", " ");
         }
 
         /// <summary>
