@@ -19,12 +19,12 @@ Partial Public Class clsMyAppParent
         Try
             Dim objFile As New Xml.XmlDocument
             Dim objNode As Xml.XmlNode
-            Dim flag As Boolean = False
+            Dim isFirstConfig As Boolean = False
 
 
             ' The file must exist before Load, which throws if it is missing. A missing file
             ' is recreated with defaults.
-            createFileConfigIfNotExists(flag)
+            createFileConfigIfNotExists(isFirstConfig)
 
             ' External DTDs or entities referenced in the file are not resolved during Load.
             objFile.XmlResolver = Nothing
@@ -121,9 +121,9 @@ Partial Public Class clsMyAppParent
 
 
             Dim ROOT As String
-            Dim flag As Boolean = False
+            Dim isFirstConfig As Boolean = False
 
-            createFileConfigIfNotExists(flag)
+            createFileConfigIfNotExists(isFirstConfig)
 
             objFile.XmlResolver = Nothing
             objFile.Load(AppStartupPath & "\" & CONFIG_FILE)
@@ -651,9 +651,9 @@ Partial Public Class clsMyAppParent
     Public Sub writeNodeFileConfig(ByVal nameNode As String, ByVal valueNode As String)
         Try
             Dim objFile As New Xml.XmlDocument
-            Dim flag As Boolean = False
+            Dim isFirstConfig As Boolean = False
 
-            createFileConfigIfNotExists(flag)
+            createFileConfigIfNotExists(isFirstConfig)
 
             objFile.XmlResolver = Nothing
             objFile.Load(AppStartupPath & "\" & CONFIG_FILE)
@@ -682,9 +682,9 @@ Partial Public Class clsMyAppParent
     Public Function readNodeFileConfig(ByVal nameNode As String) As String
         Try
             Dim objFile As New Xml.XmlDocument
-            Dim flag As Boolean = False
+            Dim isFirstConfig As Boolean = False
 
-            createFileConfigIfNotExists(flag)
+            createFileConfigIfNotExists(isFirstConfig)
 
             objFile.XmlResolver = Nothing
             objFile.Load(AppStartupPath & "\" & CONFIG_FILE)

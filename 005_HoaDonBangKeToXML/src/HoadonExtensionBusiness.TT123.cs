@@ -83,10 +83,10 @@ namespace HoaDonBangKeToXML
                         diaDiemXuatHDonTNCN = Common.CheckNullString(dr["ECUSSTRING"]);
                     }
                 }
-                string tenLoaiHoaDon = dst.Tables[0].Rows[0]["TEN_HINHTHUCTT"].ToString();
+                string tenHinhThucTT = dst.Tables[0].Rows[0]["TEN_HINHTHUCTT"].ToString();
                 // When the payment method has no lookup name, the raw HINH_THUC_TT value is used
                 // as the free-text payment description.
-                if (string.IsNullOrEmpty(tenLoaiHoaDon)) tenLoaiHoaDon = dst.Tables[0].Rows[0]["HINH_THUC_TT"].ToString();
+                if (string.IsNullOrEmpty(tenHinhThucTT)) tenHinhThucTT = dst.Tables[0].Rows[0]["HINH_THUC_TT"].ToString();
 
                 // Lấy cấu hình Hóa đơn để lấy các trường mở rộng
                 if (glbIsSuDungHoaDonExtension == 1)
@@ -183,7 +183,7 @@ namespace HoaDonBangKeToXML
                     // A known payment code goes in HTTToan. Otherwise the descriptive name goes in
                     // THTTTKhac, so only one of the two is written.
                     if (maHinhThucThanhToan != "") str.Append("<HTTToan>" + Common.ConvertXMLData(maHinhThucThanhToan) + "</HTTToan>");
-                    else str.Append("<THTTTKhac>" + Common.ConvertXMLData(tenLoaiHoaDon) + "</THTTTKhac>");
+                    else str.Append("<THTTTKhac>" + Common.ConvertXMLData(tenHinhThucTT) + "</THTTTKhac>");
                 }
                 str.Append("<MSTDVCCHDDTu>0101300842</MSTDVCCHDDTu>");
 

@@ -82,9 +82,9 @@ namespace HoaDonBangKeToXML
                     }
                 }
                 // Falls back to the raw payment code when no name joins.
-                string ShortName = dsHoadon.Tables[0].Rows[0]["TEN_HINHTHUCTT"].ToString();
-                if (string.IsNullOrEmpty(ShortName))
-                    ShortName = Common.ConvertXMLData(dsHoadon.Tables[0].Rows[0]["HINH_THUC_TT"].ToString());
+                string tenHinhThucTT = dsHoadon.Tables[0].Rows[0]["TEN_HINHTHUCTT"].ToString();
+                if (string.IsNullOrEmpty(tenHinhThucTT))
+                    tenHinhThucTT = Common.ConvertXMLData(dsHoadon.Tables[0].Rows[0]["HINH_THUC_TT"].ToString());
 
                 //Xuat extension
                 if (glbIsSuDungHoaDonExtension == 1)
@@ -738,7 +738,7 @@ namespace HoaDonBangKeToXML
 
                     // Thong tin khac: Hinh thuc TT
                     dt.Append("<TTKhac>");
-                    dt.Append("<TTin><TTruong>Hình thức TT</TTruong><KDLieu>string</KDLieu><DLieu>" + ShortName + "</DLieu></TTin>");
+                    dt.Append("<TTin><TTruong>Hình thức TT</TTruong><KDLieu>string</KDLieu><DLieu>" + tenHinhThucTT + "</DLieu></TTin>");
 
                     // The amount in words in foreign currency is added only when present.
                     string ValuesBangChuNT = Common.CheckNullString(drHoaDon["TONG_THANH_TOAN_BANG_CHU_NT"].ToString());
@@ -748,7 +748,7 @@ namespace HoaDonBangKeToXML
                         dt.Append("<TTin><TTruong>Tong TT bang chu NT</TTruong><KDLieu>string</KDLieu><DLieu>" + ValuesBangChuNT + "</DLieu></TTin>");
                     }
 
-                    dt.Append("<TTin><TTruong>Hình thức TT</TTruong><KDLieu>string</KDLieu><DLieu>" + ShortName + "</DLieu></TTin>");
+                    dt.Append("<TTin><TTruong>Hình thức TT</TTruong><KDLieu>string</KDLieu><DLieu>" + tenHinhThucTT + "</DLieu></TTin>");
 
                     // Position 4 nodes are appended bare because they already sit inside the
                     // payment TTKhac opened above.
