@@ -179,19 +179,19 @@ namespace TruyenNhanTVAN
                 {
                     obThongBao.GChu = XML_DSLDKCNhan(strXML);
                 }
-                else if (mltDiep == 204 && MA_LOAI == 400)//loi bien the Hoa don
+                else if (mltDiep == 204 && MA_LOAI == (int)EnumLoaiThongDiep.BangDuLieuTongHop)//loi bien the Hoa don
                 {
                     obThongBao.GChu = XML_LBTHKXDau(strXML);
                 }
-                else if (mltDiep == 204 && MA_LOAI == 200)//thay the phat hanh
+                else if (mltDiep == 204 && MA_LOAI == (int)EnumLoaiThongDiep.GuiHoaDonCapMa)//thay the phat hanh
                 {
                     obThongBao.GChu = XML_LCMa_DSLDo(strXML);
                 }
-                else if (mltDiep == 999 && MA_LOAI == 200)//thay the phat hanh
+                else if (mltDiep == 999 && MA_LOAI == (int)EnumLoaiThongDiep.GuiHoaDonCapMa)//thay the phat hanh
                 {
                     obThongBao.GChu = XML_LCMa_DSLDo(strXML);
                 }
-                else if (mltDiep == 204 && MA_LOAI == 300)//kiem tra cap phat hoa don
+                else if (mltDiep == 204 && MA_LOAI == (int)EnumLoaiThongDiep.ThongBaoSaiSot)//kiem tra cap phat hoa don
                 {
                     obThongBao.GChu = XML_LHDKMa_DSLDo(strXML);
                 }

@@ -494,11 +494,11 @@ namespace TruyenNhanTVAN
                 int SoLuong = 1;
                 int SoLuongBG = 1;
                 byte[] MsgString = null;
-                if (LoaiThongDiep == 203 || LoaiThongDiep == 400)
+                if (LoaiThongDiep == (int)EnumLoaiThongDiep.ChuyenDuLieuDHKhongMa || LoaiThongDiep == (int)EnumLoaiThongDiep.BangDuLieuTongHop)
                 {
                     // TaoXMLGui sets the real count on every call.
                     SoLuongBG = 0;
-                    if (LoaiThongDiep == 203) SoLuong = SoLuongGui203;
+                    if (LoaiThongDiep == (int)EnumLoaiThongDiep.ChuyenDuLieuDHKhongMa) SoLuong = SoLuongGui203;
                     else SoLuong = SoLuongGui_400;
                     bool iStop = false;
                     while (!iStop)
@@ -537,7 +537,7 @@ namespace TruyenNhanTVAN
                         }
                     }
                 }
-                else if (LoaiThongDiep == 200 || LoaiThongDiep == 100||LoaiThongDiep==300)
+                else if (LoaiThongDiep == (int)EnumLoaiThongDiep.GuiHoaDonCapMa || LoaiThongDiep == (int)EnumLoaiThongDiep.GuiToKhaiDangKy||LoaiThongDiep==(int)EnumLoaiThongDiep.ThongBaoSaiSot)
                 {
                     XmlDuLieu = TaoXMLGui(LoaiThongDiep, SoLuong, MaSoThue, connection, ref error, ref DanhSachOut, ref SoLuongBG, DanhSachID, GuiTDInput);
                     if (string.IsNullOrEmpty(XmlDuLieu)) return null;
@@ -595,7 +595,7 @@ namespace TruyenNhanTVAN
                 }
                 // Type 203 (invoices sent for a tax authority code) reads either the caller's XML
                 // list or unsent rows from the database.
-                if (LoaiThongDiep == 203)
+                if (LoaiThongDiep == (int)EnumLoaiThongDiep.ChuyenDuLieuDHKhongMa)
                 {
                     // Caller-supplied XML. Items sent in earlier passes are flagged DaGui = 1 on
                     // the shared input object, so each pass takes the next SoLuong unsent items.
@@ -696,7 +696,7 @@ namespace TruyenNhanTVAN
                         }
                     }
                 }
-                else if (LoaiThongDiep == 100)
+                else if (LoaiThongDiep == (int)EnumLoaiThongDiep.GuiToKhaiDangKy)
                 {
                     // sID must be non-empty. A null DanhSachID produces IN (), which fails as SQL.
                     sSql = string.Format("Select NOI_DUNG_XML,DDKSD_VOI_CQTHUEID From DDKSD_VOI_CQTHUE Where MA_DV ='{0}' And isnull(TRANG_THAI_TRUYEN_NHAN,0)=0 And NOI_DUNG_XML is not null And DDKSD_VOI_CQTHUEID in ({1}) ", ChuanHoaSql(MaSoThue), sID);
@@ -712,7 +712,7 @@ namespace TruyenNhanTVAN
                     DanhSachOut.Add(dtCT);                   
                 }
                 // Gửi thống điệp bảng tổng hợp dữ liêu hóa đơn
-                else if (LoaiThongDiep == 400)
+                else if (LoaiThongDiep == (int)EnumLoaiThongDiep.BangDuLieuTongHop)
                 {                  
                     if (GuiTDInput == null || (GuiTDInput != null && GuiTDInput.certDefault == null))
                     {
@@ -788,7 +788,7 @@ namespace TruyenNhanTVAN
                     XmlDuLieu.Append(xmlSigned);
                 }
                 // gửi thông báo hóa đơn đã lập
-                else if (LoaiThongDiep == 200)
+                else if (LoaiThongDiep == (int)EnumLoaiThongDiep.GuiHoaDonCapMa)
                 {
                     if (GuiTDInput == null || (GuiTDInput != null && string.IsNullOrEmpty(GuiTDInput.XmlDuLieu)))
                     {
@@ -810,7 +810,7 @@ namespace TruyenNhanTVAN
                     DanhSachOut.Add(dtCT);
                     XmlDuLieu.Append(GuiTDInput.XmlDuLieu);
                 }
-                else if (LoaiThongDiep == 300)
+                else if (LoaiThongDiep == (int)EnumLoaiThongDiep.ThongBaoSaiSot)
                 {
                     // Combined notice: the header id is recorded with GUID "350" beside its
                     // invoices. LayKetQuaThongDiep uses that GUID to find the header again.
@@ -1246,8 +1246,8 @@ namespace TruyenNhanTVAN
                 // An empty list throws at Substring below, and the method then returns 0.
                 for (int i = 0; i < DanhSachChiTiet.Count; i++) ID += DanhSachChiTiet[i].IDNghiepVu.ToString() + ",";
                 ID = ID.Substring(0, ID.Length - 1);
-                if (LoaiThongDiep == 100) sSql = string.Format("UPDATE DDKSD_VOI_CQTHUE set TRANG_THAI_TRUYEN_NHAN =1  where DDKSD_VOI_CQTHUEID in ({0})", ID);
-                else if (LoaiThongDiep == 300) sSql = string.Format("UPDATE DHOADON set TRANG_THAI_TRUYEN_NHAN_SAI_SOT =1,THOI_GIAN_TRUYEN_NHAN_SAI_SOT ='{1}' where DHOADONID in ({0})", ID, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"));
+                if (LoaiThongDiep == (int)EnumLoaiThongDiep.GuiToKhaiDangKy) sSql = string.Format("UPDATE DDKSD_VOI_CQTHUE set TRANG_THAI_TRUYEN_NHAN =1  where DDKSD_VOI_CQTHUEID in ({0})", ID);
+                else if (LoaiThongDiep == (int)EnumLoaiThongDiep.ThongBaoSaiSot) sSql = string.Format("UPDATE DHOADON set TRANG_THAI_TRUYEN_NHAN_SAI_SOT =1,THOI_GIAN_TRUYEN_NHAN_SAI_SOT ='{1}' where DHOADONID in ({0})", ID, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"));
                 else sSql = string.Format("UPDATE DHOADON set TRANG_THAI_TRUYEN_NHAN =1,THOI_GIAN_TRUYEN_NHAN ='{1}' where DHOADONID in ({0})", ID, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"));
                 SqlHelper.ExecuteNonQuery(connection, CommandType.Text, sSql);
             }

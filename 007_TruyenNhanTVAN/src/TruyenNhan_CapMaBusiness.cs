@@ -55,7 +55,7 @@ namespace TruyenNhanTVAN
                 clsThongTinThongDiep objThongDiep = null;
                 // A transfer transaction of type 1000 is opened first. Every exit path below,
                 // including the catch, closes it with DongTransactionTruyenNhan.
-                if (!TruyenNhanBusiness.TaoTransactionTruyenNhan(1000, MaSoThue, connection, ref sError, GuiTDInput.NguoiXuLy))
+                if (!TruyenNhanBusiness.TaoTransactionTruyenNhan((int)EnumLoaiThongDiep.GuiHoaDonCapMa_TheoLo, MaSoThue, connection, ref sError, GuiTDInput.NguoiXuLy))
                 {
                     GuiTDOutput.error = sError;
                     return 0;
@@ -67,7 +67,7 @@ namespace TruyenNhanTVAN
                 {
                     if (string.IsNullOrEmpty(sError)) sError = "Không tạo được thông điệp";
                     GuiTDOutput.error = sError;
-                    TruyenNhanBusiness.DongTransactionTruyenNhan(1000, MaSoThue, connection, ref sError);
+                    TruyenNhanBusiness.DongTransactionTruyenNhan((int)EnumLoaiThongDiep.GuiHoaDonCapMa_TheoLo, MaSoThue, connection, ref sError);
                     return 0;
                 }
                 GuiTDOutput.MaThongDiep = new List<string>();
@@ -78,7 +78,7 @@ namespace TruyenNhanTVAN
                 if (iResult <= 0)
                 {
                     GuiTDOutput.error = sError;
-                    TruyenNhanBusiness.DongTransactionTruyenNhan(1000, MaSoThue, connection, ref sError);
+                    TruyenNhanBusiness.DongTransactionTruyenNhan((int)EnumLoaiThongDiep.GuiHoaDonCapMa_TheoLo, MaSoThue, connection, ref sError);
                     return 0;
                 }
                 /// Gửi xuống tvan
@@ -86,7 +86,7 @@ namespace TruyenNhanTVAN
                 if (iResult <= 0)
                 {
                     GuiTDOutput.error = sError;
-                    TruyenNhanBusiness.DongTransactionTruyenNhan(1000, MaSoThue, connection, ref sError);
+                    TruyenNhanBusiness.DongTransactionTruyenNhan((int)EnumLoaiThongDiep.GuiHoaDonCapMa_TheoLo, MaSoThue, connection, ref sError);
                     // The transaction is closed first, and the parent row is then marked with send
                     // status -1 and the error text.
                     TruyenNhanBusiness.CapNhatTrangThaiGuiThongDiep(objThongDiep.MTDiep, -1, GuiTDOutput.error, connection, ref sError);
@@ -97,7 +97,7 @@ namespace TruyenNhanTVAN
                 if (iResult <= 0)
                 {
                     GuiTDOutput.error = sError;
-                    TruyenNhanBusiness.DongTransactionTruyenNhan(1000, MaSoThue, connection, ref sError);
+                    TruyenNhanBusiness.DongTransactionTruyenNhan((int)EnumLoaiThongDiep.GuiHoaDonCapMa_TheoLo, MaSoThue, connection, ref sError);
                     return 0;
                 }
                 // Invoices are marked as transmitted only after the send and the status update
@@ -106,15 +106,15 @@ namespace TruyenNhanTVAN
                 if (iResult <= 0)
                 {
                     GuiTDOutput.error = sError;
-                    TruyenNhanBusiness.DongTransactionTruyenNhan(1000, MaSoThue, connection, ref sError);
+                    TruyenNhanBusiness.DongTransactionTruyenNhan((int)EnumLoaiThongDiep.GuiHoaDonCapMa_TheoLo, MaSoThue, connection, ref sError);
                     return 0;
                 }
-                TruyenNhanBusiness.DongTransactionTruyenNhan(1000, MaSoThue, connection, ref sError);
+                TruyenNhanBusiness.DongTransactionTruyenNhan((int)EnumLoaiThongDiep.GuiHoaDonCapMa_TheoLo, MaSoThue, connection, ref sError);
                 return 1;
             }
             catch (Exception ex)
             {
-                TruyenNhanBusiness.DongTransactionTruyenNhan(1000, MaSoThue, connection, ref sError);
+                TruyenNhanBusiness.DongTransactionTruyenNhan((int)EnumLoaiThongDiep.GuiHoaDonCapMa_TheoLo, MaSoThue, connection, ref sError);
                 GuiTDOutput.error = ex.Message + "_TheoLo_GuiThongDiep_CapMa";
             }
             return 0;
@@ -337,7 +337,7 @@ namespace TruyenNhanTVAN
                 }
                 objThongDiep = new clsThongTinThongDiep();
                 objThongDiep.MST = MaSoThue;
-                objThongDiep.MLTDiep = 1000;
+                objThongDiep.MLTDiep = (int)EnumLoaiThongDiep.GuiHoaDonCapMa_TheoLo;
                 // The message code is "P", then the tax code without dashes, then 32 uppercase hex
                 // digits from a new Guid. It is unique per send, and replies are matched on it
                 // through MTDTChieu.
@@ -372,7 +372,7 @@ namespace TruyenNhanTVAN
                     // The input item itself is rewritten. Callers that reuse GuiTDInput will see
                     // the wrapped, declaration-free text.
                     GuiTDInput.DanhSachXML[i].NoiDungXML = "<DLieu>" + GuiTDInput.DanhSachXML[i].NoiDungXML + "</DLieu>";
-                    string sTDCon = TruyenNhanBusiness.DongGoiThongDiep(200, 1, MaSoThue, TruyenNhanBusiness.TVANT_MST, GuiTDInput.DanhSachXML[i].NoiDungXML, ref objThongDiepCon, ref error, "");
+                    string sTDCon = TruyenNhanBusiness.DongGoiThongDiep((int)EnumLoaiThongDiep.GuiHoaDonCapMa, 1, MaSoThue, TruyenNhanBusiness.TVANT_MST, GuiTDInput.DanhSachXML[i].NoiDungXML, ref objThongDiepCon, ref error, "");
                     xmlThongDiep.Append(sTDCon);
                     // The packed child XML is kept on the child so it can be stored per child row
                     // when LuiFile_Gui is 0.
