@@ -351,8 +351,7 @@ namespace BRAVOVIA.WebServiceDongBo
         {
             try
             {
-                bool dongboid = DongBoBusiness.dongBoFile(guid_dhoadon, filename, loai, duongdan, filebyte, nguoitao);
-                return dongboid;
+                return DongBoBusiness.dongBoFile(guid_dhoadon, filename, loai, duongdan, filebyte, nguoitao);
             }
             catch (Exception)
             {
