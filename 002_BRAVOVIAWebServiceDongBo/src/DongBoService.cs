@@ -308,7 +308,6 @@ namespace BRAVOVIA.WebServiceDongBo
                         if (dongboid <= 0)
                         {
                             p_r.TransactionStatus = 0;
-                            p_r.TransactionStatus = 0;
                             MsgError msg = MsgLib.LoiHeThongServer;
                             msg.Description = "Không lưu được hóa đơn";
                             p_r.MsgError = msg;
@@ -322,7 +321,6 @@ namespace BRAVOVIA.WebServiceDongBo
                     }
                     catch (Exception ex)
                     {
-                        p_r.TransactionStatus = 0;
                         p_r.TransactionStatus = 0;
                         MsgError msg = MsgLib.LoiHeThongServer;
                         msg.Description = ex.Message;
@@ -506,7 +504,6 @@ namespace BRAVOVIA.WebServiceDongBo
                         if (dongboid <= 0)
                         {
                             p_r.TransactionStatus = 0;
-                            p_r.TransactionStatus = 0;
                             MsgError msg = MsgLib.LoiHeThongServer;
                             msg.Description = "Không lưu được hóa đơn";
                             p_r.MsgError = msg;
@@ -520,7 +517,6 @@ namespace BRAVOVIA.WebServiceDongBo
                     }
                     catch (Exception ex)
                     {
-                        p_r.TransactionStatus = 0;
                         p_r.TransactionStatus = 0;
                         MsgError msg = MsgLib.LoiHeThongServer;
                         msg.Description = ex.Message;
@@ -609,7 +605,6 @@ namespace BRAVOVIA.WebServiceDongBo
                     if (dongboid <= 0)
                     {
                         p_r.TransactionStatus = 0;
-                        p_r.TransactionStatus = 0;
                         MsgError msg = MsgLib.LoiHeThongServer;
                         msg.Description = "Không lưu được hóa đơn";
                         p_r.MsgError = msg;
@@ -623,7 +618,6 @@ namespace BRAVOVIA.WebServiceDongBo
                 }
                 catch (Exception ex)
                 {
-                    p_r.TransactionStatus = 0;
                     p_r.TransactionStatus = 0;
                     MsgError msg = MsgLib.LoiHeThongServer;
                     msg.Description = ex.Message;
@@ -650,7 +644,6 @@ namespace BRAVOVIA.WebServiceDongBo
                     if (dongboid <= 0)
                     {
                         p_r.TransactionStatus = 0;
-                        p_r.TransactionStatus = 0;
                         MsgError msg = MsgLib.LoiHeThongServer;
                         msg.Description = "Không lưu được hóa đơn";
                         p_r.MsgError = msg;
@@ -664,7 +657,6 @@ namespace BRAVOVIA.WebServiceDongBo
                 }
                 catch (Exception ex)
                 {
-                    p_r.TransactionStatus = 0;
                     p_r.TransactionStatus = 0;
                     MsgError msg = MsgLib.LoiHeThongServer;
                     msg.Description = ex.Message;
@@ -796,7 +788,6 @@ namespace BRAVOVIA.WebServiceDongBo
                         if (dongboid <= 0)
                         {
                             p_r.TransactionStatus = 0;
-                            p_r.TransactionStatus = 0;
                             MsgError msg = MsgLib.LoiHeThongServer;
                             msg.Description = "Không lưu được mẫu hóa đơn";
                             p_r.MsgError = msg;
@@ -810,7 +801,6 @@ namespace BRAVOVIA.WebServiceDongBo
                     }
                     catch (Exception ex)
                     {
-                        p_r.TransactionStatus = 0;
                         p_r.TransactionStatus = 0;
                         MsgError msg = MsgLib.LoiHeThongServer;
                         msg.Description = ex.Message;

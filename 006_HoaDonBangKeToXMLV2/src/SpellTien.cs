@@ -165,8 +165,6 @@ namespace HoaDonBangKeToXML_V2 {
         private string SubSpellVN(string vStr, string donvi, string glbDocZeroVND, string glbDocSo4VND, bool isDocSoKhong = false)
         {
             string ret = "";
-
-            ret = "";
             switch (vStr.Substring(0, 1))
             {
                 case "1": ret = "một trăm "; break;
