@@ -263,7 +263,7 @@ namespace HoaDonBangKeToXML
                 strb.Append(@"<inv:payments>");
                 strb.Append(@"<inv:payment>");
                 // The payment name and note are appended through ConvertXMLData.
-                strb.Append(@"<inv:paymentMethodName>" + Common.ConvertXMLData(Common.CheckNullString(tenHinhThucTT)) + "</inv:paymentMethodName>");
+                strb.Append(@"<inv:paymentMethodName>" + Common.ConvertXMLData(tenHinhThucTT) + "</inv:paymentMethodName>");
 
                 strb.Append(@"<inv:paymentNote>" + Common.ConvertXMLData(Common.CheckNullString(ds.Tables[0].Rows[0]["THOI_HAN_THANH_TOAN"])) + "</inv:paymentNote>");
                 strb.Append(@"</inv:payment>");
