@@ -296,10 +296,10 @@ namespace EinvoiceDongBoClient
                             }
                             else
                             {
-                                // This assumes at least one stored file exists for the invoice.
-                                // With no DHOADON_FILE rows, Rows[0] throws and the catch ends the
-                                // whole batch.
-                                dataHoaDonFile.Tables[0].Rows[0]["BANG_KE_DATA"] = dataHoaDon.Tables[0].Rows[0]["NOI_DUNG_BANG_KE"];
+                                // The bang ke content goes on the first stored file. With no
+                                // DHOADON_FILE rows this step is skipped.
+                                if (dataHoaDonFile.Tables[0].Rows.Count > 0)
+                                    dataHoaDonFile.Tables[0].Rows[0]["BANG_KE_DATA"] = dataHoaDon.Tables[0].Rows[0]["NOI_DUNG_BANG_KE"];
                                 if (dataHoaDonFile.Tables[0].Rows.Count >= 2)
                                 {
                                     // When there are two or more files, any .zip file is removed
@@ -501,17 +501,17 @@ namespace EinvoiceDongBoClient
                             row1["DHOADONID"] = dataHoaDon.Tables[0].Rows[0]["DHOADONID"];
                             row1["FILE_TYPE"] = 0;
                             row1["FILE_NAME"] = "";
-                            row1["FILE_SIZE"] = ((byte[])dataHoaDon.Tables[0].Rows[0]["NOI_DUNG"]).Length; ;
+                            row1["FILE_SIZE"] = (dataHoaDon.Tables[0].Rows[0]["NOI_DUNG"] as byte[] ?? new byte[0]).Length; ;
                             row1["FILE_DATECREATE"] = dataHoaDon.Tables[0].Rows[0]["NGAY_XAC_THUC"]; ;
                             row1["FILE_FORMAT"] = 0;
                             row1["GUID_DHOADON"] = dataHoaDon.Tables[0].Rows[0]["GUID_DHOADON"]; ;
                             row1["FILE_ISSIGN"] = 0;
                             row1["USER_CREATE"] = dataHoaDon.Tables[0].Rows[0]["BEN_BAN_MA_DV"]; ;
-                            byte[] bb = (byte[])dataHoaDon.Tables[0].Rows[0]["NOI_DUNG"];
+                            byte[] bb = dataHoaDon.Tables[0].Rows[0]["NOI_DUNG"] as byte[];
                             // In this path NOI_DUNG is a GZip-compressed UTF-8 byte array from
                             // DHOADON_DIENTU_FILE. It is inflated to text before being sent as
-                            // XML_DATA. A DBNull value cannot be cast to byte[] and throws. The
-                            // catch then ends the whole batch, not just this invoice.
+                            // XML_DATA. A DBNull value gives a null array, which becomes an
+                            // empty string.
                             row1["XML_DATA"] = ConvertDecompress(bb);
 
                             row1["BANG_KE_DATA"] = dataHoaDon.Tables[0].Rows[0]["NOI_DUNG_BANG_KE"];
@@ -907,9 +907,8 @@ namespace EinvoiceDongBoClient
                                     }
                                 }
                                 // If no ".pdf" file was found, dhoadon_fileid stays empty, and the
-                                // query text ends up as "DHOADON_FILEID = and ...", which SQL
-                                // Server rejects.
-                                sql = string.Format("SELECT * from  DHOADON_FILE_PARTITION  where DHOADON_FILEID ={0} and MA_DV='{1}'", dhoadon_fileid, ma_dv.Replace("'", "''"));
+                                // query compares against NULL, so it returns no rows.
+                                sql = string.Format("SELECT * from  DHOADON_FILE_PARTITION  where DHOADON_FILEID ={0} and MA_DV='{1}'", string.IsNullOrEmpty(dhoadon_fileid) ? "NULL" : dhoadon_fileid, ma_dv.Replace("'", "''"));
 
                             }
                             else
