@@ -88,10 +88,12 @@ Public Class clsMyApp
             ' FEATURE_BROWSER_EMULATION holds one value per executable name and sets the IE
             ' rendering mode for browser controls hosted in that process. CreateSubKey opens the
             ' key, or creates it if missing.
-            Dim ieVerNum As Integer = CInt(CheckNumber(Registry.CurrentUser.CreateSubKey("Software\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION").GetValue(FileHelpExe)))
-            ' The value is rewritten only when below 9999, so existing higher settings are kept
-            ' and repeat calls skip the write.
-            If ieVerNum < 9999 Then Registry.CurrentUser.CreateSubKey("Software\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION").SetValue(FileHelpExe, "9999", RegistryValueKind.DWord)
+            Using feKey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION")
+                Dim ieVerNum As Integer = CInt(CheckNumber(feKey.GetValue(FileHelpExe)))
+                ' The value is rewritten only when below 9999, so existing higher settings are kept
+                ' and repeat calls skip the write.
+                If ieVerNum < 9999 Then feKey.SetValue(FileHelpExe, "9999", RegistryValueKind.DWord)
+            End Using
             Dim Info As New System.Diagnostics.ProcessStartInfo(AppStartupPath & "\" & FileHelpExe, "-runhelp " & LinkHelp & " " & id)
             System.Diagnostics.Process.Start(Info)
         Catch ex As Exception
