@@ -261,7 +261,7 @@ Partial Public Class clsMyAppParent
 
     End Function
     Sub SetToolTipFontControl(ByVal ttp As ToolTip, ByVal ctl As Control, ByVal strTitle As String)
-        If glbIsFontUnicode_ToolTip Then
+        If Not glbIsFontUnicode_ToolTip Then
             ttp.SetToolTip(ctl, ConvertFontUnicode2TCVN(strTitle))
         Else
             ttp.SetToolTip(ctl, strTitle)
@@ -339,7 +339,7 @@ Partial Public Class clsMyAppParent
         Dim TimeStart As Date = Date.Now
         ' The query runs on Misa_glbConn but takes e.Command's transaction, so e.Command must also
         ' be running on Misa_glbConn.
-        Dim cmdID As New SqlCommand("SELECT IDENT_CURRENT('" & SqlLiteral(e.Row.Table.TableName) & "')", CType(Misa_glbConn, SqlConnection))
+        Dim cmdID As New SqlCommand("Select @@IDENTITY", CType(Misa_glbConn, SqlConnection))
         cmdID.Transaction = e.Command.Transaction
         e.Row(e.Row.Table.TableName & "ID") = cmdID.ExecuteScalar
         e.Row.AcceptChanges()
@@ -354,10 +354,14 @@ Partial Public Class clsMyAppParent
         End If
     End Sub
     ''' <summary>
-    ''' Unlike the other handlers, this one runs for every row state. It needs a GUID_&lt;table&gt;
+    ''' Unlike the other handlers, this one also runs for modified rows; only deleted rows are
+    ''' skipped. It needs a GUID_&lt;table&gt;
     ''' column that holds a value unique within the table.
     ''' </summary>
     Private Sub SQLAdapterRowUpdatedGetIDByGuid(ByVal sender As Object, ByVal e As SqlRowUpdatedEventArgs)
+        If e.Row.RowState = DataRowState.Deleted Then
+            Return
+        End If
         Dim TimeStart As Date = Date.Now
 
         Dim strGuid As String = CheckNullString(e.Row("GUID_" & e.Row.Table.TableName))
@@ -441,7 +445,10 @@ Partial Public Class clsMyAppParent
             End Select
             SubKey = ParentKey.OpenSubKey(SubKeyName)
             ' A missing key or value gives "", because CStr(Nothing) is "".
-            If SubKey IsNot Nothing Then strValue = CStr(SubKey.GetValue(ValueName))
+            If SubKey IsNot Nothing Then
+                strValue = CStr(SubKey.GetValue(ValueName))
+                SubKey.Close()
+            End If
             Return strValue
         Catch ex As Exception
             Try
@@ -486,6 +493,8 @@ Partial Public Class clsMyAppParent
             Catch ex1 As Exception
             End Try
             Return False
+        Finally
+            If SubKey IsNot Nothing Then SubKey.Close()
         End Try
     End Function
 
@@ -574,8 +583,8 @@ Partial Public Class clsMyAppParent
         If ds.Tables(0).Rows.Count = 0 Then
             GetSYSPARA_String = ""
         Else
-            ' CStr throws on a DBNull value. The ByDN readers use & "" instead, which gives "".
-            GetSYSPARA_String = CStr(ds.Tables(0).Rows(0)("ECUSString"))
+            ' A DBNull value gives "", as in the ByDN readers.
+            GetSYSPARA_String = CheckNullString(ds.Tables(0).Rows(0)("ECUSString"))
         End If
         ds = Nothing
 
@@ -608,8 +617,8 @@ Partial Public Class clsMyAppParent
         If ds.Tables(0).Rows.Count = 0 Then
             GetSYSPARA_Number = 0
         Else
-            ' A missing row gives 0, but a row holding DBNull throws at CDbl.
-            GetSYSPARA_Number = CDbl(ds.Tables(0).Rows(0)("ECUSNumber"))
+            ' A missing row gives 0, and a row holding DBNull is read through CheckNullNumber.
+            GetSYSPARA_Number = CDbl(CheckNullNumber(ds.Tables(0).Rows(0)("ECUSNumber")))
         End If
         ds = Nothing
 
