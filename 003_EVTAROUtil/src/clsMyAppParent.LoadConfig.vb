@@ -14,7 +14,7 @@ Partial Public Class clsMyAppParent
     Public Sub LoadMyAppConfig()
 
         glbGuiQuaOutLook = CheckNumber(GetSYSPARA_String_ByDN("SU_DUNG_OUTLOOK"))
-        glbGuiBanTheHien = CheckNullNumber(GetSetHLU(APP_NAME, glbGuiBanTheHien, "GUI_BAN_THE_HIEN", ""))
+        glbGuiBanTheHien = CheckNullNumber(GetSetHLU(APP_NAME, Reg_Key_UserInfo, "GUI_BAN_THE_HIEN", ""))
 
         Key_LOCAL_IS_SERVER = CheckNullString(GetSetHLU(APP_NAME, Reg_Key_UserInfo, "Key_LOCAL_IS_SERVER", ""))
         ' An empty registry value is stored as "0", so this key is never left empty after loading.
