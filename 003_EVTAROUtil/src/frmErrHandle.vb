@@ -40,6 +40,7 @@ Public Class frmErrHandle
         objApp.CheckFont()
         objApp.SetFontTitleForm(obj, False)
         obj.ShowDialog()
+        obj.Dispose()
         ' This dialog closes once the send form returns, whatever its result.
         Me.Close()
     End Sub
