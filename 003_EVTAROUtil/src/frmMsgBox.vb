@@ -14,7 +14,9 @@ Public Class frmMsgBox
 
 
     Private Sub frmMsgBox_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
-
+        If AutoClose AndAlso Not Timer1.Enabled Then
+            Timer1.Start()
+        End If
     End Sub
 
     Private Sub frmMsgBox_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -174,16 +176,17 @@ Public Class frmMsgBox
     Private Sub frmMsgBox_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Shown
         SetDefaultCommand()
         If AutoClose Then
+            Timer1.Interval = Timer1.Interval + timeSleep
             Timer1.Start()
         End If
     End Sub
 
     ''' <summary>
-    ''' Timer1 keeps the default 100 ms interval, so the form closes about 100 ms plus timeSleep ms
-    ''' after Shown. Sleep blocks the UI thread, and the result is always Ok whatever the style.
+    ''' Shown adds timeSleep to Timer1's default 100 ms interval, so the form closes about 100 ms
+    ''' plus timeSleep ms after Shown. The result is always Ok whatever the style.
     ''' </summary>
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        System.Threading.Thread.Sleep(timeSleep)
+        Timer1.Stop()
         ResultMessage = MsgBoxResult.Ok
         Me.Close()
     End Sub
