@@ -32,6 +32,9 @@ Public Class frmMsgBoxTooltip
     Private Height As Long
 
     Private Sub frmMsgBoxTooltip_Activated(sender As Object, e As EventArgs) Handles Me.Activated
+        If AutoClose AndAlso Not Timer1.Enabled Then
+            Timer1.Start()
+        End If
     End Sub
 
     Private Sub frmMsgBoxTooltip_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -67,14 +70,13 @@ Public Class frmMsgBoxTooltip
         ' For 3 lines this is 148.
         Dim iFormHeight As Integer = iLine * 16 + 100
 
-        ' Split takes only the first character of vbCrLf here, so pieces break at CR and each
-        ' later piece starts with LF. Lengths count that LF and the leading space.
-        Dim arr1() As String = sDisplayMessageNextStep.Split(vbCrLf)
+        ' Pieces break at each CR LF pair. Lengths are measured without the leading space.
+        Dim arr1() As String = sDisplayMessageNextStep.Split(New String() {vbCrLf}, StringSplitOptions.None)
         Dim sLenght As Long = 0
         Dim k As Long
         For k = 0 To arr1.Length - 1
-            If sLenght < arr1(k).Length Then
-                sLenght = arr1(k).Length
+            If sLenght < arr1(k).Trim().Length Then
+                sLenght = arr1(k).Trim().Length
             End If
         Next
         If sLenght <= 15 Then
@@ -113,7 +115,7 @@ Public Class frmMsgBoxTooltip
         ' With maxLine 4, six pieces add 26 px, and the icons move down by half of that.
         If arr1.Length > maxLine Then
             Dim heightFixAdd As Integer = (arr1.Length - maxLine) * 13
-            Height = Height + heightFixAdd
+            iFormHeight = iFormHeight + heightFixAdd
             lblMsg.Height = lblMsg.Height + heightFixAdd
             Pic_info.Location = New System.Drawing.Point(Pic_info.Location.X, Pic_info.Location.Y + Math.Round(heightFixAdd / 2))
             Pic_Question.Location = New System.Drawing.Point(Pic_Question.Location.X, Pic_Question.Location.Y + Math.Round(heightFixAdd / 2))
@@ -214,17 +216,18 @@ Public Class frmMsgBoxTooltip
     Private Sub frmMsgBox_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         SetDefaultCommand()
         If AutoClose Then
+            Timer1.Interval = Timer1.Interval + timeSleep
             Timer1.Start()
         End If
     End Sub
 
     ''' <summary>
-    ''' The designer sets no Interval, so the timer fires after the default 100 ms. Sleep(timeSleep)
-    ''' then blocks the UI thread before closing. Auto-close always reports vbOK, whatever buttons
+    ''' The designer sets no Interval, so Shown adds timeSleep to the default 100 ms and the timer
+    ''' fires once after both. Auto-close always reports vbOK, whatever buttons
     ''' are shown.
     ''' </summary>
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
-        System.Threading.Thread.Sleep(timeSleep)
+        Timer1.Stop()
         ResultMessage = vbOK
         Me.Close()
     End Sub
