@@ -489,8 +489,8 @@ Public Class frmSendError
 
     ''' <summary>
     ''' Returns Object, which holds a Byte() only on success. On any error it shows a message and
-    ''' returns a bare Object, so passing that to Convert.ToBase64String then throws. Opening with
-    ''' ReadWrite access needs write permission on the file.
+    ''' returns a bare Object, so passing that to Convert.ToBase64String then throws. The file is
+    ''' opened with Read access only, so no write permission on it is needed.
     ''' </summary>
     Private Function ReadBinData(ByVal strFileName As String)
         Dim buffer() As Byte
@@ -499,7 +499,7 @@ Public Class frmSendError
         Dim sRet As New Object()
         Try
             fp = FreeFile()
-            FileOpen(fp, strFileName, OpenMode.Binary, OpenAccess.ReadWrite)
+            FileOpen(fp, strFileName, OpenMode.Binary, OpenAccess.Read)
             l_lngSize = FileLen(strFileName)
             ' An empty file still gets a one-element buffer, so the caller never receives a
             ' zero-length array.
