@@ -1,12 +1,12 @@
 Imports System.Data.SqlClient
 
 Public Module mdCommon
-    Public Declare Function InternetGetConnectedState Lib "wininet.dll" (ByRef lpdwFlags As Long, ByVal dwReserved As Long) As Long
+    Public Declare Function InternetGetConnectedState Lib "wininet.dll" (ByRef lpdwFlags As Integer, ByVal dwReserved As Integer) As Integer
 
     Public Function IsNetConnectOnline() As Boolean
         Try
-            Dim lngFlag As Long = 0
-            Dim ret As Long = InternetGetConnectedState(lngFlag, 0)
+            Dim lngFlag As Integer = 0
+            Dim ret As Integer = InternetGetConnectedState(lngFlag, 0)
             If ret = 0 Then
                 Return False
             End If
