@@ -32,6 +32,7 @@ Public Module mdErrorLog
         Catch ex As System.Exception
             Throw ex
         Finally
+            If fs IsNot Nothing Then fs.Close()
             fs = Nothing
             f = Nothing
         End Try
@@ -65,6 +66,7 @@ Public Module mdErrorLog
         Catch ex As System.Exception
             Throw ex
         Finally
+            If fs IsNot Nothing Then fs.Close()
             fs = Nothing
             f = Nothing
         End Try
@@ -94,6 +96,7 @@ Public Module mdErrorLog
         Catch ex As System.Exception
 
         Finally
+            If fs IsNot Nothing Then fs.Close()
             fs = Nothing
             f = Nothing
         End Try
