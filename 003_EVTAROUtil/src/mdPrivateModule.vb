@@ -125,7 +125,7 @@ Module mdPrivateModule
         Dim Chuthuong, Chuhoa As Boolean
         Chuthuong = 0
         Chuhoa = 0
-        Dim objASCIIEncoding As Byte() = System.Text.Encoding.Unicode.GetBytes(strUserName)
+        Dim objASCIIEncoding As Byte() = System.Text.Encoding.ASCII.GetBytes(strUserName)
         For i As Integer = 0 To objASCIIEncoding.Length - 1
             If Integer.Parse(objASCIIEncoding(i)) >= 65 And Integer.Parse(objASCIIEncoding(i)) <= 90 Then Chuhoa = 1
             If Integer.Parse(objASCIIEncoding(i)) >= 97 And Integer.Parse(objASCIIEncoding(i)) <= 122 Then Chuthuong = 1
