@@ -92,6 +92,7 @@ Partial Public Class clsMyAppParent
                 ' A value that is not binary throws InvalidCastException here. The handler
                 ' then leaves the result empty.
                 data = CType(RegKey.GetValue(ValueName), Byte())
+                RegKey.Close()
             End If
             Dim i As Int64
             For i = 0 To data.Length - 1
@@ -215,6 +216,7 @@ Partial Public Class clsMyAppParent
             ' Get Value
             If RegKey IsNot Nothing Then
                 GetRegistryKey = CStr(RegKey.GetValue(ValueName))
+                RegKey.Close()
             End If
         Catch ex As Exception
             ErrHandle(ex, "GetRegistryKey", "")
@@ -256,6 +258,7 @@ Partial Public Class clsMyAppParent
                 RegistryCheck_Ret = False
             Else
                 RegistryCheck_Ret = True
+                RegKey.Close()
             End If
         Catch ex As Exception
             ErrHandle(ex, "RegistryCheck", "")
