@@ -544,6 +544,7 @@ Partial Public Class clsMyAppParent
         CheckFont()
         SetFontTitleForm(frm, False)
         frm.ShowDialog()
+        frm.Dispose()
 
     End Sub
 
