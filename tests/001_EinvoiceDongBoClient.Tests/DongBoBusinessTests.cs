@@ -52,6 +52,13 @@ namespace EinvoiceDongBoClient.Tests
             Db.Exec(cs, "INSERT INTO EINVOICE_SEND_WEBSITE (DHOADONID, TRANG_THAI, NGAY_TAO) VALUES (1, 'N', GETDATE())");
         }
 
+        /// <summary>A second signed invoice of the seller, queued, with no stored XML and no files.</summary>
+        private static void QueueInvoiceWithoutFiles(string cs)
+        {
+            Db.Exec(cs, "INSERT INTO DHOADON (GUID_DHOADON, BEN_BAN_MA_DV, IS_BEN_BAN_KY_SO, SELLER_IS_SIGN, NGAY_TAO) VALUES ('G-2', @p0, 1, 1, GETDATE())", Mst);
+            Db.Exec(cs, "INSERT INTO EINVOICE_SEND_WEBSITE (DHOADONID, TRANG_THAI, NGAY_TAO) VALUES (2, 'N', GETDATE())");
+        }
+
         [Fact]
         public void ConvertDecompress_InflatesGzipToUtf8Text()
         {
@@ -112,6 +119,11 @@ namespace EinvoiceDongBoClient.Tests
             Assert.Equal("S", Db.Exec(cs, "SELECT TRANG_THAI FROM EINVOICE_SEND_WEBSITE"));
             Assert.Equal("REF-1", Db.Exec(cs, "SELECT REFERENCE FROM EINVOICE_SEND_WEBSITE"));
             Assert.Equal(1, Convert.ToInt32(Db.Exec(cs, "SELECT IS_DONG_BO_WEBSITE FROM DHOADON")));
+
+            QueueInvoiceWithoutFiles(cs);
+            using (var server = new SoapListener(call => SoapListener.Response(call.Name.LocalName, "<TransactionStatus>1</TransactionStatus>")))
+                ClientProcess.Run(server.Url, cs, "", "XML");
+            Assert.Equal("S", Db.Exec(cs, "SELECT TRANG_THAI FROM EINVOICE_SEND_WEBSITE WHERE DHOADONID = 2"));
         }
 
         [Fact]
@@ -169,6 +181,15 @@ namespace EinvoiceDongBoClient.Tests
             }
             Assert.Equal("<HDon>da ky</HDon>", Db.Exec(cs, "SELECT NOI_DUNG FROM DHOADON_DIEN_TU"));
             Assert.Equal(1, Convert.ToInt32(Db.Exec(cs, "SELECT BUYER_IS_SIGN FROM DHOADON")));
+
+            // A signed PDF with no local PDF file is passed over, and the pull goes on to the next.
+            using (var server = new SoapListener(call => SoapListener.Response(call.Name.LocalName, call.Value == ""
+                ? "<TransactionStatus>1</TransactionStatus><GUID_DHOADON>G-9</GUID_DHOADON><ContentHD>QUJD</ContentHD><SoBG>1</SoBG><IsPDF>true</IsPDF>"
+                : call.Value == "G-9"
+                ? "<TransactionStatus>1</TransactionStatus><GUID_DHOADON>G-1</GUID_DHOADON><ContentHD>&lt;HDon&gt;lan 2&lt;/HDon&gt;</ContentHD><SoBG>1</SoBG><IsPDF>false</IsPDF>"
+                : "<TransactionStatus>1</TransactionStatus><SoBG>0</SoBG>")))
+                ClientProcess.Run(server.Url, cs, "DongBoHoaDon_KhachHangKy");
+            Assert.Equal("<HDon>lan 2</HDon>", Db.Exec(cs, "SELECT NOI_DUNG FROM DHOADON_DIEN_TU"));
         }
 
         [Fact]
@@ -188,6 +209,11 @@ namespace EinvoiceDongBoClient.Tests
                 Assert.Equal("kem.pdf", Value(call.Descendants(SoapListener.Inv + "DataCT").Single(), "TEN_FILE"));
             }
             Assert.Equal("S", Db.Exec(cs, "SELECT TRANG_THAI FROM EINVOICE_SEND_WEBSITE"));
+
+            QueueInvoiceWithoutFiles(cs);
+            using (var server = new SoapListener(call => SoapListener.Response(call.Name.LocalName, "<TransactionStatus>1</TransactionStatus>")))
+                ClientProcess.Run(server.Url, cs, "DongBoHoaDon_Website", "PDF");
+            Assert.Equal("S", Db.Exec(cs, "SELECT TRANG_THAI FROM EINVOICE_SEND_WEBSITE WHERE DHOADONID = 2"));
         }
 
         [Fact]

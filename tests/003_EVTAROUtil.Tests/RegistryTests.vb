@@ -37,6 +37,10 @@ Public Class RegistryTests
         Assert.True(app.glbIsFontUnicode_FormTitle)
         Assert.True(app.glbIsFontUnicode_ToolTip)
         Assert.False(app.glbIsFontUnicodeTCVN3_FormTitle)
+        Using tip As New ToolTip(), button As New Button()
+            app.SetToolTipFontControl(tip, button, "Lưu hóa đơn")
+            Assert.Equal("Lưu hóa đơn", tip.GetToolTip(button))
+        End Using
     End Sub
 
 End Class

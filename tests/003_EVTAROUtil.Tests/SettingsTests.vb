@@ -29,6 +29,7 @@ Public Class SettingsTests
             StandInFixture.Execute(cs, "INSERT INTO SYSPARA_USER (UserName, PARA_NAME, PARA_VALUE, MA_DV) VALUES ('Root', 'EMAIL_IS_SU_DUNG', '1', NULL)")
             app.writeNodeFileConfig(app.CONFIG_NODE_ECUSVAR & "Chon_Mau_Hoa_Don_Import", "1")
             app.writeNodeFileConfig(app.CONFIG_NODE_ECUSVAR & "SHOW_NOTIFY", "0")
+            app.SaveSetHLU(app.APP_NAME, app.Reg_Key_UserInfo, "GUI_BAN_THE_HIEN", 1)
 
             app.LoadMyAppConfig()
 
@@ -43,6 +44,7 @@ Public Class SettingsTests
             Assert.Equal(1, app.glbIsHienThiChonMauHoaDon)
             Assert.Equal(0, app.glbShowNotify)
             Assert.Equal("0", app.Key_LOCAL_IS_SERVER)
+            Assert.Equal(1, app.glbGuiBanTheHien)
         End Using
     End Sub
 
@@ -83,6 +85,7 @@ Public Class SettingsTests
             app.SetSYSPARA_Number("SO_NGAY", "15")
             AddSyspara(cs, "TU_DONG_IN", "0", Nothing)
             app.SetSYSPARA_String_ByDN("TU_DONG_IN", "1")
+            StandInFixture.Execute(cs, "INSERT INTO SYSPARA (Code) VALUES ('TRONG')")
 
             Assert.Empty(driver.Unexpected)
             Assert.Equal("D:\HoaDon", app.GetSYSPARA_String("DUONG_DAN"))
@@ -90,6 +93,8 @@ Public Class SettingsTests
             Assert.Equal("1", app.GetSYSPARA_String_ByDN("TU_DONG_IN"))
             Assert.Equal("mac dinh", app.GetSYSPARA_String_ByDNWithDefault("KHONG_CO", "mac dinh"))
             Assert.Equal("", app.GetSYSPARA_String("KHONG_CO"))
+            Assert.Equal("", app.GetSYSPARA_String("TRONG"))
+            Assert.Equal(0.0, app.GetSYSPARA_Number("TRONG"))
             Dim rows As DataTable = StandInFixture.Query(cs, "SELECT Code, MA_DV FROM SYSPARA WHERE Code IN ('DUONG_DAN', 'TU_DONG_IN') ORDER BY Code")
             Assert.Equal(2, rows.Rows.Count)
             Assert.Equal("0101234567", rows.Rows(1)("MA_DV"))
