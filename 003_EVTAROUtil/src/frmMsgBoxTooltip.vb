@@ -29,7 +29,6 @@ Public Class frmMsgBoxTooltip
     Public maxLine As Integer = 4
     Public timeSleep As Integer = 0
     Public AutoClose As Boolean = False
-    Private Height As Long
 
     Private Sub frmMsgBoxTooltip_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         If AutoClose AndAlso Not Timer1.Enabled Then
