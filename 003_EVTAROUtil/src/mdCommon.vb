@@ -5,8 +5,8 @@ Public Module mdCommon
 
     Public Function IsNetConnectOnline() As Boolean
         Try
-            Dim lngFlag As Integer = 0
-            Dim ret As Integer = InternetGetConnectedState(lngFlag, 0)
+            Dim iFlag As Integer = 0
+            Dim ret As Integer = InternetGetConnectedState(iFlag, 0)
             If ret = 0 Then
                 Return False
             End If
