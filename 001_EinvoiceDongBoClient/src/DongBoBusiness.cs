@@ -501,13 +501,13 @@ namespace EinvoiceDongBoClient
                             row1["DHOADONID"] = dataHoaDon.Tables[0].Rows[0]["DHOADONID"];
                             row1["FILE_TYPE"] = 0;
                             row1["FILE_NAME"] = "";
-                            row1["FILE_SIZE"] = (dataHoaDon.Tables[0].Rows[0]["NOI_DUNG"] as byte[] ?? new byte[0]).Length; ;
+                            byte[] bb = dataHoaDon.Tables[0].Rows[0]["NOI_DUNG"] as byte[];
+                            row1["FILE_SIZE"] = bb == null ? 0 : bb.Length;
                             row1["FILE_DATECREATE"] = dataHoaDon.Tables[0].Rows[0]["NGAY_XAC_THUC"]; ;
                             row1["FILE_FORMAT"] = 0;
                             row1["GUID_DHOADON"] = dataHoaDon.Tables[0].Rows[0]["GUID_DHOADON"]; ;
                             row1["FILE_ISSIGN"] = 0;
                             row1["USER_CREATE"] = dataHoaDon.Tables[0].Rows[0]["BEN_BAN_MA_DV"]; ;
-                            byte[] bb = dataHoaDon.Tables[0].Rows[0]["NOI_DUNG"] as byte[];
                             // In this path NOI_DUNG is a GZip-compressed UTF-8 byte array from
                             // DHOADON_DIENTU_FILE. It is inflated to text before being sent as
                             // XML_DATA. A DBNull value gives a null array, which becomes an
