@@ -618,7 +618,7 @@ Partial Public Class clsMyAppParent
             GetSYSPARA_Number = 0
         Else
             ' A missing row gives 0, and a row holding DBNull is read through CheckNullNumber.
-            GetSYSPARA_Number = CDbl(CheckNullNumber(ds.Tables(0).Rows(0)("ECUSNumber")))
+            GetSYSPARA_Number = CheckNullNumber(ds.Tables(0).Rows(0)("ECUSNumber"))
         End If
         ds = Nothing
 
