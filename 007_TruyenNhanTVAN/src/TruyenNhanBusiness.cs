@@ -68,9 +68,10 @@ namespace TruyenNhanTVAN
         private static int _KhongSDTransaction = 0; //Biến cờ SD transaction - trường hợp load dữ liệu nhanh 
         /// <summary>
         /// Set to 1 after the SYSPARA read. Together with a non-empty URL and credentials, it makes
-        /// LayCauHinh_TVAN return early.
+        /// LayCauHinh_TVAN return early for the taxpayer in _MaDVConfigTN.
         /// </summary>
         private static int _DocConfigTN = 0; //Biến cheo dọc cấu hình   
+        private static string _MaDVConfigTN = ""; // the taxpayer whose config was read
         /// <summary>
         /// Holds the SYSPARA rows with MA_DV, Code and ECUSString. KiemTra_CauHinh_XuLy reads this
         /// table instead of querying the database again.
@@ -148,9 +149,10 @@ namespace TruyenNhanTVAN
         {
             try
             {
-                // Skips reloading once everything is loaded. The credentials may already have come
-                // from the caller's input, but the config is still read on the first call.
-                if (!string.IsNullOrEmpty(sUrl) && !string.IsNullOrEmpty(TVANT_Username) && !string.IsNullOrEmpty(TVANT_Password) && _DocConfigTN==1) return;
+                // Skips reloading once everything is loaded for this taxpayer. The credentials may
+                // already have come from the caller's input, but the config is still read on the
+                // first call for each taxpayer.
+                if (!string.IsNullOrEmpty(sUrl) && !string.IsNullOrEmpty(TVANT_Username) && !string.IsNullOrEmpty(TVANT_Password) && _DocConfigTN==1 && _MaDVConfigTN == MaSoThue) return;
                 if (connection.State != ConnectionState.Open)
                 {
                     connection.Open();
@@ -177,6 +179,7 @@ namespace TruyenNhanTVAN
                 // Set before the SYSPARA query. If that query throws, the flag stays 1 and later
                 // calls return early without feature flags.
                 _DocConfigTN = 1;
+                _MaDVConfigTN = MaSoThue;
                 // Not filtered by MA_DV, so the rows for every taxpayer are cached.
                 // KiemTra_CauHinh_XuLy filters by taxpayer later.
                 glbDtConfig = SqlHelper.ExecuteDataset(connection, CommandType.Text, sSQL).Tables[0];
@@ -335,9 +338,8 @@ namespace TruyenNhanTVAN
              
                 List<clsChiTietThongDiep> DanhSachChiTiet = null;
                 clsThongTinThongDiep objThongDiep = null;
-                // GuiTDInput is dereferenced here, so a null input throws. The catch then reports
-                // the exception and closes the lock.
-                if(!TaoTransactionTruyenNhan((int)(LoaiThongDiep), MaSoThue, connection, ref error, GuiTDInput.NguoiXuLy))
+                // A null input takes the lock with no handler name.
+                if(!TaoTransactionTruyenNhan((int)(LoaiThongDiep), MaSoThue, connection, ref error, GuiTDInput?.NguoiXuLy))
                 {
                     GuiTDOutput.error = error;
                     return 0;
@@ -483,7 +485,8 @@ namespace TruyenNhanTVAN
         /// <summary>
         /// Builds one outgoing package and returns its bytes: LZ4-compressed, or null when there is
         /// nothing to send or on error. DungLuong is set on objThongDiep for the database record.
-        /// For types 203 and 400 the record count shrinks until the package fits the size limit.
+        /// For types 203 and 400 the record count shrinks until the package fits the size limit; a
+        /// single record over it gives null, with error set.
         /// </summary>
         private static byte[] TaoThongDiepGui(int LoaiThongDiep, string MaSoThue, SqlConnection connection, ref clsThongTinThongDiep objThongDiep, ref List<clsChiTietThongDiep> DanhSachOut, ref string error, ref string sThongDiep, List<decimal> DanhSachID = null, clsGuiThongDiepInput GuiTDInput = null)
         {
@@ -528,11 +531,19 @@ namespace TruyenNhanTVAN
                         }
                         else
                         {
+                            // The caller's invoices in the package that was too large go back to
+                            // unsent, so that the retry takes them again.
+                            if (GuiTDInput != null && GuiTDInput.DanhSachXML != null)
+                                foreach (clsChiTietThongDiep dtCT in DanhSachOut) GuiTDInput.DanhSachXML.FindAll(x => x.DHOADONID == dtCT.IDNghiepVu).ForEach(x => x.DaGui = 0);
+                            // A single record over the limit can never be sent.
+                            if (SoLuong == 1)
+                            {
+                                error = "Dữ liệu một bản ghi vượt quá dung lượng cho phép của thông điệp (970K)";
+                                return null;
+                            }
                             // Example: 1500 records that are too large are retried with 1450, then
                             // 1400, and so on, down to a floor of 1.
                             SoLuong = SoLuong - 50;
-                            // With 1 record the package can still exceed the limit, and the loop
-                            // then repeats without end.
                             if (SoLuong <= 0) SoLuong = 1;
                         }
                     }
@@ -629,9 +640,9 @@ namespace TruyenNhanTVAN
                             DanhSachOut.Add(dtCT);
                             i++;
                             SoLuongBG = SoLuongBG + 1;
-                            // Marked before the message is actually sent. If the send later fails,
-                            // these items are still skipped on the next pass within this input
-                            // object.
+                            // Marked before the message is actually sent. A package that is too
+                            // large unmarks them, but if the send later fails, these items are
+                            // still skipped on the next pass within this input object.
                             GuiTDInput.DanhSachXML[iD].DaGui = 1;
                             // Limits each package to SoLuong invoices. The caller's size-shrinking
                             // loop can lower this number.
@@ -1651,10 +1662,11 @@ namespace TruyenNhanTVAN
                         {
                             // Processes at most 11 replies (indexes 0 to 10) per message.
                             if (i > 10) break;
-                            // Cuts the XML from the BOM-prefixed <TDiep> to the BOM-prefixed
-                            // </TDiep>, plus 8 characters. The BOM counts as 1, "</TDiep>" as 8,
-                            // so the last '>' is dropped and LoadXml may fail. If either marker is
-                            // missing, Substring throws.
+                            // Cuts the XML from <TDiep> to the end of </TDiep> (8 characters).
+                            // Both searches compare by culture, where the BOM is ignorable, so they
+                            // find each tag with or without a BOM before it and give the position
+                            // of its '<'; a leading BOM, which LoadXml refuses, is left out. If
+                            // either tag is missing, Substring throws.
                             int iPos = objNoiDung.ThongDiep[i].XmlData.IndexOf("\uFEFF<TDiep>");
                             int iPos1 = objNoiDung.ThongDiep[i].XmlData.LastIndexOf("\uFEFF</TDiep>");
                             objNoiDung.ThongDiep[i].XmlData = objNoiDung.ThongDiep[i].XmlData.Substring(iPos, iPos1 - iPos + 8);

@@ -66,6 +66,19 @@ namespace TruyenNhanTVAN.Tests
             Assert.EndsWith("/TB-ĐKĐT", Str("SELECT SO_THONG_BAO_THUE_CHAP_NHAN FROM DDKSD_VOI_CQTHUE"));
             Assert.EndsWith("/TB-TNĐT", Str("SELECT SO_THONG_BAO_THUE_TIEP_NHAN FROM DDKSD_VOI_CQTHUE"));
             Assert.Equal(9, Int("SELECT TRANG_THAI_PHAN_HOI FROM TRUYEN_NHAN_THONG_BAO_GUI"));
+
+            // A second taxpayer's form goes out with its own TVAN account, whose replies that account then fetches.
+            const string mst2 = "0100000003";
+            Exec("INSERT INTO SDONVI (MA_DV, TEN_DV, EMAIL, DIEN_THOAI, MA_CO_QUAN_THUE) VALUES (@p0, N'Công ty Thứ Hai', 'ketoan@example.com', '0240000000', '10100')", mst2);
+            Exec("INSERT INTO DCONFIG_TRUYEN_NHAN (MA_DV, ETVAN_URL, ETVAN_USERNAME, ETVAN_PASSWORD) SELECT @p0, ETVAN_URL, 'tvanuser2', 'tvanpass2' FROM DCONFIG_TRUYEN_NHAN WHERE MA_DV = @p1", mst2, Mst);
+            Exec("INSERT INTO DDKSD_VOI_CQTHUE (MA_DV, NOI_DUNG_XML, DIA_DANH, MA_CQT_QUANLY, CQT_QUANLY) SELECT @p0, REPLACE(NOI_DUNG_XML, @p1, @p0), DIA_DANH, MA_CQT_QUANLY, CQT_QUANLY FROM DDKSD_VOI_CQTHUE WHERE MA_DV = @p1", mst2, Mst);
+            clsGuiThongDiepOutput gui2 = new clsGuiThongDiepOutput();
+            Assert.Equal(1, TruyenNhanBusiness.GuiThongDiep(EnumLoaiThongDiep.GuiToKhaiDangKy, mst2, conn, new List<decimal> { Dec("SELECT DDKSD_VOI_CQTHUEID FROM DDKSD_VOI_CQTHUE WHERE MA_DV = @p0", mst2) }, ref gui2, new clsGuiThongDiepInput()));
+            Until(() =>
+            {
+                clsNhanThongDiepOutput nhan2 = new clsNhanThongDiepOutput();
+                TruyenNhanBusiness.LayKetQuaThongDiep(EnumLoaiThongDiep.GuiToKhaiDangKy, mst2, conn, new clsNhanThongDiepInput { UsernameTVAN = "tvanuser2", PasswordTVAN = "tvanpass2" }, ref nhan2);
+            }, () => Int("SELECT TRANG_THAI_TRUYEN_NHAN FROM DDKSD_VOI_CQTHUE WHERE MA_DV = @p0", mst2) == 9);
         }
 
         [Fact]
@@ -79,6 +92,13 @@ namespace TruyenNhanTVAN.Tests
             Assert.Equal(34, code.Length);
             Assert.Equal(code, nhan.MaCQTCap);
             Assert.Contains("<MCCQT>" + code + "</MCCQT>", Gunzip((byte[])Value("SELECT NOI_DUNG FROM DHOADON_DIENTU_FILE WHERE DHOADONID = @p0", id)));
+
+            // A send with no input object, while another user holds the send lock, leaves that lock held.
+            Exec("INSERT INTO TRUYEN_NHAN_TRANSACTION (MA_DV, MA_LOAI_THONG_DIEP, NGUOI_XU_LY, NGAY_XU_LY, TRANG_THAI) VALUES (@p0, @p1, 'ketoan2', @p2, 1)", Mst, (int)EnumLoaiThongDiep.GuiHoaDonCapMa, DateTime.Now);
+            clsGuiThongDiepOutput locked = new clsGuiThongDiepOutput();
+            Assert.Equal(0, TruyenNhanBusiness.GuiThongDiep(EnumLoaiThongDiep.GuiHoaDonCapMa, Mst, conn, new List<decimal> { id }, ref locked));
+            Assert.Contains("ketoan2", locked.error);
+            Assert.Equal(1, Int("SELECT TRANG_THAI FROM TRUYEN_NHAN_TRANSACTION WHERE NGUOI_XU_LY = 'ketoan2'"));
         }
 
         [Fact]
@@ -126,6 +146,28 @@ namespace TruyenNhanTVAN.Tests
             Nhan(EnumLoaiThongDiep.ChuyenDuLieuDHKhongMa, null, () => Int("SELECT TRANG_THAI_TRUYEN_NHAN FROM DHOADON WHERE DHOADONID = @p0", good) == 7);
             Assert.Equal(-7, Int("SELECT TRANG_THAI_TRUYEN_NHAN FROM DHOADON WHERE DHOADONID = @p0", wrong));
             Assert.Contains("người bán", Str("SELECT THONG_BAO_TRUYEN_NHAN FROM DHOADON WHERE DHOADONID = @p0", wrong));
+
+            // The caller's two invoices that fit the size limit only one to a package both go out.
+            string pad = "<!--" + new string('x', 600000) + "-->";
+            decimal big1 = HoaDon("12", 3), big2 = HoaDon("13", 3);
+            Assert.Equal(1, Gui(EnumLoaiThongDiep.ChuyenDuLieuDHKhongMa, null, new clsGuiThongDiepInput
+            {
+                DanhSachXML = new List<clsNoiDungCapMa>
+                {
+                    new clsNoiDungCapMa { DHOADONID = big1, NoiDungXML = HoaDonXml("12", Mst).Replace("</HDon>", pad + "</HDon>") },
+                    new clsNoiDungCapMa { DHOADONID = big2, NoiDungXML = HoaDonXml("13", Mst).Replace("</HDon>", pad + "</HDon>") }
+                }
+            }));
+            Assert.Equal(2, Int("SELECT COUNT(*) FROM DHOADON WHERE DHOADONID IN (@p0, @p1) AND TRANG_THAI_TRUYEN_NHAN = 1", big1, big2));
+
+            // One stored invoice over the limit ends the send with an error.
+            decimal huge = HoaDon("14", 3);
+            Exec("INSERT INTO DHOADON_DIENTU_FILE (DHOADONID, NOI_DUNG) VALUES (@p0, @p1)", huge, CommonFunction.ConvertCompress(HoaDonXml("14", Mst).Replace("</HDon>", pad + pad + "</HDon>")));
+            clsGuiThongDiepOutput tooLarge = new clsGuiThongDiepOutput();
+            var sending = System.Threading.Tasks.Task.Run(() => TruyenNhanBusiness.GuiThongDiep(EnumLoaiThongDiep.ChuyenDuLieuDHKhongMa, Mst, conn, null, ref tooLarge, new clsGuiThongDiepInput()));
+            Assert.True(sending.Wait(TimeSpan.FromSeconds(60)), "The send of an invoice over the size limit does not end");
+            Assert.Equal(0, sending.Result);
+            Assert.Contains("970K", tooLarge.error);
         }
 
         [Fact]
