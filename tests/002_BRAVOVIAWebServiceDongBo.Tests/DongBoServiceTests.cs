@@ -98,6 +98,17 @@ namespace BRAVOVIAWebServiceDongBo.Tests
             Assert.True(Service().DongBoThongTinFileDinhKem(guid, new byte[] { 1, 2, 3 }, "a.pdf", "PDF", "files/a.pdf", "admin"));
             Assert.Equal("AQID", Scalar("SELECT NOI_DUNG FROM DHOADON_CT_KEM WHERE DHOADONID=@id AND TEN_FILE='a.pdf'", P("@id", int.Parse(id))));
             Assert.False(DongBoBusiness.dongBoFile("no-such-invoice", "b.pdf", "PDF", "", new byte[] { 1 }, "admin"));
+            // Each call gives its connection back: with a pool of one, the next call still gets it.
+            Common.sqlConnectionString = new SqlConnectionStringBuilder(web.ConnectionString) { MaxPoolSize = 1, ConnectTimeout = 5 }.ConnectionString;
+            try
+            {
+                Assert.True(DongBoBusiness.dongBoFile(guid, "b.pdf", "PDF", "", new byte[] { 1 }, "admin"));
+                Assert.True(DongBoBusiness.dongBoFile(guid, "c.pdf", "PDF", "", new byte[] { 2 }, "admin"));
+            }
+            finally
+            {
+                Common.sqlConnectionString = web.ConnectionString;
+            }
             Assert.False(Service().DongBoThongTinFileDinhKem("no-such-invoice", new byte[] { 1 }, "b.pdf", "PDF", "", "admin"));
         }
 
@@ -198,6 +209,17 @@ namespace BRAVOVIAWebServiceDongBo.Tests
             Assert.False(pulled.IsPDF);
             Assert.Equal(0, Service().DongBoHoaDonKhachHangKy(guid).SoBG);
             Assert.Equal("013", Service().DongBoHoaDonKhachHangKy("no-such-invoice").MsgError.Code);
+            // On the caller's own connection, a pull and then the mark with the next pull share it.
+            string next = Guid.NewGuid().ToString();
+            SaveInvoice(next, "1C22TAA", null);
+            Execute("UPDATE DHOADON SET BUYER_ISSIGN=1 WHERE GUID_DHOADON=@g", P("@g", next));
+            using (var conn = new SqlConnection(web.ConnectionString))
+            {
+                Assert.Equal(next, Service().DongBoHoaDonKhachHangKy("", conn).GUID_DHOADON);
+                var marked = Service().DongBoHoaDonKhachHangKy(next, conn);
+                Assert.Equal(1, marked.TransactionStatus);
+                Assert.Equal(0, marked.SoBG);
+            }
         }
 
         [Fact]
@@ -237,6 +259,19 @@ namespace BRAVOVIAWebServiceDongBo.Tests
             Assert.Equal("E", refused.TrangThai);
             Assert.Equal("012", refused.Msg.Code);
             Assert.Equal("E", Service().GuiSMS(new SmsRequest { MaSoThue = "0199999999", SoDienThoaiNhan = "0900000000", NoiDung = "x" }).TrangThai);
+            // A gateway answer without the Code and Desc headers is a failed message too.
+            string bare = "http://127.0.0.1:" + TestSupport.Loopback.FreePort() + "/";
+            using (var gateway = new System.Net.HttpListener())
+            {
+                gateway.Prefixes.Add(bare);
+                gateway.Start();
+                gateway.BeginGetContext(ar => gateway.EndGetContext(ar).Response.Close(), null);
+                Execute("INSERT INTO DCONFIG_SMS (MA_DV, DIA_CHI_WEB_SERVICE, TAI_KHOAN, MAT_KHAU, BRAND_NAME, SMS_TYPE) VALUES (@m, @u, 'user', 'pass', 'SHOP', '1')",
+                    P("@m", "0100000008"), P("@u", bare));
+                var bareAnswer = Service().GuiSMS(new SmsRequest { MaSoThue = "0100000008", SoDienThoaiNhan = "0900000000", NoiDung = "Hoa don moi" });
+                Assert.Equal("E", bareAnswer.TrangThai);
+                Assert.Equal("012", bareAnswer.Msg.Code);
+            }
         }
     }
 }

@@ -94,7 +94,7 @@ namespace BRAVOVIA.WebServiceDongBo.ADL
         {
             try
             {
-                var conn = ServiceDongBo.Common.CreateSqlConnection();
+                using (var conn = ServiceDongBo.Common.CreateSqlConnection())
                 using (var tran = conn.BeginTransaction(IsolationLevel.RepeatableRead, "CreateFile"))
                 {
                     var dsHd = SqlHelper.ExecuteDataset(tran, "select * from dhoadon where guid_dhoadon = '" + SqlEscape(guid_dhoadon) + "'", "dhoadon");
@@ -638,12 +638,9 @@ namespace BRAVOVIA.WebServiceDongBo.ADL
             {
                 if (connDes.State != ConnectionState.Open) connDes.Open();
 
-                using (var sqlConn = connDes)
-                {
-                    string sql = string.Format("UPDATE DHOADON set IS_DONG_BO=1 WHERE GUID_DHOADON='{0}'", SqlEscape(GUID_DHOADON));
-                    int chk = SqlHelper.ExecuteNonQuery(connDes, CommandType.Text, sql);
-                    return chk;
-                }
+                string sql = string.Format("UPDATE DHOADON set IS_DONG_BO=1 WHERE GUID_DHOADON='{0}'", SqlEscape(GUID_DHOADON));
+                int chk = SqlHelper.ExecuteNonQuery(connDes, CommandType.Text, sql);
+                return chk;
 
             }
             catch (Exception ex)
@@ -662,32 +659,29 @@ namespace BRAVOVIA.WebServiceDongBo.ADL
             {
                 if (connDes.State != ConnectionState.Open) connDes.Open();
 
-                using (var sqlConn = connDes)
+                string sql = string.Format(
+  @"SELECT top 2 A.GUID_DHOADON,B.XML_DATA,B.PDF_DATA,B.IS_PDF FROM dbo.DHOADON A INNER JOIN dbo.DHOADON_FILE B ON A.DHOADONID = B.DHOADONID where isnull(a.BUYER_ISSIGN,0)>0 and isnull(A.IS_DONG_BO,0)=0");
+                DataSet ds =
+                    SqlHelper.ExecuteDataset(connDes, CommandType.Text, sql);
+                dongBoResponse.SoBG = 0;
+                if (ds.Tables[0].Rows.Count > 0)
                 {
-                    string sql = string.Format(
-      @"SELECT top 2 A.GUID_DHOADON,B.XML_DATA,B.PDF_DATA,B.IS_PDF FROM dbo.DHOADON A INNER JOIN dbo.DHOADON_FILE B ON A.DHOADONID = B.DHOADONID where isnull(a.BUYER_ISSIGN,0)>0 and isnull(A.IS_DONG_BO,0)=0");
-                    DataSet ds =
-                        SqlHelper.ExecuteDataset(connDes, CommandType.Text, sql);
-                    dongBoResponse.SoBG = 0;
-                    if (ds.Tables[0].Rows.Count > 0)
+                    dongBoResponse.GUID_DHOADON = ds.Tables[0].Rows[0]["GUID_DHOADON"].ToString();
+                    if (Convert.ToBoolean(ds.Tables[0].Rows[0]["IS_PDF"]))
                     {
-                        dongBoResponse.GUID_DHOADON = ds.Tables[0].Rows[0]["GUID_DHOADON"].ToString();
-                        if (Convert.ToBoolean(ds.Tables[0].Rows[0]["IS_PDF"]))
-                        {
-                            dongBoResponse.ContentHD = ds.Tables[0].Rows[0]["PDF_DATA"].ToString();
-                            dongBoResponse.IsPDF = true;
-                        }
-                        else
-                        {
-                            dongBoResponse.ContentHD = ds.Tables[0].Rows[0]["XML_DATA"].ToString();
-                            dongBoResponse.IsPDF = false;
-                        }
-                        dongBoResponse.SoBG = ds.Tables[0].Rows.Count;
+                        dongBoResponse.ContentHD = ds.Tables[0].Rows[0]["PDF_DATA"].ToString();
+                        dongBoResponse.IsPDF = true;
                     }
                     else
                     {
-                        dongBoResponse.SoBG = 0;
+                        dongBoResponse.ContentHD = ds.Tables[0].Rows[0]["XML_DATA"].ToString();
+                        dongBoResponse.IsPDF = false;
                     }
+                    dongBoResponse.SoBG = ds.Tables[0].Rows.Count;
+                }
+                else
+                {
+                    dongBoResponse.SoBG = 0;
                 }
                 return 1;
             }

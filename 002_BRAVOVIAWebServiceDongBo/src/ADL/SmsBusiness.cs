@@ -1,5 +1,6 @@
 namespace BRAVOVIA.WebServiceDongBo.ADL
 {
+    using System;
     using System.IO;
     using System.Net;
     using System.Text;
@@ -57,15 +58,15 @@ namespace BRAVOVIA.WebServiceDongBo.ADL
                 }
                 else
                 {
-                    // Throws if the Code or Desc header is absent or Code is not an integer; only
-                    // WebException is caught below.
+                    // A Code or Desc header that is absent, or a Code that is not an integer,
+                    // throws and is caught below.
                     Code = int.Parse(resultResponse.Headers["Code"].ToString());
                     Des = resultResponse.Headers["Desc"].ToString();
                     resultResponse.Close();
                     return Code == 0 ? true : false;
                 }
             }
-            catch (WebException ex)
+            catch (Exception ex)
             {
                 LoggerUtil.Error(("HttpPostSMS"), ex);
                 Code = 12;
