@@ -167,11 +167,11 @@ namespace HoaDonBangKeToXML
             {
                 dVAT_First_Gt30 = Common.CheckNullNumber(dsHoaDon_Hang.Tables[0].Rows[0]["VAT"]);
                 dPt_Gt30 = Common.CheckNullNumber(dsHoaDon_Hang.Tables[0].Rows[0]["IS_GIAM_TRU_30"]);
-                // Any item line whose VAT differs from the first line's VAT marks the invoice as
-                // mixed-rate. Comparing the first row with itself is harmless.
+                // Any item line whose VAT or reduction percent differs from the first line's marks
+                // the invoice as mixed-rate. Comparing the first row with itself is harmless.
                 foreach (DataRow dr in dsHoaDon_Hang.Tables[0].Rows)
                 { 
-                    if(dVAT_First_Gt30 != Common.CheckNullNumber(dr["VAT"]))
+                    if(dVAT_First_Gt30 != Common.CheckNullNumber(dr["VAT"]) || dPt_Gt30 != Common.CheckNullNumber(dr["IS_GIAM_TRU_30"]))
                     {
                         hasVat_Khac = true;
                         break;
@@ -182,7 +182,7 @@ namespace HoaDonBangKeToXML
             double dVATRate = 0;
             // Single '&' is a non-short-circuit AND; both operands are already-computed values, so
             // the result is the same as '&&'. The split path needs at least one line with
-            // IS_GIAM_TRU_30 > 0 and at least two different VAT values among the lines.
+            // IS_GIAM_TRU_30 > 0 and lines that differ in VAT or in reduction percent.
             if (rowsGiamTru30.Length > 0 & hasVat_Khac)
             {
                 string sResult = VatGiamtru(dsHoaDon_Hang, 5, true);
@@ -205,8 +205,8 @@ namespace HoaDonBangKeToXML
                     dVATRate = 5;
                     if (dPt_Gt30 > 0)
                     {
-                        // The reduction percent comes from the first item line only, even when
-                        // later lines differ. Example: IS_GIAM_TRU_30 = 30 gives (100 - 30) * 5 /
+                        // The reduction percent comes from the first item line, which every
+                        // line shares here. Example: IS_GIAM_TRU_30 = 30 gives (100 - 30) * 5 /
                         // 100 = 3.5, written as vatPercentage 3.5.
                         dVATRate = (100 - dPt_Gt30) * 5 / 100;
                     } 

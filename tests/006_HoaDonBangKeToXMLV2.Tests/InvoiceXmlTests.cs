@@ -162,6 +162,21 @@ namespace HoaDonBangKeToXML_V2.Tests
             Assert.Contains("<inv:THONG_BAO_BANG_KE>1</inv:THONG_BAO_BANG_KE>", xml);
             Assert.Contains("<inv:itemName></inv:itemName>", xml);
             Assert.Contains("<inv:itemTotalAmountWithoutVat>1000000</inv:itemTotalAmountWithoutVat>", xml);
+
+            // Two 5% lines of which only the first is reduced by 30% give a breakdown at 3.5% and one at 5%.
+            decimal id = db.Invoice("01GTKT0/001", 0, ("THONG_BAO_BANG_KE", 1), ("TONG_TIEN_HANG_5", 2000000), ("TONG_TIEN_THUE_5", 85000));
+            using (var connection = new SqlConnection(db.ConnectionString))
+            using (var command = new SqlCommand("UPDATE DHOADON_HANG SET VAT = 5, VAT_TIEN = 35000, IS_GIAM_TRU_30 = 30 WHERE DHOADONID = @id", connection))
+            {
+                command.Parameters.AddWithValue("@id", id);
+                connection.Open();
+                command.ExecuteNonQuery();
+            }
+            db.Insert("DHOADON_HANG", ("DHOADONID", id), ("STT", 2), ("MA_HANG", "H02"), ("TEN_HANG", "Ghế"), ("SO_LUONG", 1), ("DON_GIA", 1000000),
+                ("THANH_TIEN", 1000000), ("VAT", 5), ("VAT_TIEN", 50000), ("TINH_CHAT", 1));
+            xml = Build(Part006.CreateHDDTXML_TT32, id);
+            Assert.Contains("<inv:vatPercentage>3.5</inv:vatPercentage><inv:vatTaxableAmount>1000000</inv:vatTaxableAmount><inv:vatTaxAmount>35000</inv:vatTaxAmount>", xml);
+            Assert.Contains("<inv:vatPercentage>5</inv:vatPercentage><inv:vatTaxableAmount>1000000</inv:vatTaxableAmount><inv:vatTaxAmount>50000</inv:vatTaxAmount>", xml);
         }
 
         [Fact]
