@@ -160,6 +160,7 @@ Partial Public Class clsMyAppParent
 
             ' Saving rewrites the whole file, not just the changed node.
             objFile.Save(AppStartupPath & "\" & CONFIG_FILE)
+            Return True
 
         Catch ex As Exception
             Return False

@@ -130,10 +130,10 @@ Partial Public Class clsMyAppParent
             CRM_glbSqlConnectionString = String.Format("Server={0};Database={1};User ID={2};Password={3};Trusted_Connection=False;", CRM_glbDatabaseServer, CRM_glbDatabaseName, CRM_glbDatabaseUser, CRM_glbDatabasePassword)
             CRM_glbConn.ConnectionString = CRM_glbSqlConnectionString
             CRM_glbConn.Open()
-            CRM_SQLExecuteSQL("Set dateformat  ymd ", Nothing)
             isConnected = True
 
             CRM_glbIsConnnected = isConnected
+            CRM_SQLExecuteSQL("Set dateformat  ymd ", Nothing)
 
         Catch ex As Exception
             Throw ex
@@ -488,10 +488,10 @@ Partial Public Class clsMyAppParent
             Orther_glbSqlConnectionString = String.Format("Server={0};Database={1};User ID={2};Password={3};Trusted_Connection=False;", Orther_glbDatabaseServer, Orther_glbDatabaseName, Orther_glbDatabaseUser, Orther_glbDatabasePassword)
             Orther_glbConn.ConnectionString = Orther_glbSqlConnectionString
             Orther_glbConn.Open()
-            Orther_SQLExecuteSQL("Set dateformat  ymd ", Nothing)
             isConnected = True
 
             Orther_glbIsConnnected = isConnected
+            Orther_SQLExecuteSQL("Set dateformat  ymd ", Nothing)
 
         Catch ex As Exception
 
@@ -710,10 +710,10 @@ Partial Public Class clsMyAppParent
             glb_SQLSqlConnectionString = String.Format("Server={0};Database={1};User ID={2};Password={3};Trusted_Connection=False;", glb_SQLDatabaseServer, glb_SQLDatabaseName, glb_SQLDatabaseUser, glb_SQLDatabasePassword)
             glb_SQLConn.ConnectionString = glb_SQLSqlConnectionString
             glb_SQLConn.Open()
-            SQLImport_ExecuteSQL("Set dateformat  ymd ", Nothing)
             isConnected = True
 
             glb_SQLIsConnnected = isConnected
+            SQLImport_ExecuteSQL("Set dateformat  ymd ", Nothing)
 
         Catch ex As Exception
 

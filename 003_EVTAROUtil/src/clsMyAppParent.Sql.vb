@@ -393,8 +393,8 @@ Partial Public Class clsMyAppParent
             dtbResult = Nothing
             ' The adapter and command passed in are disposed on every path, so callers cannot
             ' reuse them after this call. The connection stays open and belongs to the caller.
-            sqlDataAdapter.Dispose()
-            sqlCommand.Dispose()
+            If Not sqlDataAdapter Is Nothing Then sqlDataAdapter.Dispose()
+            If Not sqlCommand Is Nothing Then sqlCommand.Dispose()
 
         End Try
 

@@ -40,7 +40,7 @@ Public Class ConfigTests
     <Fact>
     Public Sub XmlRegistry_WritesUnderRootRegistry_AndReadsCaseInsensitively()
         Dim app As clsMyApp = NewApp()
-        app.RegWriteRegistry(app.Reg_Key_Hive, app.Reg_Key_SendError, "Email", "ketoan@example.vn")
+        Assert.True(app.RegWriteRegistry(app.Reg_Key_Hive, app.Reg_Key_SendError, "Email", "ketoan@example.vn"))
         app.RegWriteRegistry(app.Reg_Key_Hive, app.Reg_Key_SendError, "Email", "hotro@example.vn")
 
         Assert.Equal("hotro@example.vn", app.RegReadRegistry(Nothing, "sendError", "EMAIL", "x"))

@@ -35,6 +35,8 @@ Public Class SqlHelperTests
             Assert.Equal(3, app.SQLUpdateDataset("SELECT * FROM SYSPARA", "SYSPARA", ds))
             Assert.Equal("A=MOT,C=ba", Codes(cs))
             Assert.Equal(2, app.SQLOpenDataTable("SELECT * FROM SYSPARA", "SYSPARA").Rows.Count)
+            ' Without a command, adapter or connection the call gives Nothing.
+            Assert.Null(app.SQLExecuteWithTransaction("SELECT 1", clsMyAppParent.TypeExecuteSQL.ExecuteScalar, Nothing, Nothing, Nothing))
             Assert.Empty(driver.Unexpected)
         End Using
     End Sub
@@ -44,7 +46,14 @@ Public Class SqlHelperTests
         Dim cs As String = Nothing
         Using driver As New DialogDriver()
             Dim app As clsMyApp = _fixture.LoadedApp(cs)
+            ' With the slow-query log on, the date format statement of the open shows in the log.
+            Dim logPath As String = Path.Combine(Application.StartupPath, "LOGDB.txt")
+            If File.Exists(logPath) Then File.Delete(logPath)
+            app.glbGhiLogDB = 1
+            app.glbThoiGianGhiLogDB = -1
             Assert.True(app.CRM_SQLOpenConn())
+            Assert.Contains("Set dateformat  ymd", File.ReadAllText(logPath))
+            app.glbGhiLogDB = 0
             app.CRM_glbDataAdapter = New SqlDataAdapter
             app.CRM_glbBuilder = New SqlCommandBuilder
 
