@@ -57,10 +57,11 @@ namespace TruyenNhanTVAN
         public static int LuiFile_Gui = 0; //0-Không lưu file, 1-Lưu file 
         public static string LuiFile_DuongDan = "";
         /// <summary>
-        /// Once registration succeeds, DangKyTaiKhoan_TVAN skips the service call for the rest of
-        /// the process.
+        /// Once registration succeeds, DangKyTaiKhoan_TVAN skips the service call for the taxpayer
+        /// in _MaDVKhoiTaoTK until another taxpayer registers.
         /// </summary>
         private static int isKhoiTaoTK = 0; //Biến cờ báo hiệu Đã khởi tạo tài khoản trên hệ thống TVAN hay chưa
+        private static string _MaDVKhoiTaoTK = ""; // the taxpayer whose account was created
         /// <summary>
         /// When 1, TaoTransactionTruyenNhan skips the two-minute concurrency lock. The value comes
         /// from the caller's input.
@@ -207,7 +208,7 @@ namespace TruyenNhanTVAN
             {
                 // Only a success sets this flag. A failure allows another attempt on the next
                 // call.
-                if (isKhoiTaoTK > 0) return true;
+                if (isKhoiTaoTK > 0 && _MaDVKhoiTaoTK == MaSoThue) return true;
                 // The URL and credentials must already be loaded, since GuiThongDiep calls this
                 // only after its empty checks.
                 Service service = new Service(sUrl);
@@ -236,6 +237,7 @@ namespace TruyenNhanTVAN
                 if (Message.Success)
                 {
                     isKhoiTaoTK = 1;
+                    _MaDVKhoiTaoTK = MaSoThue;
                     return true;
                 }
                 else
@@ -1549,13 +1551,14 @@ namespace TruyenNhanTVAN
                     // message's status is returned.
                     iTrangThaiVan = LayVaCapNhatThongDiep(LoaiThongDiep, MaSoThue, connection, MaThongDiep[iC], NhanTDInput.PhienBanXML, ref error, ref NhanTDOutput, null);
                     // Status 7 or above from a summary table response marks the table received,
-                    // and the returned value is then reduced to 1.
+                    // and the returned value is then reduced to 1. Without ids, the table is this
+                    // taxpayer's whose period holds the invoices of the answered message.
                     if (LoaiThongDiep == EnumLoaiThongDiep.BangDuLieuTongHop && iTrangThaiVan >= 7)
                     {
                         string sSql = "";
                         if (NhanTDInput.DanhSachID != null) sSql = string.Format("UPDATE TRUYEN_NHAN_BANG_TONG_HOP set TRANG_THAI_TRUYEN_NHAN =7 where TRUYEN_NHAN_BANG_TONG_HOPID in({0})", NhanTDInput.DanhSachID[0]);
-                        else sSql = string.Format("UPDATE TRUYEN_NHAN_BANG_TONG_HOP set TRANG_THAI_TRUYEN_NHAN =7 where TRANG_THAI_XAC_NHAN_GUI=1 and isnull(TRANG_THAI_TRUYEN_NHAN,0)=0");
-                        SqlHelper.ExecuteNonQuery(connection, CommandType.Text, sSql);
+                        else sSql = "UPDATE TRUYEN_NHAN_BANG_TONG_HOP set TRANG_THAI_TRUYEN_NHAN =7 where TRANG_THAI_XAC_NHAN_GUI=1 and MA_DV=@MST and exists(select 1 from DHOADON hd inner join TRUYEN_NHAN_THONG_BAO_GUI_CHI_TIET ct on ct.NGHIEP_VUID=hd.DHOADONID inner join TRUYEN_NHAN_THONG_BAO_GUI g on g.TRUYEN_NHAN_THONG_BAO_GUIID=ct.TRUYEN_NHAN_THONG_BAO_GUIID where g.MA_THONG_DIEP=@MaThongDiep and hd.NGAY_HOA_DON>=TRUYEN_NHAN_BANG_TONG_HOP.TU_NGAY and hd.NGAY_HOA_DON<=TRUYEN_NHAN_BANG_TONG_HOP.DEN_NGAY)";
+                        SqlHelper.ExecuteNonQuery(connection, CommandType.Text, sSql, new SqlParameter("@MST", MaSoThue), new SqlParameter("@MaThongDiep", MaThongDiep[iC]));
                         iTrangThaiVan = 1;
                     }
                     if(LoaiThongDiep == EnumLoaiThongDiep.ThongBaoSaiSot && iTrangThaiVan >= 7)
@@ -1620,10 +1623,10 @@ namespace TruyenNhanTVAN
                     if (LoaiThongDiep == EnumLoaiThongDiep.BangDuLieuTongHop || LoaiThongDiep == EnumLoaiThongDiep.ChuyenDuLieuDHKhongMa || iTTThongDiep >= 9) return 1;
                 }
                 clsDanhSachThongDiepTraVe objNoiDung = new clsDanhSachThongDiepTraVe();
-                int TrangThaiVAN = 0;
+                int TrangThaiVAN = iTTThongDiep;
                 int iSt = LayPhanHoiTVAN(LoaiThongDiep, MaSoThue, sMaThongDiep, ref sError, ref objNoiDung, ref TrangThaiVAN);
-                // On a service error, the mapped service code goes into the response status and
-                // then polling stops for this message.
+                // On a service error, the mapped service code goes into the response status. A
+                // request that throws keeps the current status, so the message is polled again.
                 if (iSt <= 0)
                 {
                     CapNhatTrangThaiPhanHoi_ThongDiep(sMaThongDiep, TrangThaiVAN, sError, connection, ref sError);
@@ -1807,11 +1810,11 @@ namespace TruyenNhanTVAN
                                                 sLoi += node1.SelectSingleNode("MTLoi").InnerText + "-" + (node1.SelectSingleNode("HDXLy") != null ? node1.SelectSingleNode("HDXLy").InnerText : "");
                                             }
                                             sThongBao = sLoi;
-                                            // Rejected invoices are matched by form number, symbol
-                                            // and invoice number, not by id. Only the first match
-                                            // is updated.
-                                            string sTaiHoaDon = string.Format(" SELECT DHOADONID from DHOADON WHERE  MAU_SO='{0}' AND KY_HIEU='{1}' AND SO_HOA_DON='{2}'", ChuanHoaSql(node.SelectSingleNode("KHMSHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("KHHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("SHDon").InnerText));
-                                            DataTable dtID = SqlHelper.ExecuteDataset(tran, CommandType.Text, sTaiHoaDon).Tables[0];
+                                            // Rejected invoices are matched by seller, form number,
+                                            // symbol and invoice number, not by id. Only the first
+                                            // match is updated.
+                                            string sTaiHoaDon = string.Format(" SELECT DHOADONID from DHOADON WHERE  MAU_SO='{0}' AND KY_HIEU='{1}' AND SO_HOA_DON='{2}' AND BEN_BAN_MA_DV=@MST", ChuanHoaSql(node.SelectSingleNode("KHMSHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("KHHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("SHDon").InnerText));
+                                            DataTable dtID = SqlHelper.ExecuteDataset(tran, CommandType.Text, sTaiHoaDon, new SqlParameter("@MST", MaSoThue)).Tables[0];
                                             if (dtID.Rows.Count > 0)
                                             {
                                                 sGiaiTrinhHDiDK += dtID.Rows[0]["DHOADONID"].ToString()+",";
@@ -1839,9 +1842,9 @@ namespace TruyenNhanTVAN
                                             sThongBao = sLoi;
                                             if (node.SelectSingleNode("KHMSHDon") != null)
                                             {
-                                                string sTaiHoaDon = string.Format(" SELECT DHOADONID from DHOADON WHERE  MAU_SO='{0}' AND KY_HIEU='{1}' AND SO_HOA_DON='{2}'", ChuanHoaSql(node.SelectSingleNode("KHMSHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("KHHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("SHDon").InnerText));
+                                                string sTaiHoaDon = string.Format(" SELECT DHOADONID from DHOADON WHERE  MAU_SO='{0}' AND KY_HIEU='{1}' AND SO_HOA_DON='{2}' AND BEN_BAN_MA_DV=@MST", ChuanHoaSql(node.SelectSingleNode("KHMSHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("KHHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("SHDon").InnerText));
 
-                                                DataTable dtID = SqlHelper.ExecuteDataset(tran, CommandType.Text, sTaiHoaDon).Tables[0];
+                                                DataTable dtID = SqlHelper.ExecuteDataset(tran, CommandType.Text, sTaiHoaDon, new SqlParameter("@MST", MaSoThue)).Tables[0];
                                                 if (dtID.Rows.Count > 0)
                                                 {
                                                     sGiaiTrinhHDiDK += dtID.Rows[0]["DHOADONID"].ToString() + ",";
@@ -1889,8 +1892,8 @@ namespace TruyenNhanTVAN
                                                     sNoiDungPH += (node2.SelectSingleNode("MTLoi")!=null? node2.SelectSingleNode("MTLoi").InnerText:"") + "-" + (node2.SelectSingleNode("HDXLy")!= null ? node2.SelectSingleNode("HDXLy").InnerText : "");
                                                 }
 
-                                                string sTaiHoaDon = string.Format(" SELECT DHOADONID from DHOADON WHERE  MAU_SO='{0}' AND KY_HIEU='{1}' AND SO_HOA_DON='{2}'", ChuanHoaSql(node.SelectSingleNode("KHMSHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("KHHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("SHDon").InnerText));
-                                                DataTable dtID = SqlHelper.ExecuteDataset(tran, CommandType.Text, sTaiHoaDon).Tables[0];
+                                                string sTaiHoaDon = string.Format(" SELECT DHOADONID from DHOADON WHERE  MAU_SO='{0}' AND KY_HIEU='{1}' AND SO_HOA_DON='{2}' AND BEN_BAN_MA_DV=@MST", ChuanHoaSql(node.SelectSingleNode("KHMSHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("KHHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("SHDon").InnerText));
+                                                DataTable dtID = SqlHelper.ExecuteDataset(tran, CommandType.Text, sTaiHoaDon, new SqlParameter("@MST", MaSoThue)).Tables[0];
                                                 if (dtID.Rows.Count > 0)
                                                 {
                                                     sGiaiTrinhHDiDK += dtID.Rows[0]["DHOADONID"].ToString() + ",";
@@ -2125,9 +2128,9 @@ namespace TruyenNhanTVAN
                                             sNoiDungPH += node1.SelectSingleNode("MTa").InnerText;
                                         }
                                         sThongBao = sNoiDungPH;
-                                        string sTaiHoaDon = string.Format(" SELECT DHOADONID from DHOADON WHERE  MAU_SO='{0}' AND KY_HIEU='{1}' AND SO_HOA_DON='{2}'", ChuanHoaSql(node.SelectSingleNode("KHMSHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("KHHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("SHDon").InnerText));
+                                        string sTaiHoaDon = string.Format(" SELECT DHOADONID from DHOADON WHERE  MAU_SO='{0}' AND KY_HIEU='{1}' AND SO_HOA_DON='{2}' AND BEN_BAN_MA_DV=@MST", ChuanHoaSql(node.SelectSingleNode("KHMSHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("KHHDon").InnerText), ChuanHoaSql(node.SelectSingleNode("SHDon").InnerText));
 
-                                        DataTable dtID = SqlHelper.ExecuteDataset(tran, CommandType.Text, sTaiHoaDon).Tables[0];
+                                        DataTable dtID = SqlHelper.ExecuteDataset(tran, CommandType.Text, sTaiHoaDon, new SqlParameter("@MST", MaSoThue)).Tables[0];
                                         if (dtID.Rows.Count > 0)
                                         {
                                             sGiaiTrinhHDiDK += dtID.Rows[0]["DHOADONID"].ToString() + ",";

@@ -625,7 +625,8 @@ namespace TruyenNhanTVAN
                 // A message already at status 9 or above is treated as done and not fetched again.
                 if (iTrangThaiPhanHoi >= 9) return 1;
                 clsDanhSachThongDiepTraVe objDanhSachTD = new clsDanhSachThongDiepTraVe();
-                int iHTTPStatus = 0;
+                // A request that throws keeps the current status, so the message is polled again.
+                int iHTTPStatus = iTrangThaiPhanHoi;
                 int iResult = TruyenNhanBusiness.LayPhanHoiTVAN(EnumLoaiThongDiep.GuiHoaDonCapMa, MaSoThue, sMaThongDiep, ref sError, ref objDanhSachTD, ref iHTTPStatus);
                 if (iResult <= 0)
                 {

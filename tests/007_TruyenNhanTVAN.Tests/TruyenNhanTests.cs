@@ -68,11 +68,14 @@ namespace TruyenNhanTVAN.Tests
             Assert.Equal(9, Int("SELECT TRANG_THAI_PHAN_HOI FROM TRUYEN_NHAN_THONG_BAO_GUI"));
 
             // A second taxpayer's form goes out with its own TVAN account, whose replies that account then fetches.
+            // Its account is registered first, which needs its unit row.
             const string mst2 = "0100000003";
-            Exec("INSERT INTO SDONVI (MA_DV, TEN_DV, EMAIL, DIEN_THOAI, MA_CO_QUAN_THUE) VALUES (@p0, N'Công ty Thứ Hai', 'ketoan@example.com', '0240000000', '10100')", mst2);
             Exec("INSERT INTO DCONFIG_TRUYEN_NHAN (MA_DV, ETVAN_URL, ETVAN_USERNAME, ETVAN_PASSWORD) SELECT @p0, ETVAN_URL, 'tvanuser2', 'tvanpass2' FROM DCONFIG_TRUYEN_NHAN WHERE MA_DV = @p1", mst2, Mst);
             Exec("INSERT INTO DDKSD_VOI_CQTHUE (MA_DV, NOI_DUNG_XML, DIA_DANH, MA_CQT_QUANLY, CQT_QUANLY) SELECT @p0, REPLACE(NOI_DUNG_XML, @p1, @p0), DIA_DANH, MA_CQT_QUANLY, CQT_QUANLY FROM DDKSD_VOI_CQTHUE WHERE MA_DV = @p1", mst2, Mst);
             clsGuiThongDiepOutput gui2 = new clsGuiThongDiepOutput();
+            Assert.Equal(0, TruyenNhanBusiness.GuiThongDiep(EnumLoaiThongDiep.GuiToKhaiDangKy, mst2, conn, new List<decimal> { Dec("SELECT DDKSD_VOI_CQTHUEID FROM DDKSD_VOI_CQTHUE WHERE MA_DV = @p0", mst2) }, ref gui2, new clsGuiThongDiepInput()));
+            Assert.EndsWith("_DangKyTaiKhoan_TVAN", gui2.error);
+            Exec("INSERT INTO SDONVI (MA_DV, TEN_DV, EMAIL, DIEN_THOAI, MA_CO_QUAN_THUE) VALUES (@p0, N'Công ty Thứ Hai', 'ketoan@example.com', '0240000000', '10100')", mst2);
             Assert.Equal(1, TruyenNhanBusiness.GuiThongDiep(EnumLoaiThongDiep.GuiToKhaiDangKy, mst2, conn, new List<decimal> { Dec("SELECT DDKSD_VOI_CQTHUEID FROM DDKSD_VOI_CQTHUE WHERE MA_DV = @p0", mst2) }, ref gui2, new clsGuiThongDiepInput()));
             Until(() =>
             {
@@ -138,6 +141,8 @@ namespace TruyenNhanTVAN.Tests
         [Fact]
         public void Invoices_without_a_code_203_end_received_and_a_wrong_one_rejected()
         {
+            // Another seller's invoice of the same form, symbol and number stays as it is.
+            Exec("INSERT INTO DHOADON (GUID_DHOADON, MAU_SO, KY_HIEU, SO_HOA_DON, BEN_BAN_MA_DV) VALUES (@p0, '1', 'C24TAA', '5', '0100000003')", Guid.NewGuid().ToString());
             decimal good = HoaDon("4", 3), wrong = HoaDon("5", 3);
             Exec("INSERT INTO DHOADON_DIENTU_FILE (DHOADONID, NOI_DUNG) VALUES (@p0, @p1)", good, CommonFunction.ConvertCompress(HoaDonXml("4", Mst)));
             Exec("INSERT INTO DHOADON_DIENTU_FILE (DHOADONID, NOI_DUNG) VALUES (@p0, @p1)", wrong, CommonFunction.ConvertCompress(HoaDonXml("5", "0109999999")));
@@ -146,6 +151,7 @@ namespace TruyenNhanTVAN.Tests
             Nhan(EnumLoaiThongDiep.ChuyenDuLieuDHKhongMa, null, () => Int("SELECT TRANG_THAI_TRUYEN_NHAN FROM DHOADON WHERE DHOADONID = @p0", good) == 7);
             Assert.Equal(-7, Int("SELECT TRANG_THAI_TRUYEN_NHAN FROM DHOADON WHERE DHOADONID = @p0", wrong));
             Assert.Contains("người bán", Str("SELECT THONG_BAO_TRUYEN_NHAN FROM DHOADON WHERE DHOADONID = @p0", wrong));
+            Assert.Equal(0, Int("SELECT isnull(TRANG_THAI_TRUYEN_NHAN, 0) FROM DHOADON WHERE BEN_BAN_MA_DV = '0100000003'"));
 
             // The caller's two invoices that fit the size limit only one to a package both go out.
             string pad = "<!--" + new string('x', 600000) + "-->";
@@ -219,6 +225,16 @@ namespace TruyenNhanTVAN.Tests
             Nhan(EnumLoaiThongDiep.BangDuLieuTongHop, new clsNhanThongDiepInput { ListMaThongDiep = gui.MaThongDiep, DanhSachID = new List<decimal> { idTH } },
                 () => Int("SELECT TRANG_THAI_TRUYEN_NHAN FROM TRUYEN_NHAN_BANG_TONG_HOP") == 7);
             Assert.Equal(2, Int("SELECT COUNT(*) FROM DHOADON WHERE TRANG_THAI_TRUYEN_NHAN = 7"));
+
+            // A supplementary table polled without its id is marked received, and another taxpayer's pending table is not.
+            Exec("INSERT INTO TRUYEN_NHAN_BANG_TONG_HOP (MA_DV, TU_NGAY, DEN_NGAY, TRANG_THAI_XAC_NHAN_GUI) VALUES ('0100000003', '2024-05-01', '2024-05-31', 1)");
+            Exec("INSERT INTO TRUYEN_NHAN_BANG_TONG_HOP (MA_DV, LOAI_KY_DU_LIEU, KY_DU_LIEU, TU_NGAY, DEN_NGAY, LAN_DAU, BO_SUNG_LAN_THU, SO_THU_TU, TRANG_THAI_XAC_NHAN_GUI) VALUES (@p0, 'T', '05/2024', '2024-05-01', '2024-05-31', 0, 1, 0, 1)", Mst);
+            decimal idBS = Dec("SELECT MAX(TRUYEN_NHAN_BANG_TONG_HOPID) FROM TRUYEN_NHAN_BANG_TONG_HOP");
+            HoaDon("9", 3);
+            Assert.Equal(1, TruyenNhanBusiness.GuiThongDiep(EnumLoaiThongDiep.BangDuLieuTongHop, Mst, conn, new List<decimal> { idBS }, ref gui, new clsGuiThongDiepInput { certDefault = cert }));
+            Nhan(EnumLoaiThongDiep.BangDuLieuTongHop, new clsNhanThongDiepInput { ListMaThongDiep = gui.MaThongDiep },
+                () => Int("SELECT TRANG_THAI_TRUYEN_NHAN FROM TRUYEN_NHAN_BANG_TONG_HOP WHERE TRUYEN_NHAN_BANG_TONG_HOPID = @p0", idBS) == 7);
+            Assert.Equal(0, Int("SELECT isnull(TRANG_THAI_TRUYEN_NHAN, 0) FROM TRUYEN_NHAN_BANG_TONG_HOP WHERE MA_DV = '0100000003'"));
         }
 
         [Fact]
@@ -232,6 +248,13 @@ namespace TruyenNhanTVAN.Tests
             Assert.Equal(1, Int("SELECT TRANG_THAI_PHAN_HOI FROM TRUYEN_NHAN_THONG_BAO_GUI"));
             Assert.Equal("Thông điệp chưa có phản hồi", Str("SELECT THONG_BAO_PHAN_HOI FROM TRUYEN_NHAN_THONG_BAO_GUI"));
             Assert.Equal("", Str("SELECT SO_XAC_THUC FROM DHOADON"));
+
+            // Polls that cannot reach the service keep the message pending, and a later poll applies its code.
+            TruyenNhanBusiness.LayKetQuaThongDiep(EnumLoaiThongDiep.GuiHoaDonCapMa, Mst, conn, new clsNhanThongDiepInput { UrlTVAN = "http://127.0.0.1:" + Loopback.FreePort() + "/" }, ref nhan);
+            Assert.Equal(1, Int("SELECT TRANG_THAI_PHAN_HOI FROM TRUYEN_NHAN_THONG_BAO_GUI"));
+            TruyenNhan_CapMaBusiness.CapMa_LayPhanHoi(Mst, conn, null, ref nhan);
+            Assert.Equal(1, Int("SELECT TRANG_THAI_PHAN_HOI FROM TRUYEN_NHAN_THONG_BAO_GUI"));
+            Nhan(EnumLoaiThongDiep.GuiHoaDonCapMa, new clsNhanThongDiepInput { UrlTVAN = Str("SELECT ETVAN_URL FROM DCONFIG_TRUYEN_NHAN") }, () => Int("SELECT TRANG_THAI_TRUYEN_NHAN FROM DHOADON") == 9);
         }
 
         [Fact]
