@@ -335,9 +335,11 @@ Partial Public Class clsMyAppParent
             RetVal = Orther_glbCommand.ExecuteNonQuery
         Catch ex As Exception
             ' Only a failure whose message text contains "A transport-level" is retried. It is
-            ' retried once, on a fresh command over the same connection. If the retry fails, that
-            ' error is not caught here and reaches the caller without going through ErrHandle.
+            ' retried once, on a fresh command after reopening the dropped connection. If the retry
+            ' fails, that error is not caught here and reaches the caller without going through
+            ' ErrHandle.
             If ex.Message.Contains("A transport-level") Then
+                If Orther_glbConn.State = ConnectionState.Closed Then Orther_glbConn.Open()
                 Orther_glbCommand = Orther_glbConn.CreateCommand
                 If Not trans Is Nothing Then
                     Orther_glbCommand.Transaction = trans
@@ -560,9 +562,10 @@ Partial Public Class clsMyAppParent
             glb_SQLCommand.CommandText = strSQL
             RetVal = glb_SQLCommand.ExecuteNonQuery
         Catch ex As Exception
-            ' This gives one retry, matched on the message text. A second failure propagates to
-            ' the caller instead of returning -1.
+            ' This gives one retry after reopening the dropped connection, matched on the message
+            ' text. A second failure propagates to the caller instead of returning -1.
             If ex.Message.Contains("A transport-level") Then
+                If glb_SQLConn.State = ConnectionState.Closed Then glb_SQLConn.Open()
                 glb_SQLCommand = glb_SQLConn.CreateCommand
                 If Not trans Is Nothing Then
                     glb_SQLCommand.Transaction = trans
