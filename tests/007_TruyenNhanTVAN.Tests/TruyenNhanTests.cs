@@ -72,11 +72,12 @@ namespace TruyenNhanTVAN.Tests
             const string mst2 = "0100000003";
             Exec("INSERT INTO DCONFIG_TRUYEN_NHAN (MA_DV, ETVAN_URL, ETVAN_USERNAME, ETVAN_PASSWORD) SELECT @p0, ETVAN_URL, 'tvanuser2', 'tvanpass2' FROM DCONFIG_TRUYEN_NHAN WHERE MA_DV = @p1", mst2, Mst);
             Exec("INSERT INTO DDKSD_VOI_CQTHUE (MA_DV, NOI_DUNG_XML, DIA_DANH, MA_CQT_QUANLY, CQT_QUANLY) SELECT @p0, REPLACE(NOI_DUNG_XML, @p1, @p0), DIA_DANH, MA_CQT_QUANLY, CQT_QUANLY FROM DDKSD_VOI_CQTHUE WHERE MA_DV = @p1", mst2, Mst);
+            List<decimal> toKhai2 = new List<decimal> { Dec("SELECT DDKSD_VOI_CQTHUEID FROM DDKSD_VOI_CQTHUE WHERE MA_DV = @p0", mst2) };
             clsGuiThongDiepOutput gui2 = new clsGuiThongDiepOutput();
-            Assert.Equal(0, TruyenNhanBusiness.GuiThongDiep(EnumLoaiThongDiep.GuiToKhaiDangKy, mst2, conn, new List<decimal> { Dec("SELECT DDKSD_VOI_CQTHUEID FROM DDKSD_VOI_CQTHUE WHERE MA_DV = @p0", mst2) }, ref gui2, new clsGuiThongDiepInput()));
+            Assert.Equal(0, TruyenNhanBusiness.GuiThongDiep(EnumLoaiThongDiep.GuiToKhaiDangKy, mst2, conn, toKhai2, ref gui2, new clsGuiThongDiepInput()));
             Assert.EndsWith("_DangKyTaiKhoan_TVAN", gui2.error);
             Exec("INSERT INTO SDONVI (MA_DV, TEN_DV, EMAIL, DIEN_THOAI, MA_CO_QUAN_THUE) VALUES (@p0, N'Công ty Thứ Hai', 'ketoan@example.com', '0240000000', '10100')", mst2);
-            Assert.Equal(1, TruyenNhanBusiness.GuiThongDiep(EnumLoaiThongDiep.GuiToKhaiDangKy, mst2, conn, new List<decimal> { Dec("SELECT DDKSD_VOI_CQTHUEID FROM DDKSD_VOI_CQTHUE WHERE MA_DV = @p0", mst2) }, ref gui2, new clsGuiThongDiepInput()));
+            Assert.Equal(1, TruyenNhanBusiness.GuiThongDiep(EnumLoaiThongDiep.GuiToKhaiDangKy, mst2, conn, toKhai2, ref gui2, new clsGuiThongDiepInput()));
             Until(() =>
             {
                 clsNhanThongDiepOutput nhan2 = new clsNhanThongDiepOutput();
